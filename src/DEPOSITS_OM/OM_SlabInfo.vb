@@ -811,7 +811,11 @@ Public Class OM_SlabInfo
             With objDrafts
                 .FnInitComp()
 
+                If strOPRTN = "GF" Then
+                    RetArr = .FnUpdateDraft(strUnqID, dsOM.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID"), strslabdet, DrftStr, strUsrID, strLogDt)
+                Else
                 RetArr = .FnInsertDraft(strUnqID, strMnuID, strScrMVal, objBSyGen.FnRtnEntColValue(ColnEntVar, "evBRID"), strslabdet, DrftStr, strUsrID, strLogDt)
+                End If
             End With
 
             If RetArr(0) = "-1" Then

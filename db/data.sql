@@ -1,0 +1,35 @@
+-- Reference and configuration rows that the screens need.
+
+-- Message texts; "|" marks where a parameter (usually a field's caption) goes.
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('P002', 'en-US', 'Record deleted'),
+('P003', 'en-US', 'Record approved'),
+('P004', 'en-US', 'Record rejected'),
+('P005', 'en-US', 'Draft saved'),
+('P007', 'en-US', 'The record was made or changed by the same user and cannot be approved by that user'),
+('P008', 'en-US', 'The record cannot be approved'),
+('P009', 'en-US', 'The record is locked: it is being approved or modified'),
+('P010', 'en-US', '| shown was taken meanwhile; the | saved is'),
+('P014', 'en-US', 'No pending record to approve'),
+('P019', 'en-US', 'Record not found'),
+('P026', 'en-US', 'Draft not saved'),
+('P027', 'en-US', 'Draft could not be removed; nothing was saved'),
+('V002', 'en-US', '| is invalid or not found'),
+('V017', 'en-US', 'No record found'),
+('V040', 'en-US', 'The record was rejected and waits for the maker'),
+('V701', 'en-US', '| must be Duration, Amount or Percentage'),
+('V702', 'en-US', '| : the lower limit must be below the upper limit'),
+('Err006', 'en-US', 'Reject failed'),
+('Err009', 'en-US', 'Could not send the record for approval'),
+('Err014', 'en-US', 'Approved record could not be removed from the approval queue'),
+('RS001', 'en-US', 'Authorised'),
+('RS002', 'en-US', 'Pending authorisation'),
+('RS003', 'en-US', 'Rejected, sent back to the maker');
+
+-- Which menus need a checker ('Y') and which save approved at once ('N'); '*' for all others.
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('*', 'Y'), ('SLB01', 'N'), ('SLB02', 'Y');
+
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('Slab', '', 0, 1, 1, 999999);
+
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
+('SLAB', 'SELECT SlabID AS Value, SlabDetail AS Text FROM SAM_tSlabInfo WHERE Approve = ''Y'' ORDER BY SlabID');
