@@ -33,3 +33,16 @@ INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VAL
 
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('SLAB', 'SELECT SlabID AS Value, SlabDetail AS Text FROM SAM_tSlabInfo WHERE Approve = ''Y'' ORDER BY SlabID');
+
+-- Product master (OM_ProductEntity): PRD01 saves without a checker, PRD02 with one; internal
+-- product ids from sequence PRO; parent products for the PrdTopLvl list. INSERT IGNORE: the rate
+-- screens use some of the same message ids.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('P001', 'en-US', 'Record modified'),
+('E001', 'en-US', 'The operation failed'),
+('V710', 'en-US', '| already exists'),
+('V711', 'en-US', '| is required');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('PRD01', 'N'), ('PRD02', 'Y');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('PRO', '', 0, 1, 1, 999999);
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
+('PRDTOPLVL', 'SELECT PrdID AS Value, PrdDesc AS Text FROM SAM_tProductMst WHERE Approve = ''Y'' ORDER BY PrdID');

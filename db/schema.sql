@@ -38,3 +38,35 @@ CREATE TABLE SAM_tSlabInfo (
   LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME);
 CREATE TABLE SAM_tSlabInfo_H LIKE SAM_tSlabInfo;
 ALTER TABLE SAM_tSlabInfo_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+
+-- Product master (OM_ProductEntity): deposit products, their parameters, and the interest
+-- parameters of a level ("P" product, "A" account) and id (PrdID or AcctID). A change first copies
+-- the rows as they stood into the _H tables; LnkID numbers those earlier versions per key, so the
+-- product, parameter and interest-parameter rows of one version share it.
+CREATE TABLE SAM_tProductMst (
+  PrdID VARCHAR(20) NOT NULL PRIMARY KEY, PrdDesc VARCHAR(100), InterPrdId VARCHAR(20), PrdTopLvl VARCHAR(20),
+  PrdGLHeadID VARCHAR(20), IsReqMinIntDue CHAR(1) NOT NULL DEFAULT 'N', MinIntDueDay INT,
+  IsReqMonthBaln CHAR(1) NOT NULL DEFAULT 'N', MonthBalnDays INT,
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME);
+CREATE TABLE SAM_tPrdParams (
+  PrdID VARCHAR(20) NOT NULL PRIMARY KEY, IsMinBaln CHAR(1) NOT NULL DEFAULT 'N', MinBalnAmt DECIMAL(18,2),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME);
+CREATE TABLE SAM_tIntParam (
+  IntLvl CHAR(1) NOT NULL, LvlID VARCHAR(20) NOT NULL, IntRateType VARCHAR(20), IntCalcType VARCHAR(20), IntRepayFreq VARCHAR(20),
+  IRTAllowOverride BOOLEAN NOT NULL DEFAULT 0, ICTAllowOverride BOOLEAN NOT NULL DEFAULT 0, ICmpFAllowOverride BOOLEAN NOT NULL DEFAULT 0,
+  ICmpFTAllowOverride BOOLEAN NOT NULL DEFAULT 0, ICFAllowOverride BOOLEAN NOT NULL DEFAULT 0, ICFTAllowOverride BOOLEAN NOT NULL DEFAULT 0,
+  PDCTAllowOverride BOOLEAN NOT NULL DEFAULT 0, IRFAllowOverride BOOLEAN NOT NULL DEFAULT 0, IRFTAllowOverride BOOLEAN NOT NULL DEFAULT 0,
+  IRepTAllowOverride BOOLEAN NOT NULL DEFAULT 0, ICapFAllowOverride BOOLEAN NOT NULL DEFAULT 0, ICapFTAllowOverride BOOLEAN NOT NULL DEFAULT 0,
+  IAFAllowOverride BOOLEAN NOT NULL DEFAULT 0, IAFTAllowOverride BOOLEAN NOT NULL DEFAULT 0, IDFAllowOverride BOOLEAN NOT NULL DEFAULT 0,
+  IDFTAllowOverride BOOLEAN NOT NULL DEFAULT 0,
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (IntLvl, LvlID));
+CREATE TABLE SAM_tProductMst_H LIKE SAM_tProductMst;
+ALTER TABLE SAM_tProductMst_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID;
+CREATE TABLE SAM_tPrdParams_H LIKE SAM_tPrdParams;
+ALTER TABLE SAM_tPrdParams_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID;
+CREATE TABLE SAM_tIntParam_H LIKE SAM_tIntParam;
+ALTER TABLE SAM_tIntParam_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID,
+  ADD UNIQUE KEY UK_IntParam_H (IntLvl, LvlID, LnkID);
