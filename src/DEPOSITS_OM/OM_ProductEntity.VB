@@ -240,7 +240,7 @@ Final:
                     If StrLclRet(0) = "0" Then
                         strerrmsg = StrLclRet(1)
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = "0"
                         Return StrLclRet
                     End If
 

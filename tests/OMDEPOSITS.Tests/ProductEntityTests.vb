@@ -96,6 +96,14 @@ Public Class ProductEntityTests
     End Sub
 
     <Fact>
+    Public Sub SaveModify_BrokenRule_RefusedUnchanged()
+        Dim ID As String = NewPrd("PRD01")
+        Dim Reply() As String = New OM_ProductEntity().FnSetToDB(PXml("MC", "PRD01", "PrdID=" & ID & ";PrdDesc="), "False")
+        Assert.Equal({"0", "V711"}, {Reply(0), Msgs(Reply(1))})
+        Assert.Equal("Deposit", Scalar("SELECT PrdDesc FROM SAM_tProductMst WHERE PrdID = @p0", ID))
+    End Sub
+
+    <Fact>
     Public Sub Modify_LoadsProductWithParentAndIntParamsAsOneZero()
         Dim Parent As String = NewPrd("PRD01", "Parent")
         Dim ID As String = NewID()
