@@ -46,3 +46,30 @@ INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('PRD01', 'N'), ('PRD02', 'Y')
 INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('PRO', '', 0, 1, 1, 999999);
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('PRDTOPLVL', 'SELECT PrdID AS Value, PrdDesc AS Text FROM SAM_tProductMst WHERE Approve = ''Y'' ORDER BY PrdID');
+
+-- Deposit account opening (OM_DepAcctCreation): menus FDA01/RDA01 save without a checker,
+-- FDA02/RDA02 with one; menu -> product, screen -> group; account ids from sequence PrdID per
+-- branch, nominee ids from NOM; lists of special rates and product charges; the FD receipt's
+-- report parameters.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('E002', 'en-US', 'Approval failed'),
+('Err008', 'en-US', 'Address not saved'),
+('V150', 'en-US', 'The customer is not allowed for this product'),
+('V247', 'en-US', 'Monthly simple interest payout is not allowed for this product'),
+('V277', 'en-US', 'Interest calculation with payout at maturity is not allowed for this product'),
+('V573', 'en-US', 'Record not deleted'),
+('V890', 'en-US', 'Account not saved'),
+('V760', 'en-US', 'No rate of interest for the deposit: maturity amount not calculated'),
+('V761', 'en-US', 'Receipt | was issued for the account: it cannot be deleted'),
+('V762', 'en-US', 'Customer | is not active');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('FDA01', 'N'), ('FDA02', 'Y'), ('RDA01', 'N'), ('RDA02', 'Y');
+INSERT INTO SAM_tMenuPrd (MnuID, PrdID) VALUES ('FDA01', 'FD01'), ('FDA02', 'FD01'), ('RDA01', 'RD01'), ('RDA02', 'RD01');
+INSERT INTO SAM_tScrGroup (ScrID, GroupID) VALUES ('DEPFD', 'FD'), ('DEPRD', 'RD');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, PadLen) VALUES
+('FD01', '001', 100000, 100001, 1, 199999, 0), ('RD01', '001', 200000, 200001, 1, 299999, 0), ('NOM', '', 0, 1, 1, 999999, 0);
+INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, ParameterField, ParamSection, ParamValue) VALUES
+('FDRcpt', 1, 'AcctID', 'DEP_tDepAcctMst', 'AcctID', 'D', NULL),
+('FDRcpt', 2, 'Name', 'DEP_tDepAcctMst', 'ApplntLName', 'D', NULL),
+('FDRcpt', 3, 'Amount', 'DEP_tDepAcctMst', 'DepAmt', 'D', NULL),
+('FDRcpt', 4, 'Branch', NULL, 'evBrId', 'H', NULL),
+('FDRcpt', 5, 'Title', NULL, NULL, 'V', 'Fixed deposit receipt');

@@ -47,6 +47,9 @@ CREATE TABLE SAM_tProductMst (
   PrdID VARCHAR(20) NOT NULL PRIMARY KEY, PrdDesc VARCHAR(100), InterPrdId VARCHAR(20), PrdTopLvl VARCHAR(20),
   PrdGLHeadID VARCHAR(20), IsReqMinIntDue CHAR(1) NOT NULL DEFAULT 'N', MinIntDueDay INT,
   IsReqMonthBaln CHAR(1) NOT NULL DEFAULT 'N', MonthBalnDays INT,
+  IsMaturityReq CHAR(1) NOT NULL DEFAULT 'N', IsDDCReq CHAR(1) NOT NULL DEFAULT 'N', IsODAllowed CHAR(1) NOT NULL DEFAULT 'N',
+  IsIntDevAllowed CHAR(1) NOT NULL DEFAULT 'N', IsDecimalReq CHAR(1) NOT NULL DEFAULT 'Y', PerdAllowOverride CHAR(1) NOT NULL DEFAULT 'Y',
+  LnPeriodMns INT, LnPeriodDays INT, CusType VARCHAR(10),
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
   LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME);
 CREATE TABLE SAM_tPrdParams (
@@ -70,3 +73,72 @@ ALTER TABLE SAM_tPrdParams_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRI
 CREATE TABLE SAM_tIntParam_H LIKE SAM_tIntParam;
 ALTER TABLE SAM_tIntParam_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID,
   ADD UNIQUE KEY UK_IntParam_H (IntLvl, LvlID, LnkID);
+
+-- Deposit account opening (OM_DepAcctCreation). Menus name the product (SAM_tMenuPrd), screens the
+-- group SB/NOSB/FD/RD (SAM_tScrGroup). Branches and customers come from other modules and hold only
+-- the columns the jobs read (CusType: a product with CusType takes only customers of that type).
+-- Addresses of every kind live in SAM_tAddDetl by PURPOSE (Cus, NOM, DepCus, ...) and ID, earlier
+-- versions in SAM_tAddDetl_H. An account's key is BrID, PrdID, AcctID; its interest parameters are
+-- SAM_tIntParam level "A" with LvlID 'BrID|PrdID|AcctID'; DEP_tPrdIntRateDetl keeps the rate frozen
+-- at approval. A change copies the account row into DEP_tDepAcctMst_H under the key's next LnkID.
+CREATE TABLE SAM_tMenuPrd (MnuID VARCHAR(30) NOT NULL PRIMARY KEY, PrdID VARCHAR(20) NOT NULL);
+CREATE TABLE SAM_tScrGroup (ScrID VARCHAR(30) NOT NULL PRIMARY KEY, GroupID VARCHAR(10) NOT NULL);
+CREATE TABLE SAM_tBranchMst (BrID VARCHAR(20) NOT NULL PRIMARY KEY, BrName VARCHAR(100) NOT NULL, CyID VARCHAR(10));
+CREATE TABLE CUS_tCusMst (
+  CusID VARCHAR(20) NOT NULL PRIMARY KEY, BrID VARCHAR(20) NOT NULL, ApplntLName VARCHAR(100) NOT NULL, DOB DATE,
+  PANNo VARCHAR(20), CusType VARCHAR(10), Status CHAR(1) NOT NULL DEFAULT 'A');
+CREATE TABLE SAM_tAddDetl (
+  PURPOSE VARCHAR(20) NOT NULL, ID VARCHAR(100) NOT NULL, SUBID INT NOT NULL DEFAULT 1, AddType VARCHAR(10) NOT NULL DEFAULT 'PER',
+  Address1 VARCHAR(100), Address2 VARCHAR(100), City VARCHAR(50), PinCode VARCHAR(10), Phone VARCHAR(20), Active CHAR(1) NOT NULL DEFAULT 'Y',
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (PURPOSE, ID, SUBID, AddType));
+CREATE TABLE SAM_tAddDetl_H LIKE SAM_tAddDetl;
+ALTER TABLE SAM_tAddDetl_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE DEP_tDepAcctMst (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, AltID VARCHAR(30), AcctBrID VARCHAR(20),
+  AcctCyID VARCHAR(10), CusID VARCHAR(20), ApplntLName VARCHAR(100), AccType VARCHAR(10), AcctLvlAddr CHAR(1) NOT NULL DEFAULT 'N',
+  SplAcctType VARCHAR(20), CBOINTTYPE VARCHAR(20), IntrodNo VARCHAR(30), DepDt DATE, DepEffDt DATE, DepAmt DECIMAL(18,2),
+  InstallAmt DECIMAL(18,2), PerdMnth INT, PerdDays INT, MatDt DATE, MatAmt DECIMAL(18,2), IntDev VARCHAR(10), IntDevPerc DECIMAL(7,2),
+  PrdSplRateID VARCHAR(20), PayModeID VARCHAR(20), AutoRenwl CHAR(1) NOT NULL DEFAULT 'N', onMaturity VARCHAR(20), DDCNo VARCHAR(20),
+  AreaCd VARCHAR(20), NoofAllowPersn INT, SettlemntPur VARCHAR(20), DeliveryMode VARCHAR(20), Remarks VARCHAR(200),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE DEP_tDepAcctMst_H LIKE DEP_tDepAcctMst;
+ALTER TABLE DEP_tDepAcctMst_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID;
+CREATE TABLE DEP_tAcctGuardLnk (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, GuardBrID VARCHAR(20), GuardID VARCHAR(20),
+  GuardnReln VARCHAR(20), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE DEP_tApplntNomneeDetl (
+  NominID VARCHAR(20) NOT NULL PRIMARY KEY, Nomin_BrID VARCHAR(20), Title VARCHAR(10), Initial VARCHAR(10), ApplnLName VARCHAR(100),
+  DOB DATE, IsMinor CHAR(1) NOT NULL DEFAULT 'N', Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME);
+CREATE TABLE DEP_tAcctNominLnk (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, NominID VARCHAR(20) NOT NULL, NominReln VARCHAR(20),
+  IfExists CHAR(1), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID, NominID));
+CREATE TABLE DEP_tNominGuardnLnk (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, NominID VARCHAR(20) NOT NULL, GuardBr_ID VARCHAR(20),
+  GuardID VARCHAR(20), RelnID VARCHAR(20), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID, NominID));
+CREATE TABLE Dep_tAcctCharges (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, ChargeID VARCHAR(20) NOT NULL,
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID, ChargeID));
+CREATE TABLE DEP_tPrdIntRateDetl (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, CyID VARCHAR(10), IRType VARCHAR(10), EffDate DATE,
+  IntRateType VARCHAR(20), PerdMnth INT, PerdDays INT, DepAmt DECIMAL(18,2), ROI DECIMAL(7,3), IntDev VARCHAR(10), IntDevPerc DECIMAL(7,3),
+  PrdSplRateID VARCHAR(20), SPLROI DECIMAL(7,3), GROSSROI DECIMAL(7,3), NETROI DECIMAL(7,3), LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (BrID, PrdID, AcctID));
+-- Receipts (print job P): the last number per branch and document type, and each receipt issued.
+CREATE TABLE DEP_tRcptCounter (
+  BrID VARCHAR(20) NOT NULL, DocType VARCHAR(20) NOT NULL, LastNo BIGINT NOT NULL DEFAULT 0, DupPrints INT NOT NULL DEFAULT 0,
+  PRIMARY KEY (BrID, DocType));
+CREATE TABLE DEP_tRcptRegister (
+  BrID VARCHAR(20) NOT NULL, DocType VARCHAR(20) NOT NULL, RcptNo BIGINT NOT NULL, PrdID VARCHAR(20), AcctID VARCHAR(30),
+  IssuedBy VARCHAR(30), IssuedDt DATE, OrgPrinted CHAR(1) NOT NULL DEFAULT 'N', PRIMARY KEY (BrID, DocType, RcptNo));
+-- Report parameters in order: ParamSection D a screen field (ParamTblName.ParameterField), H an
+-- entity variable, X the transaction reference, V the literal ParamValue.
+CREATE TABLE SAM_tRptParam (
+  RptID VARCHAR(30) NOT NULL, ParamOrder INT NOT NULL, ParameterName VARCHAR(50) NOT NULL, ParamTblName VARCHAR(60),
+  ParameterField VARCHAR(60), ParamSection CHAR(1) NOT NULL, ParamValue VARCHAR(200), PRIMARY KEY (RptID, ParamOrder));

@@ -447,6 +447,7 @@ Partial Public Class OM_DepAcctCreation
                             dtApplantNomneeDetl_Grp.TableName = "DEP_tApplntNomneeDetl"
                             dtApplantNomneeDetl_Grp.Columns.Add("NominReln", Type.GetType("System.String"))
                             dtApplantNomneeDetl_Grp.Columns.Add("IfExists", Type.GetType("System.String"))
+                            dtApplantNomneeDetl_Grp.Columns.Add("NomAddr", Type.GetType("System.String"))
 
                             ' Rows are paired by position with the link table, as in the new-mode
                             ' block.

@@ -52,6 +52,75 @@ Public Class clsintparam
         Return FnResult(DAComCon.FnUpdRow(UnqID, "SAM_tIntParam", Row, "IntLvl", "LvlID"))
     End Function
 
+    ' ---- account level ("A", LvlID 'BrID|PrdID|AcctID') ----
+
+    Private Function FnAcctKey(ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String) As String
+        Return BrID & "|" & PrdID & "|" & AcctID
+    End Function
+
+    ''' <summary>
+    ''' The account's parameters, one row of parameter columns; "0" when it has none.
+    ''' </summary>
+    Public Function FnGetActIntParam(ByVal UnqID As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String) As String()
+        Return FnParams(UnqID, "", "A", FnAcctKey(BrID, PrdID, AcctID), Nothing)
+    End Function
+
+    ''' <summary>
+    ''' The account's parameters of version LnkID (the account history's LnkID) from history.
+    ''' </summary>
+    Public Function FnGetHisAcctIntParam(ByVal UnqID As String, ByVal BrID As String, ByVal PrdID As String, ByVal LnkID As String, ByVal AcctID As String) As String()
+        Return FnGetHisIntParam(UnqID, "A", PrdID, LnkID, FnAcctKey(BrID, PrdID, AcctID))
+    End Function
+
+    ''' <summary>
+    ''' Inserts the account's parameter row of AcctXML (element format, with its status columns);
+    ''' a parameter it lacks is taken from the product's row PrdXML.
+    ''' </summary>
+    Public Function FnInsActIntParam(ByVal UnqID As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctXML As String, ByVal PrdXML As String,
+                                     ByVal AcctID As String, ByVal AddrFlag As String) As String()
+        Dim Row As DataRow = FnRow(AcctXML, "A", FnAcctKey(BrID, PrdID, AcctID))
+        Dim dsPrd As DataSet = New TTDeveloper.StrManip().FnXMLToDS(PrdXML)
+        If dsPrd.Tables.Count > 0 AndAlso dsPrd.Tables(0).Rows.Count > 0 Then
+            For Each Col As DataColumn In dsPrd.Tables(0).Columns
+                If Row.Table.Columns.Contains(Col.ColumnName) Then Continue For
+                Dim strVal As String = dsPrd.Tables(0).Rows(0)(Col).ToString()
+                If Col.ColumnName.EndsWith("AllowOverride", StringComparison.OrdinalIgnoreCase) Then strVal = If({"TRUE", "T", "Y", "1"}.Contains(UCase(strVal)), "1", "0")
+                FnSet(Row, Col.ColumnName, strVal)
+            Next
+        End If
+        Return FnResult(DAComCon.FnInsRow(UnqID, "SAM_tIntParam", Row))
+    End Function
+
+    ''' <summary>
+    ''' Moves the account's row to history and gives it the columns of AcctXML (Oprtn "M" a change,
+    ''' "A" an approval); Approve "Y" makes it approved.
+    ''' </summary>
+    Public Function FnUpdActIntParam(ByVal UnqID As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctXML As String, ByVal PrdXML As String,
+                                     ByVal AcctID As String, ByVal Oprtn As String, ByVal Approve As String) As String()
+        Return FnUpdPrdIntParam(UnqID, "A", PrdID, AcctXML, FnAcctKey(BrID, PrdID, AcctID), Oprtn, Approve)
+    End Function
+
+    ' ---- rates (placeholders until the rate tables land) ----
+
+    Public Function FnGetROI(ByVal UnqID As String, ByVal PrdID As String, ByVal DepDt As String, ByVal Opt As String, ByVal PerdMnth As String, ByVal PerdDays As String,
+                             ByVal DepAmt As String, ByVal IntDev As String, ByVal IntDevPerc As String, ByVal PrdSplRateID As String) As String()
+        Return FnResult(0)
+    End Function
+
+    Public Function FnGetAcctROI(ByVal UnqID As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String, ByVal DepDt As String) As String()
+        Return FnResult(0)
+    End Function
+
+    Public Function FnFetchIntDetl(ByVal UnqID As String, ByVal PrdID As String, ByVal CyID As String, ByVal IRType As String, ByVal DepDt As String) As String()
+        Return FnResult(0)
+    End Function
+
+    Public Function FnINSRateDetl(ByVal UnqID As String, ByVal XMLStr As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String, ByVal CyID As String,
+                                  ByVal IntDev As String, ByVal IntDevPerc As String, ByVal PrdSplRateID As String, ByVal IntRateType As String, ByVal DepDt As String,
+                                  ByVal Opt As Integer, ByVal PerdMnth As String, ByVal PerdDays As String, ByVal DepAmt As String, ByVal ApprvDt As String, ByVal ApprvBy As String) As String()
+        Return FnResult(1)
+    End Function
+
     Private Function FnLvlID(ByVal Lvl As String, ByVal PrdID As String, ByVal AcctID As String) As String
         Return If(Lvl = "A", AcctID, PrdID)
     End Function
