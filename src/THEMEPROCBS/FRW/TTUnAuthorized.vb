@@ -33,11 +33,13 @@ Public Class TTUnAuthorized
     End Function
 
     ''' <summary>
-    ''' Rewrites the pending entry and makes it pending again after a reject.
+    ''' Rewrites the pending entry and makes it pending again after a reject; queues the record when
+    ''' there is no entry (a change on a menu without a checker, which is approved at once).
     ''' </summary>
     Public Function FnUpdateUnAuth(ByVal UnqID As String, ByVal MnuID As String, ByVal ScrMVal As String, ByVal BrID As String, ByVal DispVal As String, ByVal XMLStr As String, ByVal UsrID As String, ByVal DtTime As String) As String()
         Dim Cnt As Integer = DAComCon.FnExecute(UnqID, "UPDATE FRW_tUnAuth SET DispVal = @disp, ScrXML = @xml, Status = 'P', LstModBy = @usr, LstModDt = @dt WHERE MnuID = @mnu AND ScrMVal = @key",
             "@mnu", MnuID, "@key", ScrMVal, "@disp", DispVal, "@xml", XMLStr, "@usr", UsrID, "@dt", DtTime)
+        If Cnt = 0 Then Return FnInsertUnAuth(UnqID, MnuID, ScrMVal, BrID, DispVal, UsrID, DtTime, XMLStr)
         Return FnResult(Cnt > 0)
     End Function
 
