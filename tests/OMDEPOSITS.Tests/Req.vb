@@ -12,16 +12,17 @@ Public Module Req
 
     ''' <summary>
     ''' A request: the entity variables, then table Table with Fields ("Name=Value;…"), TBLCONTROLDEF
-    ''' with HDU_PK_ID, TBLCONTROL with Ctrl fields, an empty TBLOMTASK and any Extra tables (XML).
+    ''' with HDU_PK_ID, TBLCONTROL with Ctrl fields (or Ctrl itself when it is XML), an empty TBLOMTASK
+    ''' and any Extra tables (XML). evScrId is Scr, else the menu.
     ''' </summary>
     Public Function Xml(ByVal Tag As String, ByVal Mnu As String, ByVal Usr As String, ByVal Table As String, ByVal Fields As String,
-                        Optional ByVal Hdu As String = "", Optional ByVal Ctrl As String = "OprBrID=", Optional ByVal Extra As String = "") As String
+                        Optional ByVal Hdu As String = "", Optional ByVal Ctrl As String = "OprBrID=", Optional ByVal Extra As String = "", Optional ByVal Scr As String = Nothing) As String
         CultureInfo.CurrentCulture = New CultureInfo("hi-IN")
         intCall += 1
-        Return "<OMXML><ENTITY><evMnuId>" & Mnu & "</evMnuId><evScrId>" & Mnu & "</evScrId><evUsrId>" & Usr & "</evUsrId><evOprtnTag>" & Tag &
+        Return "<OMXML><ENTITY><evMnuId>" & Mnu & "</evMnuId><evScrId>" & If(Scr, Mnu) & "</evScrId><evUsrId>" & Usr & "</evUsrId><evOprtnTag>" & Tag &
             "</evOprtnTag><evDateTime>15-12-2026 10:00:00." & intCall.ToString("000") & "</evDateTime><evLogDt>15-12-2026</evLogDt>" &
             "<evBusnsDt>15-12-2026</evBusnsDt><evUsrBrwLang>en-US</evUsrBrwLang><evBrId>001</evBrId><evBrCyId>INR</evBrCyId></ENTITY><DETAIL>" &
-            Tbl(Table, Fields) & Tbl("TBLCONTROLDEF", "HDU_PK_ID=" & Hdu) & Tbl("TBLCONTROL", Ctrl) &
+            Tbl(Table, Fields) & Tbl("TBLCONTROLDEF", "HDU_PK_ID=" & Hdu) & If(Ctrl.StartsWith("<"), Ctrl, Tbl("TBLCONTROL", Ctrl)) &
             Tbl("TBLOMTASK", "CTLID=;ENABLE=;VISIBLE=;READONLY=;ROWHIDE=;CLEARCTL=;FOCUSTOCTRL=") & Extra & "</DETAIL><ERRMSG></ERRMSG></OMXML>"
     End Function
 
