@@ -33,3 +33,20 @@ INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VAL
 
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('SLAB', 'SELECT SlabID AS Value, SlabDetail AS Text FROM SAM_tSlabInfo WHERE Approve = ''Y'' ORDER BY SlabID');
+
+-- Product rates, FRW rates, product charges and special rates (OM_PrdIRDetl, OM_FRWprdIRDetl,
+-- OM_ProdCharges, OM_SplRateDetl): menus IRT, FRW, CHG and SPR, 01 without a checker, 02 with one;
+-- ids from sequences IRID (both rate screens), CHRGID and SRID. INSERT IGNORE: other screens use
+-- some of the same message ids.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('P001', 'en-US', 'Record modified'),
+('P006', 'en-US', 'Record saved and sent for approval'),
+('P020', 'en-US', 'Record saved and approved'),
+('E001', 'en-US', 'The operation failed'),
+('E014', 'en-US', 'The record could not be approved'),
+('V099', 'en-US', 'The record is approved and has no pending change: it cannot be deleted'),
+('V730', 'en-US', 'A record with this key exists already');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES
+('IRT01', 'N'), ('IRT02', 'Y'), ('FRW01', 'N'), ('FRW02', 'Y'), ('CHG01', 'N'), ('CHG02', 'Y'), ('SPR01', 'N'), ('SPR02', 'Y');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES
+('IRID', '', 0, 1, 1, 999999), ('CHRGID', '', 0, 1, 1, 999999), ('SRID', '', 0, 1, 1, 999999);

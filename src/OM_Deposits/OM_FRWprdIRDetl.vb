@@ -245,12 +245,11 @@ Namespace OM_DEPOSITS
                                 If strsel(0) = "1" Then
 
                                     dsHis = objthedll.FnXMLToDS(strsel(1))
-                                    ' Both tables get the header name, and the header fields are
-                                    ' read from Tables(0) before the removal below. The single
-                                    ' table left afterwards is renamed ITEMDET and sent as the
-                                    ' grid XML.
+                                    ' The header fields are read from Tables(0) before its
+                                    ' removal below. The detail table left afterwards is
+                                    ' renamed ITEMDET and sent as the grid XML.
                                     dsHis.Tables(0).TableName = "Ref_tFRWPrdIRHdr"
-                                    dsHis.Tables(1).TableName = "Ref_tFRWPrdIRHdr"
+                                    dsHis.Tables(1).TableName = "Ref_tFRWPrdIRDetl"
 
                                     dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("DurSlabType") = dsHis.Tables(0).Rows(0).Item("DurSlabType")
                                     dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("AmtSlabType") = dsHis.Tables(0).Rows(0).Item("AmtSlabType")
@@ -258,7 +257,7 @@ Namespace OM_DEPOSITS
                                     dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("IRID") = dsHis.Tables(0).Rows(0).Item("Irid")
 
                                     dsHis.Tables.Remove("Ref_tFRWPrdIRHdr")
-                                    dsHis.Tables("Ref_tFRWPrdIRHdr").TableName = "ITEMDET"
+                                    dsHis.Tables("Ref_tFRWPrdIRDetl").TableName = "ITEMDET"
                                     ' DataSetName becomes the root element name of the serialised
                                     ' grid XML.
                                     dsHis.DataSetName = "NewDataSet"
@@ -378,7 +377,7 @@ Namespace OM_DEPOSITS
                         If strsel(0) = "1" Then
                             dsHis = objthedll.FnXMLToDS(strsel(1))
                             dsHis.Tables(0).TableName = "Ref_tFRWPrdIRHdr"
-                            dsHis.Tables(1).TableName = "Ref_tFRWPrdIRHdr"
+                            dsHis.Tables(1).TableName = "Ref_tFRWPrdIRDetl"
 
                             dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("DurSlabType") = dsHis.Tables(0).Rows(0).Item("DurSlabType")
                             dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("AmtSlabType") = dsHis.Tables(0).Rows(0).Item("AmtSlabType")
@@ -387,7 +386,7 @@ Namespace OM_DEPOSITS
                             dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("IsRevActLvl") = dsHis.Tables(0).Rows(0).Item("IsRevActLvl")
 
                             dsHis.Tables.Remove("Ref_tFRWPrdIRHdr")
-                            dsHis.Tables("Ref_tFRWPrdIRHdr").TableName = "ITEMDET"
+                            dsHis.Tables("Ref_tFRWPrdIRDetl").TableName = "ITEMDET"
                             dsHis.DataSetName = "NewDataSet"
                             dsobj.Tables("TBLCONTROL").Rows(0)("GrdIRDET_GrdXml") = objthedll.FnXMLInAttrFrmt(dsHis)
                             objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, stropbrid, "Y", "N")
@@ -427,7 +426,7 @@ Namespace OM_DEPOSITS
                         If strsel(0) = "-1" Then
                             dsHis = objthedll.FnXMLToDS(strsel(1))
                             dsHis.Tables(0).TableName = "Ref_tFRWPrdIRHdr"
-                            dsHis.Tables(1).TableName = "Ref_tFRWPrdIRHdr"
+                            dsHis.Tables(1).TableName = "Ref_tFRWPrdIRDetl"
 
                             dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("DurSlabType") = dsHis.Tables(0).Rows(0).Item("DurSlabType")
                             dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("AmtSlabType") = dsHis.Tables(0).Rows(0).Item("AmtSlabType")
@@ -436,7 +435,7 @@ Namespace OM_DEPOSITS
                             dsobj.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("IsRevActLvl") = dsHis.Tables(0).Rows(0).Item("IsRevActLvl")
 
                             dsHis.Tables.Remove("Ref_tFRWPrdIRHdr")
-                            dsHis.Tables("Ref_tFRWPrdIRHdr").TableName = "ITEMDET"
+                            dsHis.Tables("Ref_tFRWPrdIRDetl").TableName = "ITEMDET"
                             dsHis.DataSetName = "NewDataSet"
                             dsobj.Tables("TBLCONTROL").Rows(0)("GrdIRDET_GrdXml") = objthedll.FnXMLInAttrFrmt(dsHis)
                             objsys.FnReturnRecStatusEnt(strunqid, strLang, strMnuID, strScrMVal, colnEntVar, strmode, stropbrid, "Y", "N")
@@ -582,7 +581,7 @@ Namespace OM_DEPOSITS
                             If selstr(0) = "0" Then
                                 strcheck = "Y"
                                 StrLclRet = objdal.FnInsert(strunqid, strMnuID, strxml, strcheck, strmode, strLang)
-                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P006", "en-US", "MSG"))
+                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"))
                             Else
                                 StrLclRet = objdal.FnInsert(strunqid, strMnuID, strxml, strIsSameDB, strmode, strLang)
                                 If StrLclRet(0) = "-1" Then
@@ -663,10 +662,10 @@ Namespace OM_DEPOSITS
                             Return StrLclRet
                         End If
 
-                        ' NC and GC report P006, and MC reports P001. The message is appended even
+                        ' NC and GC report P006 (when pending), and MC reports P001. The message is appended even
                         ' when the save later rolls back.
                         If strmode = "NC" Or strmode = "GC" Then ' Means 'if NC then insert message.
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"))
+                            If strcheck <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"))
                         Else
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"))
                         End If
@@ -1061,7 +1060,7 @@ Namespace OM_DEPOSITS
                     FnTaskGroup(ds, "TXTAmtSlab", "n", "y", "n", "n", "n", Nothing, True)
                     FnTaskGroup(ds, "TTFTXTAmtSlab", "n", "y", "n", "n", "n", Nothing, True)
                 End If
-                If ds.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("PercSlabType") <> "" Then
+                If ds.Tables("Ref_tFRWPrdIRHdr").Rows(0).Item("PerSlabType") <> "" Then
                     FnTaskGroup(ds, "TXTPerSlab", "y", "y", "n", "n", "n", Nothing, True)
                     FnTaskGroup(ds, "TTFTXTPerSlab", "y", "y", "n", "n", "n", Nothing, True)
 
@@ -1107,8 +1106,8 @@ Namespace OM_DEPOSITS
         Public Function FnDeleteFrmDB(ByVal XMLStr As String, ByVal blnAllowOverride As Boolean)
             Try
 
-                ' The returned status element is set here and not changed later. The outcome is
-                ' reported through the messages in StrRet(1).
+                ' The returned status element is set here and becomes 0 on a rollback. The outcome
+                ' is reported through the messages in StrRet(1).
                 StrRet(0) = "-1"
                 FnAssgnEvToStr(XMLStr, colnEntVar, dsobj)
                 objDATxn.FuncCreateConnection(strunqid, strconn)
@@ -1197,6 +1196,7 @@ Namespace OM_DEPOSITS
                         Else
 
                             objDATxn.FuncRollbackTransaction(strunqid)
+                            StrRet(0) = "0"
                             TxnFlag = False
 
                         End If

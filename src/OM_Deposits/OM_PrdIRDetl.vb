@@ -424,7 +424,7 @@ Public Class OM_PrdIRDetl
                         If strprevxml(0) = "0" Then
                             strtsk = "Y"
                             StrLclRet = objdal.FnInsert(strunqid, strMnuID, strobjxml, strtsk, strmode, strLang)
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"), "")
                         Else
                             StrLclRet = objdal.FnInsert(strunqid, strMnuID, strobjxml, strtsk, strmode, strLang)
                             If StrLclRet(0) = "-1" Then
@@ -512,7 +512,7 @@ Public Class OM_PrdIRDetl
                     End If
 
                     If strmode = "NC" Or strmode = "GC" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
+                        If strtsk <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                     End If
@@ -904,7 +904,7 @@ Public Class OM_PrdIRDetl
                 FnTaskGroup(ds, "TTFTXTAmtSlab", "n", "y", "n", "n", "n", , True)
             End If
 
-            If ds.Tables("SAM_tPrdIRHdr").Rows(0).Item("PercSlabType") <> "" Then
+            If ds.Tables("SAM_tPrdIRHdr").Rows(0).Item("PerSlabType") <> "" Then
 
                 FnTaskGroup(ds, "TXTPerSlab", "y", "y", "n", "n", "n", , True)
                 FnTaskGroup(ds, "TTFTXTPerSlab", "y", "y", "n", "n", "n", , True)
@@ -1007,6 +1007,7 @@ Public Class OM_PrdIRDetl
                         TxnFlag = False
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        StrRet(0) = "0"
                         TxnFlag = False
                     End If
 

@@ -454,7 +454,7 @@ Public Class OM_ProdCharges
                         If arrychkuna(0) = "0" Then
                             intClone = "Y"
                             StrLclRet = objdal.FnInsert(strunqid, strMnuID, strsavexml, intClone, strmode, strLang)
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"), "")
                         Else
                             StrLclRet = objdal.FnInsert(strunqid, strMnuID, strsavexml, intClone, strmode, strLang)
                             If StrLclRet(0) = "-1" Then
@@ -519,7 +519,7 @@ Public Class OM_ProdCharges
                     End If
 
                     If strmode = "NC" Or strmode = "GC" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
+                        If intClone <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                     End If
@@ -628,7 +628,7 @@ Public Class OM_ProdCharges
                     TxnFlag = True
                     StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "PROCESS", objthedll.FNReadResource("P026", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds_dr, StrErrMsg)
                         StrRet(0) = "-1"
@@ -967,6 +967,7 @@ Public Class OM_ProdCharges
 
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        StrRet(0) = "0"
                         TxnFlag = False
                     End If
             End Select

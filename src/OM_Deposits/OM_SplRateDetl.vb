@@ -429,7 +429,7 @@ onlymast:
                     If strtmp20(0) <> "0" Then
                         StrLclRet = objdal.FnInsPrdDetail(strunqid, strMnuID, yu, StrdtTime, strUsrID, strstatus, strstatus2, "N", AllowOverride, strmode, strlang)
                         StrErrMsg = StrLclRet(1)
-                        If StrLclRet(0) = "-1" Then StrRet(0) = "-1"
+                        If StrLclRet(0) <> "-1" Then strreturn = "0"
 
                         strscreenxml = objthedll.FnDSToXML(ds)
                         'for Setting the parent field info
@@ -455,11 +455,11 @@ onlymast:
                         End If 'end of parentmnuid condition
 
                     Else
-                        ' With no approval policy, the record is written at once, with LSTAPPRVDBY
-                        ' "AUTO" and both dates set to the request time.
+                        ' With no approval policy, the record (with its new SRID) is written at once,
+                        ' with LSTAPPRVDBY "AUTO" and both dates set to the request time.
                         strstatus = "Y"
                         strstatus2 = "N"
-                        dsstr = objthedll.FnXMLToDS(strscreenxml, "")
+                        dsstr = ds.Copy()
                         FnAssignToDS(dsstr, "LSTMODBY", strUsrID)
                         FnAssignToDS(dsstr, "LSTMODDT", StrdtTime)
                         FnAssignToDS(dsstr, "LSTAPPRVDBY", "AUTO")
@@ -467,7 +467,7 @@ onlymast:
 
                         yu = objthedll.FnDSToXML(dsstr)
                         StrLclRet = objdal.FnInsPrdDetail(strunqid, strMnuID, yu, StrdtTime, strUsrID, strstatus, strstatus2, "Y", AllowOverride, strmode, strlang)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strlang, "MSG"), "")
+                        If StrLclRet(0) = "-1" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strlang, "MSG"), "") Else StrErrMsg = StrLclRet(1) : strreturn = "0"
 
                     End If
                     ' The draft is deleted inside the same transaction, so a failed deletion also
@@ -884,6 +884,7 @@ onlymast:
                         TxnFlag = False
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        StrRet(0) = "0"
                         TxnFlag = False
                     End If
             End Select
