@@ -74,6 +74,64 @@ CREATE TABLE SAM_tIntParam_H LIKE SAM_tIntParam;
 ALTER TABLE SAM_tIntParam_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID,
   ADD UNIQUE KEY UK_IntParam_H (IntLvl, LvlID, LnkID);
 
+-- Product interest rates, rates per reference/borrower/claim, product charges and special rates
+-- (OM_PrdIRDetl, OM_FRWprdIRDetl, OM_ProdCharges, OM_SplRateDetl). A header holds the slab kinds used
+-- (DurSlabType, AmtSlabType, PerSlabType/PercSlabType, not empty when used); its slab rows (DurSlab,
+-- AmtSlab, PerSlab: SlabIDs of SAM_tSlabInfo) carry the rate or charge. Before a change, a header is
+-- copied into its _H table under a new HistID and its slab rows into theirs under that HistID.
+CREATE TABLE SAM_tPrdIRHdr (
+  PrdID VARCHAR(20) NOT NULL, CyID VARCHAR(5) NOT NULL, IRType VARCHAR(10) NOT NULL, EffDate DATE NOT NULL,
+  IRID VARCHAR(20) NOT NULL, DurSlabType VARCHAR(20), AmtSlabType VARCHAR(20), PerSlabType VARCHAR(20), IsRevActLvl CHAR(1),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (PrdID, CyID, IRType, EffDate), KEY (IRID));
+CREATE TABLE SAM_tPrdIRDetl (
+  PKID INT AUTO_INCREMENT PRIMARY KEY, IRID VARCHAR(20) NOT NULL, DurSlab INT, AmtSlab INT, PerSlab INT,
+  ROI DECIMAL(7,2) NOT NULL, KEY (IRID));
+CREATE TABLE Ref_tFRWPrdIRHdr (
+  RefID VARCHAR(20) NOT NULL, BorrwID VARCHAR(20) NOT NULL, ClaimNo VARCHAR(20) NOT NULL, CyID VARCHAR(5) NOT NULL,
+  IRType VARCHAR(10) NOT NULL, EffDate DATE NOT NULL,
+  IRID VARCHAR(20) NOT NULL, DurSlabType VARCHAR(20), AmtSlabType VARCHAR(20), PerSlabType VARCHAR(20), IsRevActLvl CHAR(1),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (RefID, BorrwID, ClaimNo, CyID, IRType, EffDate), KEY (IRID));
+CREATE TABLE Ref_tFRWPrdIRDetl LIKE SAM_tPrdIRDetl;
+CREATE TABLE SAM_tPrdChrgHdr (
+  PrdID VARCHAR(20) NOT NULL, CyID VARCHAR(5) NOT NULL, ChrgID VARCHAR(20) NOT NULL,
+  PrdChrgID VARCHAR(20) NOT NULL, DurSlabType VARCHAR(20), AmtSlabType VARCHAR(20), PercSlabType VARCHAR(20), Allowoverride CHAR(1),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (PrdID, CyID, ChrgID), KEY (PrdChrgID));
+CREATE TABLE SAM_tPrdChrgDETL (
+  PKID INT AUTO_INCREMENT PRIMARY KEY, PrdChrgID VARCHAR(20) NOT NULL, DurSlab INT, AmtSlab INT, PerSlab INT,
+  ChrgAmt DECIMAL(18,2) NOT NULL, KEY (PrdChrgID));
+CREATE TABLE SAM_tPrdSPLRates (
+  PrdID VARCHAR(20) NOT NULL, SplRateID VARCHAR(20) NOT NULL, EffDate DATE NOT NULL, SRID VARCHAR(20),
+  SplRate DECIMAL(7,2), IsParent CHAR(1),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (PrdID, SplRateID, EffDate));
+CREATE TABLE SAM_tPrdIRHdr_H LIKE SAM_tPrdIRHdr;
+CREATE TABLE Ref_tFRWPrdIRHdr_H LIKE Ref_tFRWPrdIRHdr;
+CREATE TABLE SAM_tPrdChrgHdr_H LIKE SAM_tPrdChrgHdr;
+CREATE TABLE SAM_tPrdSPLRates_H LIKE SAM_tPrdSPLRates;
+ALTER TABLE SAM_tPrdIRHdr_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+ALTER TABLE Ref_tFRWPrdIRHdr_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+ALTER TABLE SAM_tPrdChrgHdr_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+ALTER TABLE SAM_tPrdSPLRates_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE SAM_tPrdIRDetl_H LIKE SAM_tPrdIRDetl;
+CREATE TABLE Ref_tFRWPrdIRDetl_H LIKE Ref_tFRWPrdIRDetl;
+CREATE TABLE SAM_tPrdChrgDETL_H LIKE SAM_tPrdChrgDETL;
+ALTER TABLE SAM_tPrdIRDetl_H MODIFY PKID INT NOT NULL, DROP PRIMARY KEY, ADD HistID INT NOT NULL FIRST, ADD KEY (HistID);
+ALTER TABLE Ref_tFRWPrdIRDetl_H MODIFY PKID INT NOT NULL, DROP PRIMARY KEY, ADD HistID INT NOT NULL FIRST, ADD KEY (HistID);
+ALTER TABLE SAM_tPrdChrgDETL_H MODIFY PKID INT NOT NULL, DROP PRIMARY KEY, ADD HistID INT NOT NULL FIRST, ADD KEY (HistID);
+-- Masters of modules outside this project, with only the columns these screens read.
+CREATE TABLE SAM_tChargeMst (ChrgID VARCHAR(20) NOT NULL PRIMARY KEY, ChargeName VARCHAR(100));
+CREATE TABLE SAM_tSplRateMst (SplRateID VARCHAR(20) NOT NULL PRIMARY KEY, SplRateName VARCHAR(100));
+CREATE TABLE Ref_tFRWClaim (
+  RefID VARCHAR(20) NOT NULL, BorrwID VARCHAR(20) NOT NULL, ClaimNo VARCHAR(20) NOT NULL, RefDesc VARCHAR(100),
+  PRIMARY KEY (RefID, BorrwID, ClaimNo));
+
 -- Deposit account opening (OM_DepAcctCreation). Menus name the product (SAM_tMenuPrd), screens the
 -- group SB/NOSB/FD/RD (SAM_tScrGroup). Branches and customers come from other modules and hold only
 -- the columns the jobs read (CusType: a product with CusType takes only customers of that type).

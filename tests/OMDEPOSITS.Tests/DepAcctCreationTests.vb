@@ -75,10 +75,26 @@ Public Class DepAcctCreationTests
     End Sub
 
     <Fact>
+    Public Sub FetchNew_NextAccountIdChargesAndRateWithSpecialRate()
+        Dim Reply() As String = New OM_DepAcctCreation().FnFetchFrmDB(AXml("N", "FDA01", "PrdSplRateID=SNR"))
+        Assert.Equal(CLng(Scalar("SELECT CurrVal + 1 FROM FRW_tSequence WHERE Purpose = 'FD01' AND BrID = '001'")), CLng(Val(Reply(1), "AcctID")))
+        Assert.Equal({"-1", "STAMP", "Main Branch"}, {Reply(0), Val(Reply(1), "ChargeID"), Val(Reply(1), "DBrID")})
+        Assert.Contains("NETROI=""7.500""", Val(Reply(1), "ROI"))
+    End Sub
+
+    <Theory>
+    <InlineData("SplRt", "SNR")>
+    <InlineData("pchrge", "STAMP")>
+    Public Sub Lists_OfTheMenusProduct(ByVal Purpose As String, ByVal Expected As String)
+        Assert.Equal(Expected, Val(New OM_DepAcctCreation().FnRtnListItem(Purpose, AXml("N", "FDA01")), "Value"))
+    End Sub
+
+    <Fact>
     Public Sub SaveNew_NoChecker_ApprovesWithMaturityAmountNomineeAndParams_ThenViewShowsIt()
         Dim ID As String = NewAcct("FDA01", Nominee:=True)
         Assert.Equal("Y|Auto|107000.00", Acct("FD01", ID, "Approve, LstApprvdBy, MatAmt"))
         Assert.Equal("Y", CStr(Scalar("SELECT Approve FROM SAM_tIntParam WHERE IntLvl = 'A' AND LvlID = @p0", "001|FD01|" & ID)))
+        Assert.Equal(7D, CDec(Scalar("SELECT NETROI FROM DEP_tPrdIntRateDetl WHERE PrdID = 'FD01' AND AcctID = @p0", ID)))
         Dim Reply() As String = New OM_DepAcctCreation().FnFetchFrmDB(AXml("V", "FDA01", "AcctID=" & ID))
         Assert.Equal({"-1", "Main Branch", "Authorised"}, {Reply(0), Val(Reply(1), "DBrID"), Val(Reply(1), "EVRECSTATUS")})
         Assert.Contains("Ravi Rao", Val(Reply(1), "NominDtls_GrdXml"))

@@ -32,13 +32,15 @@ Public Class BL_FDAcctCreation
     End Function
 
     ''' <summary>
-    ''' An existing key: the account is stored or waits in the approval queue.
+    ''' An existing key: the account is stored or waits in the approval queue. A new account (evOprtnTag
+    ''' N, whose key FnKeyvaldtn1 checked) passes.
     ''' </summary>
     Public Function FnKeyvaldtn(ByVal UnqID As String, ByVal XMLStr As String) As String()
         Dim ColnEntVar() As Collection = Nothing, ds As DataSet = Nothing, strMsg As String = ""
         objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, ds, strMsg, ScrXmlSchema)
         Dim Mst As DataRow = ds.Tables("DEP_tDepAcctMst").Rows(0)
-        If Not FnExists(UnqID, Mst) AndAlso DAComCon.FnScalar(UnqID, "SELECT 1 FROM FRW_tUnAuth WHERE ScrMVal = @key",
+        Dim blnNew As Boolean = New THEMEPROCBSGEN.clsTHEMEPROCBSGEN().FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "N"
+        If Not blnNew AndAlso Not FnExists(UnqID, Mst) AndAlso DAComCon.FnScalar(UnqID, "SELECT 1 FROM FRW_tUnAuth WHERE ScrMVal = @key",
                                                              "@key", Mst("BrID") & "|" & Mst("PrdID") & "|" & Mst("AcctID")) Is Nothing Then
             strMsg = FnMsg(strMsg, "V002", "AcctID")
         End If

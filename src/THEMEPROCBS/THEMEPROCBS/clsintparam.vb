@@ -100,25 +100,86 @@ Public Class clsintparam
         Return FnUpdPrdIntParam(UnqID, "A", PrdID, AcctXML, FnAcctKey(BrID, PrdID, AcctID), Oprtn, Approve)
     End Function
 
-    ' ---- rates (placeholders until the rate tables land) ----
+    ' ---- rates: product credit rates (SAM_tPrdIRHdr/SAM_tPrdIRDetl, slabs of SAM_tSlabInfo), special
+    ' ---- rates (SAM_tPrdSPLRates), the account's frozen rate (DEP_tPrdIntRateDetl) ----
 
+    ''' <summary>
+    ''' The product's credit rate (IRType CRDT) for a deposit made on DepDt: of the approved header
+    ''' with the latest EffDate on or before DepDt, the first slab row whose duration slab holds the
+    ''' period (months of 30 days, years of 360) and whose amount slab holds DepAmt (a row without a
+    ''' slab of a kind holds any). SPLROI is the special rate PrdSplRateID in force on DepDt; IntDev
+    ''' "-" (or N) takes IntDevPerc off, any other adds it. "-1" with ROI, SPLROI, IntDevPerc,
+    ''' GROSSROI (ROI + SPLROI) and NETROI (GROSSROI ± IntDevPerc); "0" when no rate applies.
+    ''' </summary>
     Public Function FnGetROI(ByVal UnqID As String, ByVal PrdID As String, ByVal DepDt As String, ByVal Opt As String, ByVal PerdMnth As String, ByVal PerdDays As String,
                              ByVal DepAmt As String, ByVal IntDev As String, ByVal IntDevPerc As String, ByVal PrdSplRateID As String) As String()
-        Return FnResult(0)
+        Dim Dt As Object = If(IsDate(DepDt), CObj(CDate(DepDt)), Nothing)
+        Dim Days As Double = Val(PerdMnth) * 30 + Val(PerdDays)
+        Dim Rate As Object = DAComCon.FnScalar(UnqID, "SELECT d.ROI FROM SAM_tPrdIRHdr h JOIN SAM_tPrdIRDetl d ON d.IRID = h.IRID " &
+            "LEFT JOIN SAM_tSlabInfo s ON s.SlabID = d.DurSlab LEFT JOIN SAM_tSlabInfo a ON a.SlabID = d.AmtSlab " &
+            "WHERE h.PrdID = @prd AND h.IRType = 'CRDT' AND h.Approve = 'Y' AND h.EffDate = (SELECT MAX(EffDate) FROM SAM_tPrdIRHdr " &
+            "WHERE PrdID = @prd AND IRType = 'CRDT' AND Approve = 'Y' AND EffDate <= @dt) " &
+            "AND (d.DurSlab IS NULL OR @days BETWEEN COALESCE(s.LowerLmtYrs, 0) * 360 + COALESCE(s.LowerLmtMns, 0) * 30 + COALESCE(s.LowerLmtDays, 0) " &
+            "AND COALESCE(s.UpperLmtYrs, 0) * 360 + COALESCE(s.UpperLmtMns, 0) * 30 + COALESCE(s.UpperLmtDays, 0)) " &
+            "AND (d.AmtSlab IS NULL OR @amt BETWEEN COALESCE(a.LowerLimitAmt, 0) AND COALESCE(a.UpperLimitAmt, @amt)) ORDER BY d.PKID LIMIT 1",
+            "@prd", PrdID, "@dt", Dt, "@days", Days, "@amt", Val(DepAmt))
+        If Rate Is Nothing Then Return FnResult(0)
+        Dim SplRate As Object = DAComCon.FnScalar(UnqID, "SELECT SplRate FROM SAM_tPrdSPLRates WHERE PrdID = @prd AND SplRateID = @spl AND Approve = 'Y' " &
+            "AND EffDate <= @dt ORDER BY EffDate DESC LIMIT 1", "@prd", PrdID, "@spl", PrdSplRateID, "@dt", Dt)
+        Dim Gross As Double = CDbl(Rate) + If(SplRate Is Nothing, 0, CDbl(SplRate))
+        Dim Dev As Double = Val(IntDevPerc) * If({"-", "N"}.Contains(UCase(Trim(IntDev))), -1, 1)
+        Dim ds As New DataSet()
+        Dim dtRoi As DataTable = ds.Tables.Add("Table")
+        For Each strCol As String In {"ROI", "SPLROI", "IntDevPerc", "GROSSROI", "NETROI"}
+            dtRoi.Columns.Add(strCol)
+        Next
+        dtRoi.Rows.Add({CDbl(Rate), Gross - CDbl(Rate), Dev, Gross, Gross + Dev}.Select(Function(v) CObj(v.ToString("0.000", Globalization.CultureInfo.InvariantCulture))).ToArray())
+        Return DAComCon.FnRtnArr(ds)
     End Function
 
+    ''' <summary>
+    ''' The rate frozen on the account at its approval, in FnGetROI's shape.
+    ''' </summary>
     Public Function FnGetAcctROI(ByVal UnqID As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String, ByVal DepDt As String) As String()
-        Return FnResult(0)
+        Return DAComCon.FnRtnArr(DAComCon.FnGetDS(UnqID, "SELECT ROI, SPLROI, IntDevPerc, GROSSROI, NETROI FROM DEP_tPrdIntRateDetl WHERE BrID = @br AND PrdID = @prd AND AcctID = @acct",
+            "@br", BrID, "@prd", PrdID, "@acct", AcctID))
     End Function
 
+    ''' <summary>
+    ''' The product's approved rate header of the currency and rate type in force on DepDt (without
+    ''' its approval columns) and its slab rows: "1" when there is one, else "0".
+    ''' </summary>
     Public Function FnFetchIntDetl(ByVal UnqID As String, ByVal PrdID As String, ByVal CyID As String, ByVal IRType As String, ByVal DepDt As String) As String()
-        Return FnResult(0)
+        Dim ds As DataSet = DAComCon.FnGetDS(UnqID, "SELECT PrdID, CyID, IRType, EffDate, IRID, DurSlabType, AmtSlabType, PerSlabType FROM SAM_tPrdIRHdr " &
+            "WHERE PrdID = @prd AND CyID = @cy AND IRType = @typ AND Approve = 'Y' AND EffDate <= @dt ORDER BY EffDate DESC LIMIT 1; " &
+            "SELECT d.* FROM SAM_tPrdIRDetl d WHERE d.IRID = (SELECT IRID FROM SAM_tPrdIRHdr WHERE PrdID = @prd AND CyID = @cy AND IRType = @typ AND Approve = 'Y' " &
+            "AND EffDate <= @dt ORDER BY EffDate DESC LIMIT 1) ORDER BY d.PKID", "@prd", PrdID, "@cy", CyID, "@typ", IRType, "@dt", If(IsDate(DepDt), CObj(CDate(DepDt)), Nothing))
+        Dim RetArr() As String = DAComCon.FnRtnArr(ds)
+        If RetArr(0) = "-1" Then RetArr(0) = "1"
+        Return RetArr
     End Function
 
+    ''' <summary>
+    ''' Freezes on the account the rate that applies to it at its approval (FnGetROI for its date,
+    ''' period, amount, deviation and special rate), with the approver; XMLStr (the product's rate
+    ''' header IRHDR and slabs IRDET) gives the currency and rate type. "-1", or "0" when no rate
+    ''' applies.
+    ''' </summary>
     Public Function FnINSRateDetl(ByVal UnqID As String, ByVal XMLStr As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String, ByVal CyID As String,
                                   ByVal IntDev As String, ByVal IntDevPerc As String, ByVal PrdSplRateID As String, ByVal IntRateType As String, ByVal DepDt As String,
                                   ByVal Opt As Integer, ByVal PerdMnth As String, ByVal PerdDays As String, ByVal DepAmt As String, ByVal ApprvDt As String, ByVal ApprvBy As String) As String()
-        Return FnResult(1)
+        Dim RetArr() As String = FnGetROI(UnqID, PrdID, DepDt, "0", PerdMnth, PerdDays, DepAmt, IntDev, IntDevPerc, PrdSplRateID)
+        If RetArr(0) <> "-1" Then Return RetArr
+        Dim Row As DataRow = New TTDeveloper.StrManip().FnXMLToDS(RetArr(1)).Tables(0).Rows(0)
+        Dim Hdr As DataTable = New TTDeveloper.StrManip().FnXMLToDS(XMLStr).Tables("IRHDR")
+        For Each Pair As String() In {({"BrID", BrID}), ({"PrdID", PrdID}), ({"AcctID", AcctID}), ({"CyID", CyID}), ({"IntRateType", IntRateType}),
+                                      ({"EffDate", DepDt}), ({"PerdMnth", PerdMnth}), ({"PerdDays", PerdDays}), ({"DepAmt", DepAmt}), ({"IntDev", IntDev}),
+                                      ({"PrdSplRateID", PrdSplRateID}), ({"LstApprvdBy", ApprvBy}), ({"LstApprvdDt", ApprvDt}),
+                                      ({"IRType", If(Hdr IsNot Nothing AndAlso Hdr.Rows.Count > 0, Hdr.Rows(0)("IRType").ToString(), "CRDT")})}
+            FnSet(Row, Pair(0), Pair(1))
+        Next
+        DAComCon.FnExecute(UnqID, "DELETE FROM DEP_tPrdIntRateDetl WHERE BrID = @br AND PrdID = @prd AND AcctID = @acct", "@br", BrID, "@prd", PrdID, "@acct", AcctID)
+        Return FnResult(DAComCon.FnInsRow(UnqID, "DEP_tPrdIntRateDetl", Row))
     End Function
 
     Private Function FnLvlID(ByVal Lvl As String, ByVal PrdID As String, ByVal AcctID As String) As String
