@@ -46,3 +46,23 @@ INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('PRD01', 'N'), ('PRD02', 'Y')
 INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('PRO', '', 0, 1, 1, 999999);
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('PRDTOPLVL', 'SELECT PrdID AS Value, PrdDesc AS Text FROM SAM_tProductMst WHERE Approve = ''Y'' ORDER BY PrdID');
+
+-- Cheques (OM_PDC_IssueScreen, OM_IssuePaymentChqDetls, OM_StopPaymentChqDetls): menus PDC01,
+-- IPC01 and SPC01 save without a checker, PDC02, IPC02 and SPC02 with one; receipt numbers from
+-- sequence PDCIssue, instruction numbers from DEPIPC (shared by issue and stop payment); the
+-- cheque types (also what the key check accepts) and the MICR codes as lists.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('P006', 'en-US', 'Record saved for approval'),
+('V601', 'en-US', 'The account is not found, not open, or its product takes no post-dated cheques'),
+('V007', 'en-US', '| must be within |'),
+('V038', 'en-US', 'The record cannot be modified: it is approved'),
+('V099', 'en-US', 'The record cannot be deleted'),
+('E002', 'en-US', 'Could not send the record for approval'),
+('E014', 'en-US', 'The record could not be saved'),
+('V800', 'en-US', 'Cheque | is not issued to this account, or is already stopped'),
+('V801', 'en-US', '| : no open account of that number');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('PDC01', 'N'), ('PDC02', 'Y'), ('IPC01', 'N'), ('IPC02', 'Y'), ('SPC01', 'N'), ('SPC02', 'Y');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('PDCIssue', '', 0, 1, 1, 999999), ('DEPIPC', '', 0, 1, 1, 999999);
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
+('CHQTYPE', 'SELECT ''ORDER'' AS Value, ''Order cheque'' AS Text UNION ALL SELECT ''BEARER'', ''Bearer cheque'''),
+('PDCMICR', 'SELECT MICRNO AS Value, CONCAT_WS('', '', DraweeBankName, BranchName) AS Text FROM SAM_tMICRMst ORDER BY MICRNO');

@@ -48,7 +48,8 @@ CREATE TABLE SAM_tProductMst (
   PrdGLHeadID VARCHAR(20), IsReqMinIntDue CHAR(1) NOT NULL DEFAULT 'N', MinIntDueDay INT,
   IsReqMonthBaln CHAR(1) NOT NULL DEFAULT 'N', MonthBalnDays INT,
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
-  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME);
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  ChqLeafAmt DECIMAL(18,2), PDCAllowed CHAR(1));
 CREATE TABLE SAM_tPrdParams (
   PrdID VARCHAR(20) NOT NULL PRIMARY KEY, IsMinBaln CHAR(1) NOT NULL DEFAULT 'N', MinBalnAmt DECIMAL(18,2),
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
@@ -70,3 +71,35 @@ ALTER TABLE SAM_tPrdParams_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRI
 CREATE TABLE SAM_tIntParam_H LIKE SAM_tIntParam;
 ALTER TABLE SAM_tIntParam_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID,
   ADD UNIQUE KEY UK_IntParam_H (IntLvl, LvlID, LnkID);
+
+-- Cheques (OM_PDC_IssueScreen, OM_IssuePaymentChqDetls, OM_StopPaymentChqDetls). A PDC receipt
+-- (SAM_tPDC, numbered per branch by sequence PDCIssue) holds one row a post-dated cheque in
+-- SAM_tPDCDetl; a change first copies the receipt as it stood into SAM_tPDC_H. The MICR master
+-- comes from the loans module. Issued cheques and stop-payment requests share
+-- SAM_tIssueChqDetls and its leaf rows, kept apart by InstrKind: I issue, S stop payment.
+CREATE TABLE SAM_tPDC (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, PDCReceiptRefNo INT NOT NULL,
+  PDCReceiptDt DATE, ChequeStatus VARCHAR(20), ChequeDt DATE, Amount DECIMAL(18,2), FromChequeNo VARCHAR(20), ToChequeNo VARCHAR(20),
+  BankName VARCHAR(100), DraweeBranch VARCHAR(100), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, ApprvdBy VARCHAR(30), ApprvdDt DATETIME,
+  PRIMARY KEY (BrID, PrdID, AcctID, PDCReceiptRefNo));
+CREATE TABLE SAM_tPDC_H LIKE SAM_tPDC;
+ALTER TABLE SAM_tPDC_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE SAM_tPDCDetl (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, PDCReceiptRefNo INT NOT NULL,
+  ChequeNo VARCHAR(20) NOT NULL, ChequeDt DATE, Amount DECIMAL(18,2), MICRNO VARCHAR(20), BankName VARCHAR(100), DraweeBranch VARCHAR(100),
+  ChequeStatus VARCHAR(20), PRIMARY KEY (BrID, PrdID, AcctID, PDCReceiptRefNo, ChequeNo));
+CREATE TABLE SAM_tMICRMst (MICRNO VARCHAR(20) NOT NULL PRIMARY KEY, DraweeBankName VARCHAR(100), BranchName VARCHAR(100));
+CREATE TABLE SAM_tIssueChqDetls (
+  BrId VARCHAR(20) NOT NULL, PrId VARCHAR(20) NOT NULL, AcctId VARCHAR(30) NOT NULL, ChqType VARCHAR(20) NOT NULL, InstruId INT NOT NULL,
+  InstrKind CHAR(1) NOT NULL, InstrcDt DATE, Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (BrId, PrId, AcctId, InstruId, InstrKind));
+CREATE TABLE SAM_tIssueChqLeafDetl (
+  BrId VARCHAR(20) NOT NULL, PrId VARCHAR(20) NOT NULL, AcctId VARCHAR(30) NOT NULL, InstruId INT NOT NULL, InstrKind CHAR(1) NOT NULL,
+  ChqNo VARCHAR(20) NOT NULL, PRIMARY KEY (BrId, PrId, AcctId, InstruId, InstrKind, ChqNo));
+
+-- Stand-in until account opening's table lands
+CREATE TABLE DEP_tDepAcctMst (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, Approve CHAR(1), Closed CHAR(1),
+  PRIMARY KEY (BrID, PrdID, AcctID));

@@ -636,9 +636,8 @@ Namespace OM_Deposits
                     ' write, so the insert and queue writes below share it.
                     objTxn.FuncBeginTransaction(strUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.UNSPECIFIED)
                     strTxnFlg = "Y"
-                    ' The queue XML is taken before the screen-key strings are built and does not
-                    ' include the response entity values.
-                    Dim strXMLTemp As String = objthedll.FnDSToXML(dsTemp)
+                    dsOM.Tables(0).Rows(0).Item("InstruId") = FnSetID(strUnqID, dsOM.Tables(0).Rows(0).Item("InstruId"), "DEPIPC", strOprBrID)
+                    dsTemp.Tables(0).Rows(0).Item("InstruId") = dsOM.Tables(0).Rows(0).Item("InstruId")
 
                     strScrMvalue = dsOM.Tables(0).Rows(0).Item("BrId") & "|" & dsOM.Tables(0).Rows(0).Item("PrId") & "|" & dsOM.Tables(0).Rows(0).Item("AcctId") & "|" & dsOM.Tables(0).Rows(0).Item("ChqType") & "|" & dsOM.Tables(0).Rows(0).Item("InstruId")
                     strScrMVal = strScrMvalue
@@ -651,24 +650,16 @@ Namespace OM_Deposits
                     strArr = objDAL.FnIssuePaymentChq_Ins(strUnqID, _
                         objXMLMsg.FuncSetXMLString(ColnEntVar, dsTemp, StrErrMsg), AllowOverride)
 
-                    ' From here on, strArr carries the status of the queue write below; the insert
-                    ' result survives only through its message in StrErrMsg.
+                    ' strArr carries the insert's status; the queue entry is written further down,
+                    ' only when the menu needs a checker.
                     StrErrMsg = strArr(1)
-                    ' An existing pending entry for this screen key ("-1") is updated in place;
-                    ' otherwise a new entry is inserted.
-                    strTemp = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                    If strTemp(0) <> "-1" Then
-                        strArr = objUnAuth.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, strScrDispVal, strUsrID, strCrtdDt, strXMLTemp)
-                    Else
-                        strArr = objUnAuth.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, strScrDispVal, strXMLTemp, strUsrID, strCrtdDt)
-                    End If
 
                     ' This copy is taken after CrtdBy and CrtdDt were added. It replaces the
                     ' copies taken above, and it is what FnSetUnAuthorize later writes to the
                     ' queue.
                     dsUna = dsTemp.Copy
 
-                    ' A draft is deleted only after its confirm has been written to the queue. A
+                    ' A draft is deleted only after its confirm has been inserted. A
                     ' failed delete returns "0", which rolls back the whole confirm, insert
                     ' included.
                     If strOPRTN = "GC" And strArr(0) = "-1" Then

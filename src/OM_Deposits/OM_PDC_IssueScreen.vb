@@ -598,6 +598,7 @@ Public Class OM_PDC_IssueScreen
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrLclRet
                     End If
+                    If StrRet(0) <> "0" Then objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMnVal, StrOprBrID, "", strUsrID, strDtTime, strscreenxml)
                     objDATxn.FuncCommitTransaction(strunqid)
                     TxnFlag = False
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", strLang, "MSG"), "")
@@ -763,6 +764,7 @@ Public Class OM_PDC_IssueScreen
 
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             StrDelRet(1) = StrLclRet(1)
+            StrDelRet(0) = StrLclRet(0)
             Return StrDelRet
         Catch ex As Exception
         Finally

@@ -558,11 +558,12 @@ Public Class OM_StopPaymentChqDetls
 
 
                 strTxnFlg = "Y"
+                dsOM.Tables(0).Rows(0)("InstruId") = FnSetID(strUnqID, dsOM.Tables(0).Rows(0)("InstruId"), "DEPIPC", strOprBrID)
+                dsOther.Tables(0).Rows(0)("InstruId") = dsOM.Tables(0).Rows(0)("InstruId")
                 Dim strBRXMLNew As String
                 strBRXMLNew = objthedll.FnDSToXML(dsOther)
                 ' The XML is unescaped before business-rule validation, so the rule engine
-                ' receives raw markup. The escaped form, strBRXMLNew, is what gets stored in the
-                ' pending queue.
+                ' receives raw markup.
                 strBRXML = Replace(strBRXMLNew, "&gt;", ">")
                 strBRXML = Replace(strBRXML, "&lt;", "<")
 
@@ -582,14 +583,8 @@ Public Class OM_StopPaymentChqDetls
                 strCrtdDt = dsOther.Tables(0).Rows(0)("CrtdDt")
                 StrRtnArr = objDAL.FnStopPaymentChq_Ins(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsOther, StrErrMsg), AllowOverride)
                 StrErrMsg = StrRtnArr(1)
-                AccrCoBrwout = objUnAuth.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID)
-                ' If the pending-queue lookup does not return "-1", no entry exists yet and one is
-                ' inserted. Otherwise the existing entry for this key and branch is replaced.
-                If AccrCoBrwout(0) <> "-1" Then
-                    StrRtnArr = objUnAuth.FnInsertUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, strScrDispVal, strUsrID, strCrtdDt, strBRXMLNew)
-                Else
-                    StrRtnArr = objUnAuth.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, strOprBrID, strScrDispVal, strBRXMLNew, strUsrID, strCrtdDt)
-                End If
+                ' StrRtnArr carries the insert's status; the queue entry is written further down,
+                ' only when the menu needs a checker.
                 If StrRtnArr(0) <> "-1" Then
                     strBRValdnKeyVal = "0"
                 End If
