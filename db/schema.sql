@@ -51,7 +51,8 @@ CREATE TABLE SAM_tProductMst (
   IsIntDevAllowed CHAR(1) NOT NULL DEFAULT 'N', IsDecimalReq CHAR(1) NOT NULL DEFAULT 'Y', PerdAllowOverride CHAR(1) NOT NULL DEFAULT 'Y',
   LnPeriodMns INT, LnPeriodDays INT, CusType VARCHAR(10),
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
-  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME);
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  ChqLeafAmt DECIMAL(18,2), PDCAllowed CHAR(1));
 CREATE TABLE SAM_tPrdParams (
   PrdID VARCHAR(20) NOT NULL PRIMARY KEY, IsMinBaln CHAR(1) NOT NULL DEFAULT 'N', MinBalnAmt DECIMAL(18,2),
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
@@ -159,6 +160,7 @@ CREATE TABLE DEP_tDepAcctMst (
   InstallAmt DECIMAL(18,2), PerdMnth INT, PerdDays INT, MatDt DATE, MatAmt DECIMAL(18,2), IntDev VARCHAR(10), IntDevPerc DECIMAL(7,2),
   PrdSplRateID VARCHAR(20), PayModeID VARCHAR(20), AutoRenwl CHAR(1) NOT NULL DEFAULT 'N', onMaturity VARCHAR(20), DDCNo VARCHAR(20),
   AreaCd VARCHAR(20), NoofAllowPersn INT, SettlemntPur VARCHAR(20), DeliveryMode VARCHAR(20), Remarks VARCHAR(200),
+  Closed CHAR(1) NOT NULL DEFAULT 'N',
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
   LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE DEP_tDepAcctMst_H LIKE DEP_tDepAcctMst;
@@ -200,3 +202,30 @@ CREATE TABLE DEP_tRcptRegister (
 CREATE TABLE SAM_tRptParam (
   RptID VARCHAR(30) NOT NULL, ParamOrder INT NOT NULL, ParameterName VARCHAR(50) NOT NULL, ParamTblName VARCHAR(60),
   ParameterField VARCHAR(60), ParamSection CHAR(1) NOT NULL, ParamValue VARCHAR(200), PRIMARY KEY (RptID, ParamOrder));
+
+-- Cheques (OM_PDC_IssueScreen, OM_IssuePaymentChqDetls, OM_StopPaymentChqDetls). A PDC receipt
+-- (SAM_tPDC, numbered per branch by sequence PDCIssue) holds one row a post-dated cheque in
+-- SAM_tPDCDetl; a change first copies the receipt as it stood into SAM_tPDC_H. The MICR master
+-- comes from the loans module. Issued cheques and stop-payment requests share
+-- SAM_tIssueChqDetls and its leaf rows, kept apart by InstrKind: I issue, S stop payment.
+CREATE TABLE SAM_tPDC (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, PDCReceiptRefNo INT NOT NULL,
+  PDCReceiptDt DATE, ChequeStatus VARCHAR(20), ChequeDt DATE, Amount DECIMAL(18,2), FromChequeNo VARCHAR(20), ToChequeNo VARCHAR(20),
+  BankName VARCHAR(100), DraweeBranch VARCHAR(100), Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, ApprvdBy VARCHAR(30), ApprvdDt DATETIME,
+  PRIMARY KEY (BrID, PrdID, AcctID, PDCReceiptRefNo));
+CREATE TABLE SAM_tPDC_H LIKE SAM_tPDC;
+ALTER TABLE SAM_tPDC_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE SAM_tPDCDetl (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, PDCReceiptRefNo INT NOT NULL,
+  ChequeNo VARCHAR(20) NOT NULL, ChequeDt DATE, Amount DECIMAL(18,2), MICRNO VARCHAR(20), BankName VARCHAR(100), DraweeBranch VARCHAR(100),
+  ChequeStatus VARCHAR(20), PRIMARY KEY (BrID, PrdID, AcctID, PDCReceiptRefNo, ChequeNo));
+CREATE TABLE SAM_tMICRMst (MICRNO VARCHAR(20) NOT NULL PRIMARY KEY, DraweeBankName VARCHAR(100), BranchName VARCHAR(100));
+CREATE TABLE SAM_tIssueChqDetls (
+  BrId VARCHAR(20) NOT NULL, PrId VARCHAR(20) NOT NULL, AcctId VARCHAR(30) NOT NULL, ChqType VARCHAR(20) NOT NULL, InstruId INT NOT NULL,
+  InstrKind CHAR(1) NOT NULL, InstrcDt DATE, Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (BrId, PrId, AcctId, InstruId, InstrKind));
+CREATE TABLE SAM_tIssueChqLeafDetl (
+  BrId VARCHAR(20) NOT NULL, PrId VARCHAR(20) NOT NULL, AcctId VARCHAR(30) NOT NULL, InstruId INT NOT NULL, InstrKind CHAR(1) NOT NULL,
+  ChqNo VARCHAR(20) NOT NULL, PRIMARY KEY (BrId, PrId, AcctId, InstruId, InstrKind, ChqNo));
