@@ -88,3 +88,19 @@ INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, Param
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('SplRt', 'SELECT DISTINCT SplRateID AS Value, SplRateID AS Text FROM SAM_tPrdSPLRates WHERE PrdID = @P_PrdID AND Approve = ''Y'' ORDER BY SplRateID'),
 ('pchrge', 'SELECT DISTINCT ChrgID AS Value, ChrgID AS Text FROM SAM_tPrdChrgHdr WHERE PrdID = @P_PrdID AND Approve = ''Y'' ORDER BY ChrgID');
+
+-- Certificates (OM_CertCancel, OM_DupCertissue, OM_PREmeturetitycalcualtion): menus CRC, DUP and PMC,
+-- 01 without a checker, 02 with one; the numbers of duplicates from sequence ReceiptID; lists of the
+-- receipt register's document types.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('Err001', 'en-US', 'The operation failed'),
+('Prc008', 'en-US', 'The record was rejected and cannot be approved'),
+('V340', 'en-US', 'The receipt is already cancelled, or the cancel cheque number is in use'),
+('V407', 'en-US', 'The receipt was not issued to the account or is cancelled'),
+('V850', 'en-US', 'No certificate was issued for the account');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES
+('CRC01', 'N'), ('CRC02', 'Y'), ('DUP01', 'N'), ('DUP02', 'Y'), ('PMC01', 'N'), ('PMC02', 'Y');
+INSERT IGNORE INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('ReceiptID', '', 0, 1, 1, 999999);
+INSERT IGNORE INTO FRW_tListItem (Purpose, SqlText) VALUES
+('InvType', 'SELECT DISTINCT DocType AS Value, DocType AS Text FROM DEP_tRcptRegister ORDER BY DocType'),
+('CertType', 'SELECT DISTINCT DocType AS Value, DocType AS Text FROM DEP_tRcptRegister ORDER BY DocType');

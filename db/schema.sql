@@ -194,9 +194,32 @@ CREATE TABLE DEP_tRcptCounter (
   PRIMARY KEY (BrID, DocType));
 CREATE TABLE DEP_tRcptRegister (
   BrID VARCHAR(20) NOT NULL, DocType VARCHAR(20) NOT NULL, RcptNo BIGINT NOT NULL, PrdID VARCHAR(20), AcctID VARCHAR(30),
-  IssuedBy VARCHAR(30), IssuedDt DATE, OrgPrinted CHAR(1) NOT NULL DEFAULT 'N', PRIMARY KEY (BrID, DocType, RcptNo));
+  IssuedBy VARCHAR(30), IssuedDt DATE, OrgPrinted CHAR(1) NOT NULL DEFAULT 'N', Cancelled CHAR(1) NOT NULL DEFAULT 'N',
+  PRIMARY KEY (BrID, DocType, RcptNo));
 -- Report parameters in order: ParamSection D a screen field (ParamTblName.ParameterField), H an
 -- entity variable, X the transaction reference, V the literal ParamValue.
 CREATE TABLE SAM_tRptParam (
   RptID VARCHAR(30) NOT NULL, ParamOrder INT NOT NULL, ParameterName VARCHAR(50) NOT NULL, ParamTblName VARCHAR(60),
   ParameterField VARCHAR(60), ParamSection CHAR(1) NOT NULL, ParamValue VARCHAR(200), PRIMARY KEY (RptID, ParamOrder));
+
+-- Certificates (OM_CertCancel, OM_DupCertissue, OM_PREmeturetitycalcualtion). A cancellation of an issued
+-- receipt is keyed BrID, InvType (the register's DocType) and ReceiptNo; once approved, the receipt's
+-- Cancelled flag is set in DEP_tRcptRegister. Duplicate certificates (and the premature screen's own
+-- certificates, DEP_tPreMatCertDetl) are keyed BrID, PrdID, AcctID, ReceiptID (sequence ReceiptID);
+-- ReceiptNo is the original receipt. A change copies the row as it stood into the _H table (HistID).
+CREATE TABLE DEP_tInstrCancDetl (
+  BrID VARCHAR(20) NOT NULL, InvType VARCHAR(20) NOT NULL, ReceiptNo BIGINT NOT NULL, PrdID VARCHAR(20), AcctID VARCHAR(30),
+  CancelChkNo VARCHAR(20), Reason VARCHAR(100), Remarks VARCHAR(200),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, InvType, ReceiptNo));
+CREATE TABLE DEP_tInstrCancDetl_H LIKE DEP_tInstrCancDetl;
+ALTER TABLE DEP_tInstrCancDetl_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE DEP_tDupCertDetl (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, ReceiptID VARCHAR(20) NOT NULL, ReceiptNo BIGINT,
+  CertType VARCHAR(20), CertIssDt DATE, TXTCorearName VARCHAR(100), TXTReson VARCHAR(200), TTDUndeliverdt DATE,
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID, ReceiptID));
+CREATE TABLE DEP_tPreMatCertDetl LIKE DEP_tDupCertDetl;
+CREATE TABLE DEP_tDupCertDetl_H LIKE DEP_tDupCertDetl;
+ALTER TABLE DEP_tDupCertDetl_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE DEP_tPreMatCertDetl_H LIKE DEP_tDupCertDetl_H;

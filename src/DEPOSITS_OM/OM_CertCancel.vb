@@ -1,5 +1,5 @@
-Imports QUAMELIXBSFRW
-Imports QUAMELIXBS
+Imports THEMEPROCBSFRW
+Imports THEMEPROCBS
 Imports TTDataAccess
 
 
@@ -9,10 +9,10 @@ Namespace DEPOSITS_OM
 ''' each call overwrites, so an instance serves one call at a time.
 ''' </summary>
 Public Class OM_CertCancel
-    Dim objdal As New QUAMELIXBS.DEPOSITS_DAL.DAL_CertCancel
+    Dim objdal As New THEMEPROCBS.DEPOSITS_DAL.DAL_CertCancel
     Dim objxml As New FRW.TTXMLMessage.clsXMLMessage
-    Dim objsys As New DAL_QUAMELIXBS.clsQUAMELIXBS
-    Dim objQUAMELIXBSGEN As New QUAMELIXBSGEN.clsQUAMELIXBSGEN
+    Dim objsys As New DAL_THEMEPROCBS.clsTHEMEPROCBS
+    Dim objQUAMELIXBSGEN As New THEMEPROCBSGEN.clsTHEMEPROCBSGEN
     Dim objtheysdll As New FRW.TTDeveloper.StrManip
     Dim objdraft As New FRW.TTDraft.DAL_Draft
     Dim objuna As New FRW.TTUnAuthorized.TTUnAuthorized

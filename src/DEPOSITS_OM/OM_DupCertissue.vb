@@ -176,6 +176,7 @@ Public Class OM_DupCertissue
 
                 If strpReceipt <> strid Then
                     ds.Tables(0).Rows(0)("ReceiptID") = strid
+                    dsom.Tables(0).Rows(0)("ReceiptID") = strid
                     StrMsgParam = TTXMLMessage.clsXMLMessage.FnReadCaption(Me._ScrXmlCaption, "DEP_tDupCertDetl", "ReceiptID")
                     StrMsgParam = TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam & "|" & StrMsgParam, objtll.FNReadResource("P010", strLang, "MSG"))
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P010", "PROCESS", StrMsgParam & strid, "")

@@ -131,6 +131,7 @@ Public Class OM_PREmeturetitycalcualtion
                 strid = FnSetID(struniqueid, strpReceipt, "ReceiptID")
                 If strpReceipt <> strid Then
                     ds.Tables(0).Rows(0).Item("ReceiptID") = strid
+                    dsom.Tables(0).Rows(0).Item("ReceiptID") = strid
                     StrMsgParam = TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "DEP_tDupCertDetl", "ReceiptID")
                     StrMsgParam = TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrMsgParam & "|" & StrMsgParam, objtll.FNReadResource("P010", strLang, "MSG"))
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P010", "PROCESS", StrMsgParam & strid, "")
