@@ -108,3 +108,19 @@ INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VAL
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('CHQTYPE', 'SELECT ''ORDER'' AS Value, ''Order cheque'' AS Text UNION ALL SELECT ''BEARER'', ''Bearer cheque'''),
 ('PDCMICR', 'SELECT MICRNO AS Value, CONCAT_WS('', '', DraweeBankName, BranchName) AS Text FROM SAM_tMICRMst ORDER BY MICRNO');
+
+-- Certificates (OM_CertCancel, OM_DupCertissue, OM_PREmeturetitycalcualtion): menus CRC, DUP and PMC,
+-- 01 without a checker, 02 with one; the numbers of duplicates from sequence ReceiptID; lists of the
+-- receipt register's document types.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('Err001', 'en-US', 'The operation failed'),
+('Prc008', 'en-US', 'The record was rejected and cannot be approved'),
+('V340', 'en-US', 'The receipt is already cancelled, or the cancel cheque number is in use'),
+('V407', 'en-US', 'The receipt was not issued to the account or is cancelled'),
+('V850', 'en-US', 'No certificate was issued for the account');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES
+('CRC01', 'N'), ('CRC02', 'Y'), ('DUP01', 'N'), ('DUP02', 'Y'), ('PMC01', 'N'), ('PMC02', 'Y');
+INSERT IGNORE INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('ReceiptID', '', 0, 1, 1, 999999);
+INSERT IGNORE INTO FRW_tListItem (Purpose, SqlText) VALUES
+('InvType', 'SELECT DISTINCT DocType AS Value, DocType AS Text FROM DEP_tRcptRegister ORDER BY DocType'),
+('CertType', 'SELECT DISTINCT DocType AS Value, DocType AS Text FROM DEP_tRcptRegister ORDER BY DocType');
