@@ -88,3 +88,15 @@ INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, Param
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('SplRt', 'SELECT DISTINCT SplRateID AS Value, SplRateID AS Text FROM SAM_tPrdSPLRates WHERE PrdID = @P_PrdID AND Approve = ''Y'' ORDER BY SplRateID'),
 ('pchrge', 'SELECT DISTINCT ChrgID AS Value, ChrgID AS Text FROM SAM_tPrdChrgHdr WHERE PrdID = @P_PrdID AND Approve = ''Y'' ORDER BY ChrgID');
+-- Account status, rate change and liens (OM_ChgAcctStat, OM_ChangeROI, OM_LienMarking): menus AST,
+-- ROI and LIN, 01 without a checker, 02 with one; the groups of the sample products; rate changes
+-- on screen CHGROI keep history; lien screens of the deposit, loan and share modules; lien ids
+-- from sequence LienID.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('V820', 'en-US', '| cannot be after the business date'),
+('V821', 'en-US', 'The liens marked come to more than the deposit amount |');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('AST01', 'N'), ('AST02', 'Y'), ('ROI01', 'N'), ('ROI02', 'Y'), ('LIN01', 'N'), ('LIN02', 'Y');
+INSERT INTO SAM_tPrdGroup (PrdID, GroupID) VALUES ('FD01', 'FD'), ('RD01', 'RD');
+INSERT INTO SAM_tScrHistReq (ScrID, MnuID, HistReq) VALUES ('CHGROI', '*', 'Y');
+INSERT INTO SAM_tScrGroup (ScrID, GroupID) VALUES ('DEPLIEN', 'DEP'), ('LONLIEN', 'LON'), ('SHRLIEN', 'SHR');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('LienID', '', 0, 1, 1, 999999);

@@ -159,6 +159,7 @@ CREATE TABLE DEP_tDepAcctMst (
   InstallAmt DECIMAL(18,2), PerdMnth INT, PerdDays INT, MatDt DATE, MatAmt DECIMAL(18,2), IntDev VARCHAR(10), IntDevPerc DECIMAL(7,2),
   PrdSplRateID VARCHAR(20), PayModeID VARCHAR(20), AutoRenwl CHAR(1) NOT NULL DEFAULT 'N', onMaturity VARCHAR(20), DDCNo VARCHAR(20),
   AreaCd VARCHAR(20), NoofAllowPersn INT, SettlemntPur VARCHAR(20), DeliveryMode VARCHAR(20), Remarks VARCHAR(200),
+  Freezed CHAR(1) NOT NULL DEFAULT 'N', FreezedDt DATE,
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
   LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE DEP_tDepAcctMst_H LIKE DEP_tDepAcctMst;
@@ -200,3 +201,29 @@ CREATE TABLE DEP_tRcptRegister (
 CREATE TABLE SAM_tRptParam (
   RptID VARCHAR(30) NOT NULL, ParamOrder INT NOT NULL, ParameterName VARCHAR(50) NOT NULL, ParamTblName VARCHAR(60),
   ParameterField VARCHAR(60), ParamSection CHAR(1) NOT NULL, ParamValue VARCHAR(200), PRIMARY KEY (RptID, ParamOrder));
+-- Account status, rate change and liens (OM_ChgAcctStat, OM_ChangeROI, OM_LienMarking). An account's
+-- status is its freeze flag and date (DEP_tDepAcctMst.Freezed, FreezedDt). A product's group (FD, RD,
+-- SB, NOSB) picks how its rate and maturity amount are worked out; SAM_tScrHistReq says per screen and
+-- menu ('*' any) whether a rate change keeps the earlier version in history, where the account's rate
+-- goes into DEP_tPrdIntRateDetl_H under the LnkID of its DEP_tDepAcctMst_H row. Liens: rows of an
+-- account (BrID, PrdID, AcctID) each marked with an amount against a lien account, released by a
+-- cancel date; earlier versions of an account's rows share one HistID in SAM_tLienRefDet_H.
+-- SAM_tScrGroup maps a lien screen to its module (DEP, SHR, LON, INT). Loan and share accounts come
+-- from modules outside this project and hold only the columns read.
+CREATE TABLE SAM_tPrdGroup (PrdID VARCHAR(20) NOT NULL PRIMARY KEY, GroupID VARCHAR(10) NOT NULL);
+CREATE TABLE SAM_tScrHistReq (ScrID VARCHAR(30) NOT NULL, MnuID VARCHAR(30) NOT NULL, HistReq CHAR(1) NOT NULL, PRIMARY KEY (ScrID, MnuID));
+CREATE TABLE DEP_tPrdIntRateDetl_H LIKE DEP_tPrdIntRateDetl;
+ALTER TABLE DEP_tPrdIntRateDetl_H DROP PRIMARY KEY, ADD LnkID INT NOT NULL FIRST, ADD PRIMARY KEY (BrID, PrdID, AcctID, LnkID);
+CREATE TABLE SAM_tLienRefDet (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, LienID VARCHAR(20) NOT NULL,
+  LienBrID VARCHAR(20), LienPrdID VARCHAR(20), LienAcctID VARCHAR(30), LienAmt DECIMAL(18,2), LienMrkDt DATE, LienCancDt DATE,
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID, LienID));
+CREATE TABLE SAM_tLienRefDet_H LIKE SAM_tLienRefDet;
+ALTER TABLE SAM_tLienRefDet_H DROP PRIMARY KEY, ADD HistID INT NOT NULL FIRST, ADD KEY (HistID);
+CREATE TABLE LON_tInstEnt (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, CusID VARCHAR(20), LnAmt DECIMAL(18,2), ExpiryDt DATE,
+  PRIMARY KEY (BrID, PrdID, AcctID));
+CREATE TABLE CUS_tShrAcctMst (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, CusID VARCHAR(20), ShrAmt DECIMAL(18,2),
+  PRIMARY KEY (BrID, PrdID, AcctID));

@@ -499,6 +499,7 @@ Public Class OM_LienMarking
                         dsobj.Tables("TBLCONTROL").Rows(0)("GrdLienDetails_GrdXml") = strGrid
                         strGrid = objthedll.FnDSToXML(dsobj)
 
+                        If strchkapprove(0) <> "0" Then
                         'Handling the data at the time of child insertion of main menu
                         If _ParentMnuId <> "" Then
                             dsUnA = objuna.FnFetchFrmUnAuth(strunqid, _ParentMnuId, strParentMval, stropbrid)
@@ -517,6 +518,7 @@ Public Class OM_LienMarking
                         Else
                             dsUnA = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strUsrID, strDtTime, strGrid)
                             If dsUnA(0) <> "-1" Then strFlgValue = "0"
+                        End If
                         End If
 
                         If strmode = "GC" Then
@@ -1268,7 +1270,7 @@ Public Class OM_LienMarking
     Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String)
         Dim idx As Integer
         Try
-            DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
+            If Not DSet.Tables(0).Columns.Contains(ItmName) Then DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
 
             For idx = 0 To DSet.Tables(0).Rows.Count - 1
                 If ItmVal <> "" Then

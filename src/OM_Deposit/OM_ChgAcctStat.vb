@@ -423,6 +423,7 @@ Public Class OM_ChgAcctStat
                         End If
                     Else
                         StrErrMsg = arrVal(1)
+                        sturesult = "0"
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     StrLclRet(0) = sturesult
