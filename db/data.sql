@@ -124,3 +124,16 @@ INSERT IGNORE INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxV
 INSERT IGNORE INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('InvType', 'SELECT DISTINCT DocType AS Value, DocType AS Text FROM DEP_tRcptRegister ORDER BY DocType'),
 ('CertType', 'SELECT DISTINCT DocType AS Value, DocType AS Text FROM DEP_tRcptRegister ORDER BY DocType');
+
+-- Account status, rate change and liens (OM_ChgAcctStat, OM_ChangeROI, OM_LienMarking): menus AST,
+-- ROI and LIN, 01 without a checker, 02 with one; the groups of the sample products; rate changes
+-- on screen CHGROI keep history; lien screens of the deposit, loan and share modules; lien ids
+-- from sequence LienID.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('V820', 'en-US', '| cannot be after the business date'),
+('V821', 'en-US', 'The liens marked come to more than the deposit amount |');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('AST01', 'N'), ('AST02', 'Y'), ('ROI01', 'N'), ('ROI02', 'Y'), ('LIN01', 'N'), ('LIN02', 'Y');
+INSERT INTO SAM_tPrdGroup (PrdID, GroupID) VALUES ('FD01', 'FD'), ('RD01', 'RD');
+INSERT INTO SAM_tScrHistReq (ScrID, MnuID, HistReq) VALUES ('CHGROI', '*', 'Y');
+INSERT INTO SAM_tScrGroup (ScrID, GroupID) VALUES ('DEPLIEN', 'DEP'), ('LONLIEN', 'LON'), ('SHRLIEN', 'SHR');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('LienID', '', 0, 1, 1, 999999);
