@@ -88,3 +88,10 @@ INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, Param
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('SplRt', 'SELECT DISTINCT SplRateID AS Value, SplRateID AS Text FROM SAM_tPrdSPLRates WHERE PrdID = @P_PrdID AND Approve = ''Y'' ORDER BY SplRateID'),
 ('pchrge', 'SELECT DISTINCT ChrgID AS Value, ChrgID AS Text FROM SAM_tPrdChrgHdr WHERE PrdID = @P_PrdID AND Approve = ''Y'' ORDER BY ChrgID');
+-- Account parties (OM_JointDetails, OM_AuthoriseDetails): menus JNT01/AUT01 save without a checker,
+-- JNT02/AUT02 with one; new authorised persons take ids from sequence AUTH (one for all branches).
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('V025', 'en-US', '| : no such customer'),
+('V870', 'en-US', '| is entered more than once');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('JNT01', 'N'), ('JNT02', 'Y'), ('AUT01', 'N'), ('AUT02', 'Y');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, Prefix, PadLen) VALUES ('AUTH', '', 0, 1, 1, 99999, 'A', 5);

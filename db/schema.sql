@@ -200,3 +200,23 @@ CREATE TABLE DEP_tRcptRegister (
 CREATE TABLE SAM_tRptParam (
   RptID VARCHAR(30) NOT NULL, ParamOrder INT NOT NULL, ParameterName VARCHAR(50) NOT NULL, ParamTblName VARCHAR(60),
   ParameterField VARCHAR(60), ParamSection CHAR(1) NOT NULL, ParamValue VARCHAR(200), PRIMARY KEY (RptID, ParamOrder));
+-- Account parties (OM_JointDetails, OM_AuthoriseDetails): the joint holders of a deposit account
+-- (existing customers, never the account's own) and the persons authorised to operate it (ids from
+-- sequence AUTH, addresses in SAM_tAddDetl with PURPOSE 'AUTH' and ID the AuthID). Before a change the
+-- account's links are copied into the _H table under the next HistID (one version of one account).
+CREATE TABLE DEP_tAcctJntHldrLnk (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, JntHldrID VARCHAR(20) NOT NULL, JntHldrBrID VARCHAR(20),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID, JntHldrID));
+CREATE TABLE DEP_tAuthoriseDetl (
+  AuthID VARCHAR(20) NOT NULL PRIMARY KEY, AuthBrID VARCHAR(20), Title VARCHAR(10), initial VARCHAR(10), ApplntLName VARCHAR(100),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME);
+CREATE TABLE DEP_tAcctAuthLnk (
+  BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, AuthID VARCHAR(20) NOT NULL,
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID, AuthID));
+CREATE TABLE DEP_tAcctJntHldrLnk_H LIKE DEP_tAcctJntHldrLnk;
+ALTER TABLE DEP_tAcctJntHldrLnk_H DROP PRIMARY KEY, ADD HistID INT NOT NULL FIRST, ADD KEY (HistID);
+CREATE TABLE DEP_tAcctAuthLnk_H LIKE DEP_tAcctAuthLnk;
+ALTER TABLE DEP_tAcctAuthLnk_H DROP PRIMARY KEY, ADD HistID INT NOT NULL FIRST, ADD KEY (HistID);

@@ -326,7 +326,7 @@ Public Class OM_AuthoriseDetails
                         End If
                     End If
 
-                    If StrLclRet(0) = "-1" Then
+                    If StrLclRet(0) = "-1" And strchkapp(0) <> "0" Then
                         If dsom.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") <> "" Then
                             For inti = 0 To dsadd.Tables(0).Rows.Count - 1
                                 If dsadd.Tables(0).Rows(inti)("AuthAddress") <> "" Then

@@ -1275,7 +1275,7 @@ Public Class OM_JointDetails
                         End If
                     End If
                 Else
-                    strerrmsg = StrLclRet(1)
+                    strerrmsg = ChkApp(1)
                     StrLclRet(0) = "0"
                 End If
                 'end of joint holder check
