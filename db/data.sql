@@ -137,3 +137,11 @@ INSERT INTO SAM_tPrdGroup (PrdID, GroupID) VALUES ('FD01', 'FD'), ('RD01', 'RD')
 INSERT INTO SAM_tScrHistReq (ScrID, MnuID, HistReq) VALUES ('CHGROI', '*', 'Y');
 INSERT INTO SAM_tScrGroup (ScrID, GroupID) VALUES ('DEPLIEN', 'DEP'), ('LONLIEN', 'LON'), ('SHRLIEN', 'SHR');
 INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('LienID', '', 0, 1, 1, 999999);
+
+-- Account parties (OM_JointDetails, OM_AuthoriseDetails): menus JNT01/AUT01 save without a checker,
+-- JNT02/AUT02 with one; new authorised persons take ids from sequence AUTH (one for all branches).
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('V025', 'en-US', '| : no such customer'),
+('V870', 'en-US', '| is entered more than once');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('JNT01', 'N'), ('JNT02', 'Y'), ('AUT01', 'N'), ('AUT02', 'Y');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, Prefix, PadLen) VALUES ('AUTH', '', 0, 1, 1, 99999, 'A', 5);
