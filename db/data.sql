@@ -88,3 +88,80 @@ INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, Param
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('SplRt', 'SELECT DISTINCT SplRateID AS Value, SplRateID AS Text FROM SAM_tPrdSPLRates WHERE PrdID = @P_PrdID AND Approve = ''Y'' ORDER BY SplRateID'),
 ('pchrge', 'SELECT DISTINCT ChrgID AS Value, ChrgID AS Text FROM SAM_tPrdChrgHdr WHERE PrdID = @P_PrdID AND Approve = ''Y'' ORDER BY ChrgID');
+-- Instalment ledger (OM_DepInstLdgr): screen DS130. Menus: DM130 (DM198 opens it) posts the opening deposit of
+-- an account being opened, with a checker, whose approval also approves the account (child menu); DM160 receipts
+-- without a checker; DM401 closures with a checker, DM410 closures without one (paid out by IFSC); the _ABB menus
+-- take accounts of other branches. Operations of FD01 and RD01 with their options (GL heads), settlements and the
+-- settlements of automatic lines; group ids (InsGrpID, per branch and business date), transaction and voucher
+-- numbers; the operations list BSOPR; report parameters of the voucher, the appropriation display and the challan.
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('P023', 'en-US', 'Integration record id |'),
+('P042', 'en-US', 'Voucher number |'),
+('V031', 'en-US', '| : the operation is not allowed for this menu and branch'),
+('V038', 'en-US', 'The group has no pending lines to modify: it is authorised or does not exist'),
+('V245', 'en-US', 'No report parameters for the deposit display'),
+('V900', 'en-US', 'The group has no pending lines: it is posted or does not exist'),
+('V901', 'en-US', '| : the account is not authorised'),
+('V902', 'en-US', 'The account does not exist'),
+('V903', 'en-US', '| : the account is closed'),
+('V904', 'en-US', '| : the operation does not apply to the account''s product'),
+('V905', 'en-US', '| : the opening deposit of the account is received already'),
+('V906', 'en-US', '| : the deposit has not matured; use premature closure'),
+('V907', 'en-US', '| : the deposit has matured; use closure'),
+('V908', 'en-US', '| : the account is under lien'),
+('V909', 'en-US', '| must be greater than zero'),
+('V910', 'en-US', '| : no such settlement'),
+('V911', 'en-US', '| : the instrument number is required'),
+('V912', 'en-US', '| : the account to transfer to is required');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES
+('DM130', 'Y'), ('DM160', 'N'), ('DM401', 'Y'), ('DM410', 'N'), ('DM401_ABB', 'Y'), ('DM410_ABB', 'N');
+INSERT INTO SAM_tChildMnu (MnuID) VALUES ('DM130');
+INSERT INTO SAM_tOprtnMst (OprtnID, OprtnName, OprtnType, PrdID, ShowApprop, RDPnlRate) VALUES
+('101', 'FD opening deposit', 'OPENING', 'FD01', 'Y', 0),
+('102', 'RD instalment', 'RECEIPTS', 'RD01', 'Y', 2.00),
+('103', 'FD closure on maturity', 'CLOSURE', 'FD01', 'Y', 0),
+('104', 'FD premature closure', 'PRECLOSURE', 'FD01', 'Y', 0),
+('105', 'FD withdrawal before maturity', 'PRECLOSUREWD', 'FD01', 'Y', 0),
+('106', 'RD premature closure', 'PRECLOSURE', 'RD01', 'Y', 0),
+('110', 'Excess interest reversal', 'REVERSAL', NULL, 'N', 0),
+('111', 'RD penalty collection', 'PENALTY', NULL, 'N', 0);
+INSERT INTO SAM_tOprtnMnu (MnuID, BrID, OprtnID) VALUES
+('DM130', '*', '101'), ('DM160', '*', '101'), ('DM160', '*', '102'),
+('DM401', '*', '103'), ('DM401', '*', '104'), ('DM401', '*', '105'), ('DM401', '*', '106'),
+('DM410', '*', '103'), ('DM410', '*', '104'), ('DM410', '*', '105'), ('DM410', '*', '106'),
+('DM401_ABB', '*', '103'), ('DM401_ABB', '*', '104'), ('DM410_ABB', '*', '103'), ('DM410_ABB', '*', '104');
+INSERT INTO SAM_tOprtnOptn (OprtnID, GLHeadName, OptnTypeID, OptnName, GLHeadID, MainHead, SeqNo) VALUES
+('101', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1),
+('102', 'PRIN', 1, 'Instalment', 'GL2201', 'Y', 1), ('102', 'PNL', 8, 'Penalty', 'GL4101', 'N', 2),
+('103', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1), ('103', 'INT', 2, 'Interest', 'GL5101', 'N', 2),
+('104', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1), ('104', 'INT', 2, 'Interest', 'GL5101', 'N', 2),
+('105', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1), ('105', 'INT', 2, 'Interest', 'GL5101', 'N', 2),
+('106', 'PRIN', 1, 'Instalments', 'GL2201', 'Y', 1), ('106', 'INT', 2, 'Interest', 'GL5101', 'N', 2),
+('106', 'PNL', 8, 'Penalty', 'GL4101', 'N', 3);
+INSERT INTO SAM_tSetlmnt (SetlmntID, SetlmntName, TxnType, GLHeadIdCD, GLHead, GLHeadGrp, VchType, AutoCr, IDHID) VALUES
+('BCSH', 'By cash', 'C', 'GL', 'GL1001', 'CASH', 'CR', 'N', NULL),
+('BTFR', 'By transfer', 'C', 'GL', 'GL1101', 'TRF', 'TR', 'N', NULL),
+('BCHK', 'By cheque', 'C', 'GL', 'GL1201', 'CLG', 'TR', 'N', NULL),
+('BDFT', 'By draft', 'C', 'GL', 'GL1301', 'CLG', 'TR', 'N', NULL),
+('TCSH', 'To cash', 'D', 'GL', 'GL1001', 'CASH', 'DR', 'N', NULL),
+('TTFR', 'To transfer', 'D', 'GL', 'GL1101', 'TRF', 'TR', 'Y', NULL),
+('TCHK', 'To cheque', 'D', 'GL', 'GL1301', 'CLG', 'TR', 'N', NULL),
+('TDFT', 'To draft', 'D', 'GL', 'GL1301', 'CLG', 'TR', 'N', NULL),
+('TREV', 'Interest reversal', 'D', 'GL', 'GL5102', 'JV', 'TR', 'N', NULL),
+('TPNL', 'Penalty collection', 'D', 'GL', 'GL4101', 'JV', 'TR', 'N', NULL);
+INSERT INTO SAM_tAutoSetlmnt (MnuID, OprtnID, OptnTypeID, PrdID, Purpose, SetlmntID, AOprtnID, TxnProduct, TxnACNo) VALUES
+('*', '103', 2, 'FD01', 'Reversal', 'TREV', '110', '', ''), ('*', '104', 2, 'FD01', 'Reversal', 'TREV', '110', '', ''),
+('*', '105', 2, 'FD01', 'Reversal', 'TREV', '110', '', ''), ('*', '106', 2, 'RD01', 'Reversal', 'TREV', '110', '', ''),
+('*', '106', 8, 'RD01', 'Penalty_Colln', 'TPNL', '111', '', '');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, Prefix, PadLen) VALUES
+('InsGrpID', '', 0, 1, 1, 999999, '', 0), ('FASTXN', '', 0, 1, 1, 99999999, '', 0), ('DEPJV', '', 0, 1, 1, 99999999, 'JV', 6);
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
+('BSOPR', 'SELECT o.OprtnID AS Value, o.OprtnName AS Text FROM SAM_tOprtnMnu m JOIN SAM_tOprtnMst o ON o.OprtnID = m.OprtnID WHERE m.MnuID = @p_MnuID AND m.BrID IN (@p_BrID, ''*'') AND (@p_OprID = '''' OR o.OprtnID = @p_OprID) ORDER BY o.OprtnID');
+INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, ParameterField, ParamSection, ParamValue) VALUES
+('VCH_Dep', 1, 'GroupID', 'DEP_tInstLdgrHdr', 'InsGrpID', 'D', NULL), ('VCH_Dep', 2, 'AcctID', 'DEP_tInstLdgrHdr', 'AcctID', 'D', NULL),
+('VCH_Dep', 3, 'Branch', NULL, 'evBrId', 'H', NULL), ('VCH_Dep', 4, 'Lines', NULL, NULL, 'X', NULL),
+('VCH_Dep', 5, 'Title', NULL, NULL, 'V', 'Deposit voucher'),
+('DEPDISP', 1, 'GroupID', 'DEP_tInstLdgrHdr', 'InsGrpID', 'D', NULL), ('DEPDISP', 2, 'Branch', NULL, 'evBrId', 'H', NULL),
+('DEPDISP', 3, 'Dues', NULL, NULL, 'X', NULL), ('DEPDISP', 4, 'Title', NULL, NULL, 'V', 'Deposit appropriation'),
+('CHP_DEP', 1, 'Challan', NULL, NULL, 'X', NULL), ('CHP_DEP', 2, 'Branch', NULL, 'evBrId', 'H', NULL),
+('CHP_DEP', 3, 'Title', NULL, NULL, 'V', 'Cash pay-in challan');

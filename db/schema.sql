@@ -160,7 +160,10 @@ CREATE TABLE DEP_tDepAcctMst (
   PrdSplRateID VARCHAR(20), PayModeID VARCHAR(20), AutoRenwl CHAR(1) NOT NULL DEFAULT 'N', onMaturity VARCHAR(20), DDCNo VARCHAR(20),
   AreaCd VARCHAR(20), NoofAllowPersn INT, SettlemntPur VARCHAR(20), DeliveryMode VARCHAR(20), Remarks VARCHAR(200),
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
-  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, PrdID, AcctID));
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PrinBaln DECIMAL(18,2) NOT NULL DEFAULT 0, IntBaln DECIMAL(18,2) NOT NULL DEFAULT 0, IntPaid DECIMAL(18,2) NOT NULL DEFAULT 0,
+  PnlColl DECIMAL(18,2) NOT NULL DEFAULT 0, AcctStatus CHAR(1) NOT NULL DEFAULT 'O', ClsDt DATE, LstTxnDt DATE,
+  IFSC VARCHAR(20), BankName VARCHAR(100), BranchName VARCHAR(100), PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE DEP_tDepAcctMst_H LIKE DEP_tDepAcctMst;
 ALTER TABLE DEP_tDepAcctMst_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID;
 CREATE TABLE DEP_tAcctGuardLnk (
@@ -200,3 +203,71 @@ CREATE TABLE DEP_tRcptRegister (
 CREATE TABLE SAM_tRptParam (
   RptID VARCHAR(30) NOT NULL, ParamOrder INT NOT NULL, ParameterName VARCHAR(50) NOT NULL, ParamTblName VARCHAR(60),
   ParameterField VARCHAR(60), ParamSection CHAR(1) NOT NULL, ParamValue VARCHAR(200), PRIMARY KEY (RptID, ParamOrder));
+
+-- Instalment ledger (OM_DepInstLdgr): receipts and payments of deposit accounts, the balance and dues they change.
+-- Operations (SAM_tOprtnMst): OprtnType OPENING, RECEIPTS, CLOSURE, PRECLOSURE, PRECLOSUREWD (others, such as
+-- REVERSAL and PENALTY, name the contra operation AOprtnID of automatic lines); PrdID the product it posts to;
+-- ShowApprop shows the appropriation panel; RDPnlRate > 0 makes it an RD instalment operation that carries a penalty:
+-- per month late, on each 100 of an instalment not paid when due. SAM_tOprtnMnu: the operations a menu offers at a
+-- branch ('*' every branch). SAM_tOprtnOptn: the options of an operation, one grid column (GLHeadName) each, with the
+-- option type OptnTypeID (1 principal, 2 interest, 8 penalty and charges), the deposit-side GL head and MainHead 'Y' on
+-- the head that takes automatic reversals. SAM_tSetlmnt: settlements; TxnType 'C' brings money into the account (BCSH
+-- cash, BTFR transfer, BCHK cheque, BDFT draft), 'D' pays it out (TCSH, TTFR, TCHK, TDFT, and the automatic ones);
+-- GLHead the contra GL head. SAM_tAutoSetlmnt: the settlement of an automatic grid line by menu ('*' any), operation,
+-- option type, product and purpose (Reversal: excess interest recovered on closure; Penalty_Colln: RD penalty taken on
+-- closure). SAM_tChildMnu: menus that post the deposit of an account being opened (their approval approves it too).
+CREATE TABLE SAM_tOprtnMst (
+  OprtnID VARCHAR(20) NOT NULL PRIMARY KEY, OprtnName VARCHAR(100) NOT NULL, OprtnType VARCHAR(20) NOT NULL, PrdID VARCHAR(20),
+  ShowApprop CHAR(1) NOT NULL DEFAULT 'Y', RDPnlRate DECIMAL(7,2) NOT NULL DEFAULT 0);
+CREATE TABLE SAM_tOprtnMnu (MnuID VARCHAR(30) NOT NULL, BrID VARCHAR(20) NOT NULL DEFAULT '*', OprtnID VARCHAR(20) NOT NULL, PRIMARY KEY (MnuID, BrID, OprtnID));
+CREATE TABLE SAM_tOprtnOptn (
+  OprtnID VARCHAR(20) NOT NULL, GLHeadName VARCHAR(30) NOT NULL, OptnTypeID INT NOT NULL, OptnName VARCHAR(60) NOT NULL,
+  GLHeadID VARCHAR(20) NOT NULL, MainHead CHAR(1) NOT NULL DEFAULT 'N', SeqNo INT NOT NULL DEFAULT 1, PRIMARY KEY (OprtnID, GLHeadName));
+CREATE TABLE SAM_tSetlmnt (
+  SetlmntID VARCHAR(20) NOT NULL PRIMARY KEY, SetlmntName VARCHAR(60) NOT NULL, TxnType CHAR(1) NOT NULL, GLHeadIdCD VARCHAR(10),
+  GLHead VARCHAR(20) NOT NULL, GLHeadGrp VARCHAR(20), VchType VARCHAR(10), AutoCr CHAR(1) NOT NULL DEFAULT 'N', IDHID VARCHAR(20));
+CREATE TABLE SAM_tAutoSetlmnt (
+  MnuID VARCHAR(30) NOT NULL DEFAULT '*', OprtnID VARCHAR(20) NOT NULL, OptnTypeID INT NOT NULL, PrdID VARCHAR(20) NOT NULL,
+  Purpose VARCHAR(20) NOT NULL, SetlmntID VARCHAR(20) NOT NULL, AOprtnID VARCHAR(20) NOT NULL, TxnProduct VARCHAR(20), TxnACNo VARCHAR(30),
+  PRIMARY KEY (MnuID, OprtnID, OptnTypeID, PrdID, Purpose));
+CREATE TABLE SAM_tChildMnu (MnuID VARCHAR(30) NOT NULL PRIMARY KEY);
+-- A group (InsGrpID, numbered per operating branch OprBrID and business date BusnDt by sequence InsGrpID, one row per
+-- 'OprBrID|yyyy-mm-dd') has a header row per account (DEP_tInstLdgrHdr) and its ledger lines (DEP_tInstLdgr): one per
+-- grid row (InsGrpSlNo) and option with an amount (GLHeadName, OptnTypeID, TxnAmt), TxnID numbering the group's
+-- balanced transactions (grid HdrUnqID); SetGLHeadID the settlement. Approve 'N' pending, 'Y' posted: posting sets
+-- FASTxnID (per TxnID) and TxnJVNo (per group, sequences FASTXN and DEPJV by branch), writes both legs of every line to
+-- the day book FAS_tDayBook and changes the account's balance (DEP_tDepAcctMst): a line of option type 1 adds TxnAmt
+-- to PrinBaln (settlement TxnType C) or takes it off (D); type 2 D adds to IntPaid and takes from IntBaln, C the
+-- reverse; type 8 C adds to PnlColl, D takes it off. A posted CLOSURE, PRECLOSURE or PRECLOSUREWD group sets
+-- AcctStatus 'C' (else 'O') and ClsDt. DEP_IDH holds copies of a group's lines (CopyNo numbering them per group).
+-- Dues are not stored: clsDALAppropriation.FnGetODAmt works out, as of a date and per option of the operation, the
+-- account's dues (ApprRec): type 1 the instalments (RD: InstallAmt each month from DepEffDt, at most PerdMnth) or the
+-- deposit (DepAmt) due and not yet in PrinBaln, for closures PrinBaln; type 2 for closures the interest earned
+-- (matured: MatAmt less the principal; before: simple interest on PrinBaln at the account's rate, for an RD on its
+-- instalments) less IntPaid; type 8 the RD penalty on instalments late.
+CREATE TABLE DEP_tInstLdgrHdr (
+  OprBrID VARCHAR(20) NOT NULL, BusnDt DATE NOT NULL, InsGrpID INT NOT NULL, BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL,
+  AcctID VARCHAR(30) NOT NULL, OprID VARCHAR(20) NOT NULL, CyID VARCHAR(10), DDCID VARCHAR(20),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (OprBrID, BusnDt, InsGrpID, BrID, PrdID, AcctID));
+CREATE TABLE DEP_tInstLdgr (
+  PK_ID INT AUTO_INCREMENT PRIMARY KEY, OprBrID VARCHAR(20) NOT NULL, BusnDt DATE NOT NULL, InsGrpID INT NOT NULL, InsGrpSlNo INT NOT NULL,
+  GLHeadName VARCHAR(30) NOT NULL, OptnTypeID INT NOT NULL, TxnAmt DECIMAL(18,2) NOT NULL, TxnID INT NOT NULL DEFAULT 1,
+  FASTxnID VARCHAR(20), TxnJVNo VARCHAR(20), BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL,
+  CyID VARCHAR(10), OprID VARCHAR(20) NOT NULL, AOprtnID VARCHAR(20), DTXTAOprtnID VARCHAR(100), SetGLHeadID VARCHAR(20),
+  SetlmntName VARCHAR(60), GLHeadIdCD VARCHAR(10), GLHead VARCHAR(20), GLHeadGrp VARCHAR(20), VchType VARCHAR(10),
+  TxnBrID VARCHAR(20), TxnPrdID VARCHAR(20), TxnAcctNo VARCHAR(30), DLTXTTrnProduct VARCHAR(100), DLTXTTrnACNo VARCHAR(100),
+  DLTXTTrnBranchName VARCHAR(100), InstrNo VARCHAR(20), InstrDt DATE, Chequetype VARCHAR(10), MICRno VARCHAR(20),
+  DrawnBnk VARCHAR(100), DrawnBr VARCHAR(100), InFavourof VARCHAR(100), ValueDt DATE, AvailDt DATE, Narration VARCHAR(200),
+  IDHID VARCHAR(20), IsIDH CHAR(1), AutoCr CHAR(1), BRDID VARCHAR(20), GrdRecStatus VARCHAR(5), TokenNo INT NOT NULL DEFAULT 0,
+  Purpose VARCHAR(20), ChargeID VARCHAR(20), DDCID VARCHAR(20), TmpVch VARCHAR(20),
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  KEY (OprBrID, BusnDt, InsGrpID), KEY (BrID, PrdID, AcctID));
+CREATE TABLE DEP_IDH LIKE DEP_tInstLdgr;
+ALTER TABLE DEP_IDH MODIFY PK_ID INT NOT NULL, DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD CopyNo INT NOT NULL AFTER HistID;
+CREATE TABLE FAS_tDayBook (
+  DBID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20) NOT NULL, VchDt DATE NOT NULL, JVNo VARCHAR(20) NOT NULL, FASTxnID VARCHAR(20),
+  GLHead VARCHAR(20) NOT NULL, DrCr CHAR(1) NOT NULL, Amt DECIMAL(18,2) NOT NULL, AcctBrID VARCHAR(20), PrdID VARCHAR(20),
+  AcctID VARCHAR(30), Narration VARCHAR(200), SrcRef VARCHAR(60), CrtdBy VARCHAR(30), CrtdDt DATETIME, KEY (BrID, VchDt));

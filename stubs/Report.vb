@@ -5,7 +5,7 @@ Namespace THEMEPROCBS.OM_Reports
 Public Class Report
 
     Public Function ViewReport(ByVal UnqID As String, ByVal RptID As String, ByVal UsrID As String, ByVal Params() As String,
-                               ByVal Opt1 As Object, ByVal Opt2 As Object) As String
+                               Optional ByVal Opt1 As Object = Nothing, Optional ByVal Opt2 As Object = Nothing) As String
         Dim strDir As String = Path.Combine(Path.GetTempPath(), "OMReports")
         Directory.CreateDirectory(strDir)
         Dim strFile As String = Path.Combine(strDir, RptID & "_" & Guid.NewGuid().ToString("N").Substring(0, 8) & ".txt")

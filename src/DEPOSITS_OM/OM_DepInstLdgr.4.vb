@@ -77,9 +77,9 @@ Partial Public Class OM_DepInstLdgr
                                     ' OverDueAmt. For example, OSAmt -125.456 rounds to -125.46
                                     ' and gives TxnAmount 125.46.
                                     If dvApprRec.Table.DefaultView(ii)("OptnTypeID") = 2 And dvApprRec.Table.DefaultView(ii)("OSAmt") < 0 Then
-                                        .Item("TxnAmount") = Math.Round(dvApprRec.Table.DefaultView(ii)("OSAmt"), 2) * -1
+                                        .Item("TxnAmount") = Math.Round(CDbl(dvApprRec.Table.DefaultView(ii)("OSAmt")), 2) * -1
                                     Else
-                                        .Item("TxnAmount") = Math.Round(dvApprRec.Table.DefaultView(ii)("OverDueAmt"), 2) * -1
+                                        .Item("TxnAmount") = Math.Round(CDbl(dvApprRec.Table.DefaultView(ii)("OverDueAmt")), 2) * -1
                                     End If
                                     .Item("TxnBranch") = strOprBrID
                                     ' The whole amount is posted to the account's first row
@@ -90,10 +90,10 @@ Partial Public Class OM_DepInstLdgr
                                         DsApp.Tables("ApprRec").Rows(i)("AcctID") = DsApp.Tables("ApprRec").Rows(j)("AcctID") And _
                                         DsApp.Tables("ApprRec").Rows(j)("MainHead") = "Y" Then
                                             If dvApprRec.Table.DefaultView(ii)("OptnTypeID") = 2 And dvApprRec.Table.DefaultView(ii)("OSAmt") < 0 Then
-                                                .Item(DsApp.Tables("ApprRec").Rows(j)("GLHeadName")) = Math.Round(dvApprRec.Table.DefaultView(ii)("OSAmt"), 2) * -1
+                                                .Item(DsApp.Tables("ApprRec").Rows(j)("GLHeadName")) = Math.Round(CDbl(dvApprRec.Table.DefaultView(ii)("OSAmt")), 2) * -1
                                                 Exit For
                                             Else
-                                                .Item(DsApp.Tables("ApprRec").Rows(j)("GLHeadName")) = Math.Round(dvApprRec.Table.DefaultView(ii)("OverDueAmt"), 2) * -1
+                                                .Item(DsApp.Tables("ApprRec").Rows(j)("GLHeadName")) = Math.Round(CDbl(dvApprRec.Table.DefaultView(ii)("OverDueAmt")), 2) * -1
                                                 Exit For
                                             End If
                                         End If
@@ -175,11 +175,11 @@ Partial Public Class OM_DepInstLdgr
                                 ' creating a new one.
                                 With DsXsInt.Tables(0).Rows(DsXsInt.Tables(0).Rows.Count - 1)
                                     If dvApprRec.Table.DefaultView(ii)("OptnTypeID") = 2 And dvApprRec.Table.DefaultView(ii)("OSAmt") < 0 Then
-                                        .Item("TxnAmount") = .Item("TxnAmount") + Math.Round(dvApprRec.Table.DefaultView(ii)("OSAmt"), 2)
-                                        .Item(DsApp.Tables("ApprRec").Rows(i)("GLHeadName")) = Math.Round(dvApprRec.Table.DefaultView(ii)("OSAmt"), 2)
+                                        .Item("TxnAmount") = .Item("TxnAmount") + Math.Round(CDbl(dvApprRec.Table.DefaultView(ii)("OSAmt")), 2)
+                                        .Item(DsApp.Tables("ApprRec").Rows(i)("GLHeadName")) = Math.Round(CDbl(dvApprRec.Table.DefaultView(ii)("OSAmt")), 2)
                                     Else
-                                        .Item("TxnAmount") = .Item("TxnAmount") + Math.Round(dvApprRec.Table.DefaultView(ii)("OverDueAmt"), 2)
-                                        .Item(DsApp.Tables("ApprRec").Rows(i)("GLHeadName")) = Math.Round(dvApprRec.Table.DefaultView(ii)("OverDueAmt"), 2)
+                                        .Item("TxnAmount") = .Item("TxnAmount") + Math.Round(CDbl(dvApprRec.Table.DefaultView(ii)("OverDueAmt")), 2)
+                                        .Item(DsApp.Tables("ApprRec").Rows(i)("GLHeadName")) = Math.Round(CDbl(dvApprRec.Table.DefaultView(ii)("OverDueAmt")), 2)
                                     End If
                                 End With
                             End If

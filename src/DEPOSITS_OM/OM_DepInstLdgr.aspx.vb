@@ -5,7 +5,6 @@ Imports THEMEPROCBSFRW
 
 Namespace DEPOSITS_OM
 Partial Public Class OM_DepInstLdgr
-    Inherits System.Web.UI.Page
 
 #Region "Procedure for Assigning Values from Deposit Master and DealHandler for Edit mode for Restrictions Security level Screen"
 

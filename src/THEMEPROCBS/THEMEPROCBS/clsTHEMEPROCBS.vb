@@ -54,5 +54,29 @@ Public Class clsTHEMEPROCBS
         Return True
     End Function
 
+    ''' <summary>
+    ''' The product charges linked to the account (Dep_tAcctCharges, approved in SAM_tPrdChrgHdr)
+    ''' with what clsDmdChrgCalc needs: PrdChrgID, Amt (the instalment, else the deposit), Yrs,
+    ''' Mnths and Days (the period) and CalcDays (days from DepEffDt to BusnDt); "" when none.
+    ''' </summary>
+    Public Function Fn_SAM_sGetChrgs(ByVal UnqID As String, ByVal MnuID As String, ByVal OprID As String, ByVal SetGLHeadID As Object, ByVal BrID As Object,
+                                     ByVal PrdID As Object, ByVal AcctID As Object, ByVal BusnDt As String) As String
+        Dim RetArr() As String = DEPOSITS_DAL.DAL_DepAcctCreation.FnRtn(DAComCon.FnGetDS(UnqID, "SELECT h.PrdChrgID, IF(COALESCE(a.InstallAmt, 0) > 0, a.InstallAmt, COALESCE(a.DepAmt, 0)) AS Amt, " &
+            "FLOOR(COALESCE(a.PerdMnth, 0) / 12) AS Yrs, MOD(COALESCE(a.PerdMnth, 0), 12) AS Mnths, COALESCE(a.PerdDays, 0) AS Days, " &
+            "COALESCE(DATEDIFF(@dt, a.DepEffDt), 0) AS CalcDays FROM Dep_tAcctCharges c JOIN DEP_tDepAcctMst a ON a.BrID = c.BrID AND a.PrdID = c.PrdID AND a.AcctID = c.AcctID " &
+            "JOIN SAM_tPrdChrgHdr h ON h.PrdID = a.PrdID AND h.ChrgID = c.ChargeID AND h.Approve = 'Y' WHERE c.BrID = @br AND c.PrdID = @prd AND c.AcctID = @acct ORDER BY h.PrdChrgID",
+            "@br", BrID, "@prd", PrdID, "@acct", AcctID, "@dt", DALAppropriation.clsDALAppropriation.FnDt(BusnDt)))
+        Return If(RetArr(0) = "-1", RetArr(1), "")
+    End Function
+
+    ''' <summary>
+    ''' TxnPrdID and TxnAcctNo of line InsGrpSlNo of the group in its last copy (DEP_IDH); "0"
+    ''' when there is none.
+    ''' </summary>
+    Public Function FnSAM_sGetAcctFrmIDH(ByVal UnqID As String, ByVal OprBrID As String, ByVal InsGrpID As Object, ByVal BusnDt As String, ByVal InsGrpSlNo As Object) As String()
+        Return DEPOSITS_DAL.DAL_DepAcctCreation.FnRtn(DAComCon.FnGetDS(UnqID, "SELECT TxnPrdID, TxnAcctNo FROM DEP_IDH WHERE OprBrID = @obr AND BusnDt = @dt AND InsGrpID = @grp " &
+            "AND InsGrpSlNo = @sl ORDER BY CopyNo DESC, PK_ID LIMIT 1", "@obr", OprBrID, "@dt", DALAppropriation.clsDALAppropriation.FnDt(BusnDt), "@grp", InsGrpID, "@sl", InsGrpSlNo))
+    End Function
+
 End Class
 End Namespace
