@@ -14,7 +14,8 @@ Public Class clsDALAppropriation
     Private Shared ReadOnly ClsTypes() As String = {"CLOSURE", "PRECLOSURE", "PRECLOSUREWD"}
 
     ''' <summary>
-    ''' The dues of the account under each option of operation OprID (always a type 1 row), as of
+    ''' The dues of the account under each option of operation OprID (always a type 1 row, and for a
+    ''' closure a type 2 row, even when the operation has no such option), as of
     ''' ValueDt (else BusnDt), for operation type OprtnType. For an account that does not exist, a
     ''' table of one column holding message id V902. A closed account owes nothing.
     '''   type 1: OPENING and RECEIPTS the instalments due (InstallAmt a month from DepEffDt, the
@@ -43,6 +44,7 @@ Public Class clsDALAppropriation
             Prin1.ItemArray = {1, "Principal", "", "Y"}
             dtOptn.Rows.InsertAt(Prin1, 0)
         End If
+        If blnCls AndAlso Not dtOptn.Select("OptnTypeID = 2").Any() Then dtOptn.Rows.Add(2, "Interest", "", "N")
         For Each Optn As DataRow In dtOptn.Rows
             Dim Amts As New Dictionary(Of String, Double)
             For Each strCol As String In AmtCols
