@@ -52,7 +52,7 @@ INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('P006', 'en-US', 'Record saved and sent for approval'),
 ('P020', 'en-US', 'Record saved and approved'),
-('E014', 'en-US', 'The record could not be approved'),
+('E014', 'en-US', 'The record could not be updated'),
 ('V099', 'en-US', 'The record is approved and has no pending change: it cannot be deleted'),
 ('V730', 'en-US', 'A record with this key exists already');
 INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES
@@ -63,8 +63,8 @@ INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VAL
 -- FDA02/RDA02 with one; menu -> product, screen -> group; account ids from sequence PrdID per
 -- branch, nominee ids from NOM; lists of special rates and product charges; the FD receipt's
 -- report parameters.
-INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
-('E002', 'en-US', 'Approval failed'),
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('E002', 'en-US', 'The approval queue could not be updated'),
 ('Err008', 'en-US', 'Address not saved'),
 ('V150', 'en-US', 'The customer is not allowed for this product'),
 ('V247', 'en-US', 'Monthly simple interest payout is not allowed for this product'),
@@ -93,14 +93,10 @@ INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 -- IPC01 and SPC01 save without a checker, PDC02, IPC02 and SPC02 with one; receipt numbers from
 -- sequence PDCIssue, instruction numbers from DEPIPC (shared by issue and stop payment); the
 -- cheque types (also what the key check accepts) and the MICR codes as lists.
-INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
-('P006', 'en-US', 'Record saved for approval'),
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('V601', 'en-US', 'The account is not found, not open, or its product takes no post-dated cheques'),
 ('V007', 'en-US', '| must be within |'),
-('V038', 'en-US', 'The record cannot be modified: it is approved'),
-('V099', 'en-US', 'The record cannot be deleted'),
-('E002', 'en-US', 'Could not send the record for approval'),
-('E014', 'en-US', 'The record could not be saved'),
+('V038', 'en-US', 'The record cannot be modified: it is approved or has no pending details'),
 ('V800', 'en-US', 'Cheque | is not issued to this account, or is already stopped'),
 ('V801', 'en-US', '| : no open account of that number');
 INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('PDC01', 'N'), ('PDC02', 'Y'), ('IPC01', 'N'), ('IPC02', 'Y'), ('SPC01', 'N'), ('SPC02', 'Y');
@@ -112,7 +108,7 @@ INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 -- Certificates (OM_CertCancel, OM_DupCertissue, OM_PREmeturetitycalcualtion): menus CRC, DUP and PMC,
 -- 01 without a checker, 02 with one; the numbers of duplicates from sequence ReceiptID; lists of the
 -- receipt register's document types.
-INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('Err001', 'en-US', 'The operation failed'),
 ('Prc008', 'en-US', 'The record was rejected and cannot be approved'),
 ('V340', 'en-US', 'The receipt is already cancelled, or the cancel cheque number is in use'),
@@ -129,7 +125,7 @@ INSERT IGNORE INTO FRW_tListItem (Purpose, SqlText) VALUES
 -- ROI and LIN, 01 without a checker, 02 with one; the groups of the sample products; rate changes
 -- on screen CHGROI keep history; lien screens of the deposit, loan and share modules; lien ids
 -- from sequence LienID.
-INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('V820', 'en-US', '| cannot be after the business date'),
 ('V821', 'en-US', 'The liens marked come to more than the deposit amount |');
 INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('AST01', 'N'), ('AST02', 'Y'), ('ROI01', 'N'), ('ROI02', 'Y'), ('LIN01', 'N'), ('LIN02', 'Y');
@@ -140,8 +136,85 @@ INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VAL
 
 -- Account parties (OM_JointDetails, OM_AuthoriseDetails): menus JNT01/AUT01 save without a checker,
 -- JNT02/AUT02 with one; new authorised persons take ids from sequence AUTH (one for all branches).
-INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('V025', 'en-US', '| : no such customer'),
 ('V870', 'en-US', '| is entered more than once');
 INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('JNT01', 'N'), ('JNT02', 'Y'), ('AUT01', 'N'), ('AUT02', 'Y');
 INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, Prefix, PadLen) VALUES ('AUTH', '', 0, 1, 1, 99999, 'A', 5);
+
+-- Instalment ledger (OM_DepInstLdgr): screen DS130. Menus: DM130 (DM198 opens it) posts the opening deposit of
+-- an account being opened, with a checker, whose approval also approves the account (child menu); DM160 receipts
+-- without a checker; DM401 closures with a checker, DM410 closures without one (paid out by IFSC); the _ABB menus
+-- take accounts of other branches. Operations of FD01 and RD01 with their options (GL heads), settlements and the
+-- settlements of automatic lines; group ids (InsGrpID, per branch and business date), transaction and voucher
+-- numbers; the operations list BSOPR; report parameters of the voucher, the appropriation display and the challan.
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('P023', 'en-US', 'Integration record id |'),
+('P042', 'en-US', 'Voucher number |'),
+('V031', 'en-US', '| : the operation is not allowed for this menu and branch'),
+('V245', 'en-US', 'No report parameters for the deposit display'),
+('V900', 'en-US', 'The group has no pending lines: it is posted or does not exist'),
+('V901', 'en-US', '| : the account is not authorised'),
+('V902', 'en-US', 'The account does not exist'),
+('V903', 'en-US', '| : the account is closed'),
+('V904', 'en-US', '| : the operation does not apply to the account''s product'),
+('V905', 'en-US', '| : the opening deposit of the account is received already'),
+('V906', 'en-US', '| : the deposit has not matured; use premature closure'),
+('V907', 'en-US', '| : the deposit has matured; use closure'),
+('V908', 'en-US', '| : the account is under lien'),
+('V909', 'en-US', '| must be greater than zero'),
+('V910', 'en-US', '| : no such settlement'),
+('V911', 'en-US', '| : the instrument number is required'),
+('V912', 'en-US', '| : the account to transfer to is required');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES
+('DM130', 'Y'), ('DM160', 'N'), ('DM401', 'Y'), ('DM410', 'N'), ('DM401_ABB', 'Y'), ('DM410_ABB', 'N');
+INSERT INTO SAM_tChildMnu (MnuID) VALUES ('DM130');
+INSERT INTO SAM_tOprtnMst (OprtnID, OprtnName, OprtnType, PrdID, ShowApprop, RDPnlRate) VALUES
+('101', 'FD opening deposit', 'OPENING', 'FD01', 'Y', 0),
+('102', 'RD instalment', 'RECEIPTS', 'RD01', 'Y', 2.00),
+('103', 'FD closure on maturity', 'CLOSURE', 'FD01', 'Y', 0),
+('104', 'FD premature closure', 'PRECLOSURE', 'FD01', 'Y', 0),
+('105', 'FD withdrawal before maturity', 'PRECLOSUREWD', 'FD01', 'Y', 0),
+('106', 'RD premature closure', 'PRECLOSURE', 'RD01', 'Y', 0),
+('110', 'Excess interest reversal', 'REVERSAL', NULL, 'N', 0),
+('111', 'RD penalty collection', 'PENALTY', NULL, 'N', 0);
+INSERT INTO SAM_tOprtnMnu (MnuID, BrID, OprtnID) VALUES
+('DM130', '*', '101'), ('DM160', '*', '101'), ('DM160', '*', '102'),
+('DM401', '*', '103'), ('DM401', '*', '104'), ('DM401', '*', '105'), ('DM401', '*', '106'),
+('DM410', '*', '103'), ('DM410', '*', '104'), ('DM410', '*', '105'), ('DM410', '*', '106'),
+('DM401_ABB', '*', '103'), ('DM401_ABB', '*', '104'), ('DM410_ABB', '*', '103'), ('DM410_ABB', '*', '104');
+INSERT INTO SAM_tOprtnOptn (OprtnID, GLHeadName, OptnTypeID, OptnName, GLHeadID, MainHead, SeqNo) VALUES
+('101', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1),
+('102', 'PRIN', 1, 'Instalment', 'GL2201', 'Y', 1), ('102', 'PNL', 8, 'Penalty', 'GL4101', 'N', 2),
+('103', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1), ('103', 'INT', 2, 'Interest', 'GL5101', 'N', 2),
+('104', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1), ('104', 'INT', 2, 'Interest', 'GL5101', 'N', 2),
+('105', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1), ('105', 'INT', 2, 'Interest', 'GL5101', 'N', 2),
+('106', 'PRIN', 1, 'Instalments', 'GL2201', 'Y', 1), ('106', 'INT', 2, 'Interest', 'GL5101', 'N', 2),
+('106', 'PNL', 8, 'Penalty', 'GL4101', 'N', 3);
+INSERT INTO SAM_tSetlmnt (SetlmntID, SetlmntName, TxnType, GLHeadIdCD, GLHead, GLHeadGrp, VchType, AutoCr, IDHID) VALUES
+('BCSH', 'By cash', 'C', 'GL', 'GL1001', 'CASH', 'CR', 'N', NULL),
+('BTFR', 'By transfer', 'C', 'GL', 'GL1101', 'TRF', 'TR', 'N', NULL),
+('BCHK', 'By cheque', 'C', 'GL', 'GL1201', 'CLG', 'TR', 'N', NULL),
+('BDFT', 'By draft', 'C', 'GL', 'GL1301', 'CLG', 'TR', 'N', NULL),
+('TCSH', 'To cash', 'D', 'GL', 'GL1001', 'CASH', 'DR', 'N', NULL),
+('TTFR', 'To transfer', 'D', 'GL', 'GL1101', 'TRF', 'TR', 'Y', NULL),
+('TCHK', 'To cheque', 'D', 'GL', 'GL1301', 'CLG', 'TR', 'N', NULL),
+('TDFT', 'To draft', 'D', 'GL', 'GL1301', 'CLG', 'TR', 'N', NULL),
+('TREV', 'Interest reversal', 'D', 'GL', 'GL5102', 'JV', 'TR', 'N', NULL),
+('TPNL', 'Penalty collection', 'D', 'GL', 'GL4101', 'JV', 'TR', 'N', NULL);
+INSERT INTO SAM_tAutoSetlmnt (MnuID, OprtnID, OptnTypeID, PrdID, Purpose, SetlmntID, AOprtnID, TxnProduct, TxnACNo) VALUES
+('*', '103', 2, 'FD01', 'Reversal', 'TREV', '110', '', ''), ('*', '104', 2, 'FD01', 'Reversal', 'TREV', '110', '', ''),
+('*', '105', 2, 'FD01', 'Reversal', 'TREV', '110', '', ''), ('*', '106', 2, 'RD01', 'Reversal', 'TREV', '110', '', ''),
+('*', '106', 8, 'RD01', 'Penalty_Colln', 'TPNL', '111', '', '');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, Prefix, PadLen) VALUES
+('InsGrpID', '', 0, 1, 1, 999999, '', 0), ('FASTXN', '', 0, 1, 1, 99999999, '', 0), ('DEPJV', '', 0, 1, 1, 99999999, 'JV', 6);
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
+('BSOPR', 'SELECT o.OprtnID AS Value, o.OprtnName AS Text FROM SAM_tOprtnMnu m JOIN SAM_tOprtnMst o ON o.OprtnID = m.OprtnID WHERE m.MnuID = @p_MnuID AND m.BrID IN (@p_BrID, ''*'') AND (@p_OprID = '''' OR o.OprtnID = @p_OprID) ORDER BY o.OprtnID');
+INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, ParameterField, ParamSection, ParamValue) VALUES
+('VCH_Dep', 1, 'GroupID', 'DEP_tInstLdgrHdr', 'InsGrpID', 'D', NULL), ('VCH_Dep', 2, 'AcctID', 'DEP_tInstLdgrHdr', 'AcctID', 'D', NULL),
+('VCH_Dep', 3, 'Branch', NULL, 'evBrId', 'H', NULL), ('VCH_Dep', 4, 'Lines', NULL, NULL, 'X', NULL),
+('VCH_Dep', 5, 'Title', NULL, NULL, 'V', 'Deposit voucher'),
+('DEPDISP', 1, 'GroupID', 'DEP_tInstLdgrHdr', 'InsGrpID', 'D', NULL), ('DEPDISP', 2, 'Branch', NULL, 'evBrId', 'H', NULL),
+('DEPDISP', 3, 'Dues', NULL, NULL, 'X', NULL), ('DEPDISP', 4, 'Title', NULL, NULL, 'V', 'Deposit appropriation'),
+('CHP_DEP', 1, 'Challan', NULL, NULL, 'X', NULL), ('CHP_DEP', 2, 'Branch', NULL, 'evBrId', 'H', NULL),
+('CHP_DEP', 3, 'Title', NULL, NULL, 'V', 'Cash pay-in challan');

@@ -17,6 +17,7 @@ Public Class ChangeROITests
 
     <Fact>
     Public Sub InitPageAndList_BranchAndProducts()
+        NewAccts()
         Assert.Equal("001", Val(New OM_ChangeROI().FnInitPage(CXml("N", "ROI01", ""), False)(1), "OprBrID"))
         Assert.Contains("<Value>FD01</Value>", New OM_ChangeROI().FnRtnListItem("PRDTOPLVL", CXml("N", "ROI01", "")))
     End Sub

@@ -42,6 +42,7 @@ Public Class ChgAcctStatTests
 
     <Fact>
     Public Sub InitPageAndList_TaskBranchAndProducts()
+        NewAccts()
         Dim Reply As String = New OM_ChgAcctStat().FnInitPage(SXml("N", "AST01", ""))(1)
         Assert.Equal({"DisFrezdDt", "001"}, {Val(Reply, "evTASKNAME"), Val(Reply, "OprBrID")})
         Assert.Contains("<Value>FD01</Value>", New OM_ChgAcctStat().FnRtnListItem("PRDTOPLVL", SXml("N", "AST01", "")))

@@ -25,6 +25,7 @@ Public Class LienMarkingTests
 
     <Fact>
     Public Sub InitPageAndList_GroupAndDates()
+        NewAccts()
         Dim Reply As String = New OM_LienMarking().FnInitPage(LXml("N", "LIN01", ""))(1)
         Assert.Equal({"DEP", "15-12-2026"}, {Val(Reply, "Scrid"), Val(Reply, "LienCancDt")})
         Assert.Contains("<Value>735</Value>", New OM_LienMarking().FnRtnListItem("PRDTOPLVL", LXml("N", "LIN01", "")))

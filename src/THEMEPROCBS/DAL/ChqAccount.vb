@@ -5,7 +5,7 @@ Namespace THEMEPROCBS
 ''' </summary>
 Friend Module ChqAccount
 
-    Private Const OpenAcct As String = "a.Approve = 'Y' AND COALESCE(a.Closed, 'N') <> 'Y'"
+    Private Const OpenAcct As String = "a.Approve = 'Y' AND a.AcctStatus <> 'C'"
 
     ''' <summary>
     ''' True when the account BrID/PrdID/AcctID exists and is open.
