@@ -319,18 +319,7 @@ Public Class DAL_DepAcctCreation
     ''' FnRtnArr of a copy in which every column is text, NULL is "" and dates read day first.
     ''' </summary>
     Friend Shared Function FnRtn(ByVal ds As DataSet) As String()
-        Dim dsStr As New DataSet()
-        For Each dt As DataTable In ds.Tables
-            Dim dtStr As DataTable = dsStr.Tables.Add(dt.TableName)
-            For Each Col As DataColumn In dt.Columns
-                dtStr.Columns.Add(Col.ColumnName, GetType(String))
-            Next
-            For Each Row As DataRow In dt.Rows
-                dtStr.Rows.Add(Row.ItemArray.Select(Function(v) CObj(If(IsDBNull(v), "", If(TypeOf v Is Date,
-                    CDate(v).ToString(If(CDate(v).TimeOfDay.Ticks = 0, "dd-MM-yyyy", "dd-MM-yyyy HH:mm:ss"), Globalization.CultureInfo.InvariantCulture), CStr(v))))).ToArray())
-            Next
-        Next
-        Return DAComCon.FnRtnArr(dsStr)
+        Return DAComCon.FnRtnArr(ds, True)
     End Function
 
     Private Function FnDone(ByVal Cnt As Integer) As String()

@@ -235,9 +235,9 @@ Public Class DAComCon
     ''' <summary>
     ''' Reply XML of a DAL or framework call: every column as text (dates day first), with the
     ''' schema inline, so that a column that is NULL in every row, or a table with no rows, still
-    ''' reads back.
+    ''' reads back. NullAsText writes NULL as "".
     ''' </summary>
-    Friend Shared Function FnRtnXML(ByVal ds As DataSet) As String
+    Friend Shared Function FnRtnXML(ByVal ds As DataSet, Optional ByVal NullAsText As Boolean = False) As String
         Dim dsStr As New DataSet(ds.DataSetName)
         For Each dt As DataTable In ds.Tables
             Dim dtStr As DataTable = dsStr.Tables.Add(dt.TableName)
@@ -245,7 +245,7 @@ Public Class DAComCon
                 dtStr.Columns.Add(Col.ColumnName, GetType(String))
             Next
             For Each Row As DataRow In dt.Rows
-                dtStr.Rows.Add(Row.ItemArray.Select(Function(v) If(TypeOf v Is Date, FnDtText(v), v)).ToArray())
+                dtStr.Rows.Add(Row.ItemArray.Select(Function(v) If(NullAsText AndAlso IsDBNull(v), "", If(TypeOf v Is Date, FnDtText(v), v))).ToArray())
             Next
         Next
         Dim sw As New StringWriter()
@@ -260,10 +260,10 @@ Public Class DAComCon
     ''' <summary>
     ''' The usual DAL result: "-1" when Tables(0) has a row, else "0"; (1) the reply XML.
     ''' </summary>
-    Friend Shared Function FnRtnArr(ByVal ds As DataSet) As String()
+    Friend Shared Function FnRtnArr(ByVal ds As DataSet, Optional ByVal NullAsText As Boolean = False) As String()
         Dim RetArr(2) As String
         RetArr(0) = If(ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0, "-1", "0")
-        RetArr(1) = FnRtnXML(ds)
+        RetArr(1) = FnRtnXML(ds, NullAsText)
         Return RetArr
     End Function
 
