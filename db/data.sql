@@ -218,3 +218,17 @@ INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, Param
 ('DEPDISP', 3, 'Dues', NULL, NULL, 'X', NULL), ('DEPDISP', 4, 'Title', NULL, NULL, 'V', 'Deposit appropriation'),
 ('CHP_DEP', 1, 'Challan', NULL, NULL, 'X', NULL), ('CHP_DEP', 2, 'Branch', NULL, 'evBrId', 'H', NULL),
 ('CHP_DEP', 3, 'Title', NULL, NULL, 'V', 'Cash pay-in challan');
+
+-- Deposit renewal (OM_RenewalDetails): menus RNW01 without a checker, RNW02 with one. The new account takes
+-- its id from sequence RPrdID of the branch (see account opening); the renewal closes the old account through
+-- its product's CLOSURE operation and funds the new one through the renewal product's OPENING operation.
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('V950', 'en-US', '| : the deposit has not matured yet'),
+('V951', 'en-US', '| : the deposit is renewed already'),
+('V952', 'en-US', '| : no renewal of this deposit');
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('V015', 'en-US', 'The record status could not be read'),
+('Err004', 'en-US', 'Draft not saved'),
+('Err007', 'en-US', 'Draft could not be removed; nothing was saved'),
+('Prc010', 'en-US', 'The record was rejected and waits for the maker');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('RNW01', 'N'), ('RNW02', 'Y');

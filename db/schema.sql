@@ -52,7 +52,7 @@ CREATE TABLE SAM_tProductMst (
   LnPeriodMns INT, LnPeriodDays INT, CusType VARCHAR(10),
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
   LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
-  ChqLeafAmt DECIMAL(18,2), PDCAllowed CHAR(1));
+  ChqLeafAmt DECIMAL(18,2), PDCAllowed CHAR(1), ODIntAllowPerd INT);
 CREATE TABLE SAM_tPrdParams (
   PrdID VARCHAR(20) NOT NULL PRIMARY KEY, IsMinBaln CHAR(1) NOT NULL DEFAULT 'N', MinBalnAmt DECIMAL(18,2),
   Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
@@ -165,7 +165,9 @@ CREATE TABLE DEP_tDepAcctMst (
   LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
   PrinBaln DECIMAL(18,2) NOT NULL DEFAULT 0, IntBaln DECIMAL(18,2) NOT NULL DEFAULT 0, IntPaid DECIMAL(18,2) NOT NULL DEFAULT 0,
   PnlColl DECIMAL(18,2) NOT NULL DEFAULT 0, AcctStatus CHAR(1) NOT NULL DEFAULT 'O', ClsDt DATE, LstTxnDt DATE,
-  IFSC VARCHAR(20), BankName VARCHAR(100), BranchName VARCHAR(100), PRIMARY KEY (BrID, PrdID, AcctID));
+  IFSC VARCHAR(20), BankName VARCHAR(100), BranchName VARCHAR(100),
+  OldPrdID VARCHAR(20), OldAcctID VARCHAR(30), IsODReq CHAR(1), ODInterest DECIMAL(18,2), RenwlPenalAmt DECIMAL(18,2),
+  PRIMARY KEY (BrID, PrdID, AcctID));
 CREATE TABLE DEP_tDepAcctMst_H LIKE DEP_tDepAcctMst;
 ALTER TABLE DEP_tDepAcctMst_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST, ADD LnkID INT NOT NULL AFTER HistID;
 CREATE TABLE DEP_tAcctGuardLnk (
@@ -371,3 +373,8 @@ CREATE TABLE FAS_tDayBook (
   DBID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20) NOT NULL, VchDt DATE NOT NULL, JVNo VARCHAR(20) NOT NULL, FASTxnID VARCHAR(20),
   GLHead VARCHAR(20) NOT NULL, DrCr CHAR(1) NOT NULL, Amt DECIMAL(18,2) NOT NULL, AcctBrID VARCHAR(20), PrdID VARCHAR(20),
   AcctID VARCHAR(30), Narration VARCHAR(200), SrcRef VARCHAR(60), CrtdBy VARCHAR(30), CrtdDt DATETIME, KEY (BrID, VchDt));
+
+-- Deposit renewal (OM_RenewalDetails): a renewal is the new account (DEP_tDepAcctMst, product the renewal product)
+-- whose OldPrdID and OldAcctID name the matured account it renews, with IsODReq (overdue interest wanted),
+-- ODInterest (overdue interest worked out) and RenwlPenalAmt. SAM_tProductMst.ODIntAllowPerd: the days after
+-- maturity within which a renewal still runs from the old maturity date.

@@ -520,6 +520,8 @@ Public Class OM_RenewalDetails
 
                 Else
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, DSMODINT.Tables(0).Rows(0).Item(0), "Validation", objTTDepr.FNReadResource(DSMODINT.Tables(0).Rows(0).Item(0), strLang, "MSG"))
+                    dsddsT(0) = "0"
+                    dsddsT(1) = StrErrMsg
                 End If
             End If
         ElseIf (dsIntParam.Tables(0).Rows(0).Item("IntRepayFreq") = "MLY" And dsIntParam.Tables(0).Rows(0).Item("IntCalcType") = "SMP" And (strPrdID = "4" Or strPrdID = "77")) Then
@@ -757,6 +759,7 @@ Public Class OM_RenewalDetails
             End If
             FnDeletion(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
 
+            strDep(0) = FnDeletion(0)
             strDep(1) = FnDeletion(1)
             Return strDep
 
@@ -1184,7 +1187,7 @@ Public Class OM_RenewalDetails
                 Return strRet
             End If
             FntaskgroupPB(dsOM)
-            If dsOM.Tables.Contains("MatAmt") Then
+            If dsOM.Tables("DEP_tDepAcctMst").Columns.Contains("MatAmt") Then
                 intNewMatAmt = dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("MatAmt")
             Else
                 intNewMatAmt = 0
@@ -1350,6 +1353,8 @@ Public Class OM_RenewalDetails
                     If strOPRTN = "NC" And StrChkApp(0) = "-1" Then
                         StrApp(1) = StrErrMsg
                     End If
+                Else
+                    StrApp(0) = "-1"
                 End If
                 If strOPRTN = "MC" And StrApp(0) = "-1" Then
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTTDepr.FNReadResource("P001", strLang, "MSG"))

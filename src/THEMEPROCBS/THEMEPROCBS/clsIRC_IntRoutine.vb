@@ -51,6 +51,40 @@ Public Class clsIRC_IntRoutine
     End Function
 
     ''' <summary>
+    ''' The renewal screen's routines on the (old) account BrID, PrdID, AcctID; Tables(0) has column
+    ''' INTEREST (2 decimals), no row when there is no such account.
+    '''   CLSWODINT     overdue interest on Amt: simple, at the account's rate, for the days from its
+    '''                 maturity to AsOnDt (0 before maturity); nothing is written.
+    '''   DEMAND        the interest earned by AsOnDt less the interest paid (the closure dues of
+    '''                 clsDALAppropriation, type 2), made the open account's interest held (IntBaln).
+    '''   CLSWODINTUPD  the CLSWODINT interest, added to the account's interest held.
+    ''' </summary>
+    Public Function FnIntRoutineOnSCR(ByVal UnqID As String, ByVal Routine As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String,
+                                      ByVal FromDt As String, ByVal ToDt As String, ByVal AsOnDt As String, ByVal UsrID As String, ByVal Amt As String) As DataSet
+        Dim ds As New DataSet()
+        ds.Tables.Add("Table").Columns.Add("INTEREST")
+        Dim dtAcct As DataTable = DALAppropriation.clsDALAppropriation.FnAcct(UnqID, BrID, PrdID, AcctID)
+        If dtAcct.Rows.Count = 0 Then Return ds
+        Dim Acct As DataRow = dtAcct.Rows(0)
+        Dim Prms() As Object = {"@br", BrID, "@prd", PrdID, "@acct", AcctID, "@amt", 0}
+        Dim Interest As Double
+        If UCase(Routine) = "DEMAND" Then
+            Dim dsDues As DataSet = New THEMEPROCBSFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(
+                New DALAppropriation.clsDALAppropriation().FnGetODAmt(UnqID, AcctID, PrdID, BrID, Nothing, AsOnDt, AsOnDt, "CLOSURE"))
+            Interest = Math.Max(Val(dsDues.Tables(0).Select("OptnTypeID = '2'")(0)("OverDueAmt")), 0)
+            Prms(7) = Interest
+            DAComCon.FnExecute(UnqID, "UPDATE DEP_tDepAcctMst SET IntBaln = @amt WHERE BrID = @br AND PrdID = @prd AND AcctID = @acct AND AcctStatus = 'O'", Prms)
+        Else
+            Dim Days As Integer = If(IsDBNull(Acct("MatDt")), 0, Math.Max((CDate(AsOnDt) - CDate(Acct("MatDt"))).Days, 0))
+            Interest = Math.Round(Val(Amt) * CDbl(Acct("ROI")) * Days / 36500, 2)
+            Prms(7) = Interest
+            If UCase(Routine) = "CLSWODINTUPD" Then DAComCon.FnExecute(UnqID, "UPDATE DEP_tDepAcctMst SET IntBaln = IntBaln + @amt WHERE BrID = @br AND PrdID = @prd AND AcctID = @acct", Prms)
+        End If
+        ds.Tables(0).Rows.Add(DALAppropriation.clsDALAppropriation.FnAmt(Interest))
+        Return ds
+    End Function
+
+    ''' <summary>
     ''' The first value named strName under Elt, as an element or an attribute; "" when none.
     ''' </summary>
     Private Function FnValue(ByVal Elt As XmlElement, ByVal strName As String) As String

@@ -199,7 +199,7 @@ Public Class clsInstLdgrPosting
     ''' The next group id of the branch and date: sequence InsGrpID under 'OprBrID|yyyy-mm-dd',
     ''' defined from the sequence's shared row on the first group of the day.
     ''' </summary>
-    Private Function FnNextGrp(ByVal UnqID As String, ByVal OprBrID As String, ByVal BusnDt As Date) As Integer
+    Friend Shared Function FnNextGrp(ByVal UnqID As String, ByVal OprBrID As String, ByVal BusnDt As Date) As Integer
         Dim strKey As String = OprBrID & "|" & BusnDt.ToString("yyyy-MM-dd")
         Dim Seq As New TTSeqCreator.DAComCon_SeqCreator()
         If CInt(DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM FRW_tSequence WHERE Purpose = 'InsGrpID' AND BrID = @br", "@br", strKey)) = 0 Then

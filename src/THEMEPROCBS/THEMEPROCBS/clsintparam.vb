@@ -59,9 +59,11 @@ Public Class clsintparam
     End Function
 
     ''' <summary>
-    ''' The account's parameters, one row of parameter columns; "0" when it has none.
+    ''' The account's parameters, one row of parameter columns; "0" when it has none. With no
+    ''' AcctID (an account not opened yet) the product's, which a new account starts with.
     ''' </summary>
     Public Function FnGetActIntParam(ByVal UnqID As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String) As String()
+        If AcctID = "" Then Return FnGetPrdIntParam(UnqID, PrdID, "", "")
         Return FnParams(UnqID, "", "A", FnAcctKey(BrID, PrdID, AcctID), Nothing)
     End Function
 
