@@ -218,3 +218,26 @@ INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, Param
 ('DEPDISP', 3, 'Dues', NULL, NULL, 'X', NULL), ('DEPDISP', 4, 'Title', NULL, NULL, 'V', 'Deposit appropriation'),
 ('CHP_DEP', 1, 'Challan', NULL, NULL, 'X', NULL), ('CHP_DEP', 2, 'Branch', NULL, 'evBrId', 'H', NULL),
 ('CHP_DEP', 3, 'Title', NULL, NULL, 'V', 'Cash pay-in challan');
+
+-- Daily deposit collectors (OM_DDCEnty, OM_ChangeDDCID, OM_DDCTxtFleGen, OM_DDCUpload, OM_DDCPosting): menus DDC, CDD
+-- and DDU, 01 without a checker, 02 with one (file generation DDG01 and posting DDP01 have none); collector numbers from
+-- sequence DDC (one for all branches); the branch's collectors as list DDC.
+INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('Err004', 'en-US', 'Draft not saved'),
+('Err007', 'en-US', 'Draft could not be removed; nothing was saved'),
+('V023', 'en-US', '| is the collector of another DDC of the branch'),
+('V136', 'en-US', 'The folder for collectors'' files (FTPDDCPath) does not exist'),
+('V139', 'en-US', 'Download file generated for DDC |'),
+('P040', 'en-US', 'Collections posted'),
+('V199', 'en-US', 'No approved collections to post for the branch and date'),
+('V226', 'en-US', 'Some collections were not posted: their product has no receipt operation'),
+('V209', 'en-US', 'The collection file could not be read, or holds no collection'),
+('V228', 'en-US', 'The collection file names an account that is not an open account of the collector, or an amount that is not valid'),
+('V227', 'en-US', 'The collection file was not taken in; the attempt is logged'),
+('V990', 'en-US', 'The collection file could not be transferred: it is not in the branch''s Upload folder, or no transfer folder is set'),
+('V991', 'en-US', '| is the collector on the entry already'),
+('V992', 'en-US', 'The collections of the file are posted: it cannot be deleted');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('DDC01', 'N'), ('DDC02', 'Y'), ('CDD01', 'N'), ('CDD02', 'Y'), ('DDU01', 'N'), ('DDU02', 'Y');
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, Prefix, PadLen) VALUES ('DDC', '', 0, 1, 1, 999, 'DDC', 3);
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
+('DDC', 'SELECT d.DDCNo AS Value, c.ApplntLName AS Text FROM DEP_tDDCEntity d JOIN CUS_tCusMst c ON c.CusID = d.CusID WHERE d.BrID = @p_BrID AND d.Approve = ''Y'' AND d.Deleted = ''N'' ORDER BY d.DDCNo');

@@ -371,3 +371,35 @@ CREATE TABLE FAS_tDayBook (
   DBID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20) NOT NULL, VchDt DATE NOT NULL, JVNo VARCHAR(20) NOT NULL, FASTxnID VARCHAR(20),
   GLHead VARCHAR(20) NOT NULL, DrCr CHAR(1) NOT NULL, Amt DECIMAL(18,2) NOT NULL, AcctBrID VARCHAR(20), PrdID VARCHAR(20),
   AcctID VARCHAR(30), Narration VARCHAR(200), SrcRef VARCHAR(60), CrtdBy VARCHAR(30), CrtdDt DATETIME, KEY (BrID, VchDt));
+
+-- Daily deposit collectors (OM_DDCEnty, OM_ChangeDDCID, OM_DDCTxtFleGen, OM_DDCUpload, OM_DDCPosting). A collector
+-- (DEP_tDDCEntity, DDCNo from sequence DDC) is a customer of the branch; accounts name theirs in DEP_tDepAcctMst.DDCNo,
+-- ledger headers the one that took an instalment in DEP_tInstLdgrHdr.DDCID. A change first copies the collector into
+-- DEP_tDDCEntity_H (history row = HistID); a deleted one is kept with Deleted 'Y'. DEP_tDDCDownload registers each
+-- download file made for a collector (the accounts it lists). Dep_tDDCUpLoad registers each collection file taken back
+-- (key BrID, DDCID, BusnsDt, SLNo), every approved version of it also in Dep_tDDCUpLoad_H; its rows (account and amount
+-- collected) are loaded into DEP_tDDCUpLoadData, failed loads are logged in DEP_tDDCUpLoadLog. Posting turns the rows of
+-- approved files into instalment-ledger groups (InsGrpID, JVNo on the row) and sets the file's Posted 'Y'.
+CREATE TABLE DEP_tDDCEntity (
+  BrID VARCHAR(20) NOT NULL, DDCNo VARCHAR(20) NOT NULL, CusID VARCHAR(20) NOT NULL, Deleted CHAR(1) NOT NULL DEFAULT 'N',
+  Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1), CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME, PRIMARY KEY (BrID, DDCNo));
+CREATE TABLE DEP_tDDCEntity_H LIKE DEP_tDDCEntity;
+ALTER TABLE DEP_tDDCEntity_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE DEP_tDDCDownload (
+  DwnID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20) NOT NULL, DDCNo VARCHAR(20) NOT NULL, BusnsDt DATE, AcctCnt INT NOT NULL,
+  CrtdBy VARCHAR(30), CrtdDt DATETIME);
+CREATE TABLE Dep_tDDCUpLoad (
+  BrID VARCHAR(20) NOT NULL, DDCID VARCHAR(20) NOT NULL, BusnsDt DATE NOT NULL, SLNo INT NOT NULL, FileName VARCHAR(260),
+  DispFileName VARCHAR(260), Posted CHAR(1) NOT NULL DEFAULT 'N', Approve CHAR(1), Reject CHAR(1), SendToEdit CHAR(1),
+  CrtdBy VARCHAR(30), CrtdDt DATETIME, LstModBy VARCHAR(30), LstModDt DATETIME, LstApprvdBy VARCHAR(30), LstApprvdDt DATETIME,
+  PRIMARY KEY (BrID, DDCID, BusnsDt, SLNo));
+CREATE TABLE Dep_tDDCUpLoad_H LIKE Dep_tDDCUpLoad;
+ALTER TABLE Dep_tDDCUpLoad_H DROP PRIMARY KEY, ADD HistID INT AUTO_INCREMENT PRIMARY KEY FIRST;
+CREATE TABLE DEP_tDDCUpLoadData (
+  BrID VARCHAR(20) NOT NULL, DDCID VARCHAR(20) NOT NULL, BusnsDt DATE NOT NULL, SLNo INT NOT NULL, RowNo INT NOT NULL,
+  PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL, CollAmt DECIMAL(18,2) NOT NULL, InsGrpID INT, JVNo VARCHAR(20),
+  PRIMARY KEY (BrID, DDCID, BusnsDt, SLNo, RowNo));
+CREATE TABLE DEP_tDDCUpLoadLog (
+  LogID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20), DDCID VARCHAR(20), BusnsDt DATE, SLNo INT, FilePath VARCHAR(500),
+  Oprtn VARCHAR(10), CrtdBy VARCHAR(30), CrtdDt DATETIME);

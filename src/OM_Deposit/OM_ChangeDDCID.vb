@@ -375,8 +375,7 @@ Public Class OM_ChangeDDCID
             If strOPRTN = "G" Then
                 StrLcRet = objDrafts.FnGetDraft(strunqid, strpkid)
                 If StrLcRet(0) = "-1" Then
-                    XmlStrMod = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
-                    StrLcRet(1) = XmlStrMod
+                    StrLcRet = FnChkRtnDS(strunqid, objTTDepr.FnXMLToDS(StrLcRet(1), ""), xmlstr, strOPRTN)
                 End If
             ElseIf strOPRTN = "U" Then
                 StrLcRet = objuna.FnGETUnAuth(strunqid, strpkid)
@@ -524,7 +523,7 @@ Public Class OM_ChangeDDCID
                     RecApprStat = "Y"
                     RecModStat = 1
 
-                    dsobj = objTTDepr.FnXMLToDS(XmlstrMod, "")
+                    dsobj = objTTDepr.FnXMLToDS(xmlstr, "")
 
 
                     FnAssignToDS(dsobj, "LSTAPPRVDDT", strLogDt)
@@ -590,6 +589,7 @@ Public Class OM_ChangeDDCID
                         End If
 
                     End If
+                End If
                     If StrLcRet(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTTDepr.FNReadResource("P001", strLang, "MSG"), "")
                         StrLcRet(1) = StrErrMsg
@@ -602,7 +602,6 @@ Public Class OM_ChangeDDCID
                         objTxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
-                End If
                 StrLcRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
 
                 Return StrLcRet

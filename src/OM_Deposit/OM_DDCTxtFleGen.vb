@@ -153,6 +153,7 @@ Public Class OM_DDCTxtFleGen
                         Else
                             StrMsg = objTDll.FNReadResource("V136", strLang, "MSG")
                             StrErrmsg = objXMLMsg.FuncAppendMessage(StrErrmsg, "P036", "PROCESS", StrMsg, "")
+                            StrLclRet(0) = "0"
                             StrLclRet(1) = StrErrmsg
                             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrmsg)
                             Return StrLclRet

@@ -1158,7 +1158,7 @@ Public Class OM_DDCUpload
     ''' in every row. An existing column keeps its values, and an empty ItmVal leaves the new column
     ''' DBNull.
     ''' </summary>
-    Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String, Optional ByVal TblNumber As String = "0")
+    Private Function FnAssignToDS(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String, Optional ByVal TblNumber As String = "Dep_tDDCUpLoad")
         Try
 
 

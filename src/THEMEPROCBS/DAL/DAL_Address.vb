@@ -13,20 +13,26 @@ Public Class DAL_Address
 
     ''' <summary>
     ''' The addresses of the id for the purpose (of a nominee only the active ones); "0" when there
-    ''' are none.
+    ''' are none, but "-1" with no rows when no SubID is given (the collector screen's call).
     ''' </summary>
-    Public Function FuncFetchAddDetail(ByVal UnqID As String, ByVal ID As String, ByVal Purpose As String, ByVal SubID As String) As String()
-        Return DEPOSITS_DAL.DAL_DepAcctCreation.FnRtn(DAComCon.FnGetDS(UnqID, "SELECT " & AddCols & " FROM SAM_tAddDetl WHERE PURPOSE = @pur AND ID = @id" &
-            If(UCase(Purpose) = "NOM", " AND Active = 'Y'", "") & " ORDER BY SUBID, AddType", "@pur", Purpose, "@id", ID))
+    Public Function FuncFetchAddDetail(ByVal UnqID As String, ByVal ID As String, ByVal Purpose As String, Optional ByVal SubID As String = Nothing) As String()
+        Return FnAnyRtn(DEPOSITS_DAL.DAL_DepAcctCreation.FnRtn(DAComCon.FnGetDS(UnqID, "SELECT " & AddCols & " FROM SAM_tAddDetl WHERE PURPOSE = @pur AND ID = @id" &
+            If(UCase(Purpose) = "NOM", " AND Active = 'Y'", "") & " ORDER BY SUBID, AddType", "@pur", Purpose, "@id", ID)), SubID)
     End Function
 
     ''' <summary>
-    ''' The addresses of the id for the purpose as they stood before their last change.
+    ''' The addresses of the id for the purpose as they stood before their last change (SubID as in
+    ''' FuncFetchAddDetail).
     ''' </summary>
-    Public Function FuncFetchAddDetail_H(ByVal UnqID As String, ByVal ID As String, ByVal Purpose As String, ByVal SubID As String) As String()
-        Return DEPOSITS_DAL.DAL_DepAcctCreation.FnRtn(DAComCon.FnGetDS(UnqID, "SELECT " & AddCols & " FROM SAM_tAddDetl_H h WHERE PURPOSE = @pur AND ID = @id " &
+    Public Function FuncFetchAddDetail_H(ByVal UnqID As String, ByVal ID As String, ByVal Purpose As String, Optional ByVal SubID As String = Nothing) As String()
+        Return FnAnyRtn(DEPOSITS_DAL.DAL_DepAcctCreation.FnRtn(DAComCon.FnGetDS(UnqID, "SELECT " & AddCols & " FROM SAM_tAddDetl_H h WHERE PURPOSE = @pur AND ID = @id " &
             "AND HistID = (SELECT MAX(HistID) FROM SAM_tAddDetl_H x WHERE x.PURPOSE = h.PURPOSE AND x.ID = h.ID AND x.SUBID = h.SUBID AND x.AddType = h.AddType) " &
-            "ORDER BY SUBID, AddType", "@pur", Purpose, "@id", ID))
+            "ORDER BY SUBID, AddType", "@pur", Purpose, "@id", ID)), SubID)
+    End Function
+
+    Private Function FnAnyRtn(ByVal RetArr() As String, ByVal SubID As String) As String()
+        If SubID Is Nothing Then RetArr(0) = "-1"
+        Return RetArr
     End Function
 
     ''' <summary>

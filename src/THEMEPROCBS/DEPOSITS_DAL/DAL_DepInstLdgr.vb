@@ -91,8 +91,7 @@ Public Class DAL_DepInstLdgr
     Public Function FunDDCNoChk(ByVal UnqID As String, ByVal BrID As String, ByVal DDCID As String) As String()
         Dim RetArr(2) As String
         RetArr(0) = "0"
-        If CInt(DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'DEP_tDDCEntity'")) > 0 AndAlso
-           CInt(DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM DEP_tDDCEntity WHERE BrID = @br AND DDCNo = @ddc AND Approve = 'Y'", "@br", BrID, "@ddc", DDCID)) > 0 Then RetArr(0) = "-1"
+        If CInt(DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM DEP_tDDCEntity WHERE BrID = @br AND DDCNo = @ddc AND Approve = 'Y'", "@br", BrID, "@ddc", DDCID)) > 0 Then RetArr(0) = "-1"
         Return RetArr
     End Function
 
