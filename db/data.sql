@@ -218,3 +218,36 @@ INSERT INTO SAM_tRptParam (RptID, ParamOrder, ParameterName, ParamTblName, Param
 ('DEPDISP', 3, 'Dues', NULL, NULL, 'X', NULL), ('DEPDISP', 4, 'Title', NULL, NULL, 'V', 'Deposit appropriation'),
 ('CHP_DEP', 1, 'Challan', NULL, NULL, 'X', NULL), ('CHP_DEP', 2, 'Branch', NULL, 'evBrId', 'H', NULL),
 ('CHP_DEP', 3, 'Title', NULL, NULL, 'V', 'Cash pay-in challan');
+
+-- Interest routines (OM_IntRoutine, menu DIR01) and data integrity (OM_DataIntegrity, menu DIC01), both run without a
+-- checker. Operations of the batch routines with their options and settlements: 120 interest credited (BINT) or its
+-- credit reversed (TINT), 121 DDC collection charge (TDDC), 122 interest payout (to transfer), 123 interest accrual and
+-- 124 overdue-interest provision (BACR, reversed by TACR). Lists: products with accounts at the branch, product types.
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('V970', 'en-US', 'No account has interest to calculate up to this date'),
+('V971', 'en-US', 'No interest was credited on this date to reverse'),
+('V972', 'en-US', 'No calculated interest is waiting to be credited'),
+('V973', 'en-US', 'No interest payout is due'),
+('V974', 'en-US', 'No standing instruction is due'),
+('V975', 'en-US', 'Accruals proposed earlier must be reversed first'),
+('V976', 'en-US', 'No accrual is waiting to be reversed'),
+('V977', 'en-US', 'No matured deposit has overdue interest to propose'),
+('V978', 'en-US', 'No DDC collection charge is due');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('DIR01', 'N'), ('DIC01', 'N');
+INSERT INTO SAM_tOprtnMst (OprtnID, OprtnName, OprtnType, PrdID, ShowApprop, RDPnlRate) VALUES
+('120', 'Interest credit', 'INTCAPZ', NULL, 'N', 0), ('121', 'DDC collection charge', 'CHARGES', NULL, 'N', 0),
+('122', 'Interest payout', 'INTPAYOUT', NULL, 'N', 0), ('123', 'Interest accrual', 'ACCRUAL', NULL, 'N', 0),
+('124', 'Overdue interest provision', 'ACCRUAL', NULL, 'N', 0);
+INSERT INTO SAM_tOprtnOptn (OprtnID, GLHeadName, OptnTypeID, OptnName, GLHeadID, MainHead, SeqNo) VALUES
+('120', 'INT', 3, 'Interest credited', 'GL2105', 'Y', 1), ('121', 'PRIN', 1, 'Principal', 'GL2301', 'Y', 1),
+('122', 'INT', 2, 'Interest paid', 'GL2105', 'Y', 1), ('123', 'ACR', 9, 'Interest accrued', 'GL2106', 'Y', 1),
+('124', 'ODI', 9, 'Overdue interest', 'GL2107', 'Y', 1);
+INSERT INTO SAM_tSetlmnt (SetlmntID, SetlmntName, TxnType, GLHeadIdCD, GLHead, GLHeadGrp, VchType, AutoCr, IDHID) VALUES
+('BINT', 'Interest credited', 'C', 'GL', 'GL5101', 'JV', 'TR', 'N', NULL),
+('TINT', 'Interest credit reversed', 'D', 'GL', 'GL5101', 'JV', 'TR', 'N', NULL),
+('TDDC', 'DDC collection charge', 'D', 'GL', 'GL4201', 'JV', 'TR', 'N', NULL),
+('BACR', 'Interest provided', 'C', 'GL', 'GL5101', 'JV', 'TR', 'N', NULL),
+('TACR', 'Interest provision reversed', 'D', 'GL', 'GL5101', 'JV', 'TR', 'N', NULL);
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
+('IRPRD', 'SELECT p.PrdID AS Value, p.PrdDesc AS Text FROM SAM_tProductMst p WHERE p.Approve = ''Y'' AND EXISTS (SELECT 1 FROM DEP_tDepAcctMst a WHERE a.PrdID = p.PrdID AND a.BrID = @p_BrID) ORDER BY p.PrdID'),
+('DIPRDTYPE', 'SELECT ''DEP'' AS Value, ''Deposits'' AS Text');

@@ -371,3 +371,47 @@ CREATE TABLE FAS_tDayBook (
   DBID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20) NOT NULL, VchDt DATE NOT NULL, JVNo VARCHAR(20) NOT NULL, FASTxnID VARCHAR(20),
   GLHead VARCHAR(20) NOT NULL, DrCr CHAR(1) NOT NULL, Amt DECIMAL(18,2) NOT NULL, AcctBrID VARCHAR(20), PrdID VARCHAR(20),
   AcctID VARCHAR(30), Narration VARCHAR(200), SrcRef VARCHAR(60), CrtdBy VARCHAR(30), CrtdDt DATETIME, KEY (BrID, VchDt));
+
+-- Interest routines (OM_IntRoutine) and data integrity (OM_DataIntegrity). DEP_tIntCalc holds what the batch
+-- routines work out per account and period (FromDt, ToDt]: CalcCd INT interest calculated on PrinBaln at the account's
+-- rate (Status C calculated, P credited by a capitalisation of CapzDt, V its credit reversed, R a report only), ACR an
+-- interest accrual and ODI overdue interest on a matured deposit (P proposed and posted, V reversed), or a charge's
+-- calculation code (27: DDC collection charge; Baln the collections it is on, Days the days of collection). InsGrpID
+-- and RevGrpID name the instalment-ledger groups (OprBrID = the account's branch, BusnDt) that posted it and reversed
+-- it. Interest is credited by operation 120 (option type 3: IntBaln), paid out by 122, charges debited by 121 and
+-- accruals provided by 123/124 (option type 9: GL only). DEP_tSIDetl: standing instructions that post Amt to an
+-- account every FreqMnths months from NextDt up to EndDt (Status A active, C done), from the account TxnBrID,
+-- TxnPrdID, TxnAcctNo of another module.
+CREATE TABLE DEP_tIntCalc (
+  CalcID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL,
+  CalcCd VARCHAR(10) NOT NULL, CalcType VARCHAR(20) NOT NULL, FromDt DATE NOT NULL, ToDt DATE NOT NULL, ValueDt DATE,
+  Baln DECIMAL(18,2) NOT NULL, ROI DECIMAL(7,3), Days INT NOT NULL, Amt DECIMAL(18,2) NOT NULL, Status CHAR(1) NOT NULL,
+  CapzDt DATE, OprBrID VARCHAR(20), BusnDt DATE, InsGrpID INT, RevGrpID INT, CrtdBy VARCHAR(30), CrtdDt DATETIME,
+  LstModBy VARCHAR(30), LstModDt DATETIME, KEY (BrID, PrdID, AcctID, CalcCd));
+CREATE TABLE DEP_tSIDetl (
+  SIID INT AUTO_INCREMENT PRIMARY KEY, BrID VARCHAR(20) NOT NULL, PrdID VARCHAR(20) NOT NULL, AcctID VARCHAR(30) NOT NULL,
+  OprID VARCHAR(20) NOT NULL, GLHeadName VARCHAR(30) NOT NULL, SetlmntID VARCHAR(20) NOT NULL, Amt DECIMAL(18,2) NOT NULL,
+  CyID VARCHAR(10) NOT NULL DEFAULT 'INR', TxnBrID VARCHAR(20), TxnPrdID VARCHAR(20), TxnAcctNo VARCHAR(30),
+  FreqMnths INT NOT NULL DEFAULT 1, NextDt DATE NOT NULL, EndDt DATE, Status CHAR(1) NOT NULL DEFAULT 'A', LstExecDt DATE, InsGrpID INT,
+  CrtdBy VARCHAR(30), CrtdDt DATETIME, LstModBy VARCHAR(30), LstModDt DATETIME);
+-- DDC collection charge (calculation code 27): the open accounts of a collector (DDCNo) of a branch and product; the
+-- collections of an account in (FromDt, ToDt] (posted principal paid in with a DDCID); the VRD amount, the principal
+-- the account holds from its posted lines up to ToDt; the days with a collection in (FromDt, ToDt].
+DELIMITER //
+CREATE PROCEDURE CHRG_SGetDDCAccts(IN p_BrID VARCHAR(20), IN p_PrdID VARCHAR(20), IN p_CalcToDt DATE)
+  SELECT BrID, PrdID, AcctID, DDCNo, DepEffDt FROM DEP_tDepAcctMst
+  WHERE BrID = p_BrID AND PrdID = p_PrdID AND COALESCE(DDCNo, '') <> '' AND Approve = 'Y' AND AcctStatus = 'O' AND DepEffDt <= p_CalcToDt
+  ORDER BY AcctID //
+CREATE PROCEDURE CHRG_sGetDDCColnAmt(IN p_BrID VARCHAR(20), IN p_PrdID VARCHAR(20), IN p_AcctID VARCHAR(30), IN p_FromDt DATE, IN p_ToDt DATE)
+  SELECT COALESCE(SUM(l.TxnAmt), 0) AS Amt FROM DEP_tInstLdgr l LEFT JOIN SAM_tSetlmnt s ON s.SetlmntID = l.SetGLHeadID
+  WHERE l.BrID = p_BrID AND l.PrdID = p_PrdID AND l.AcctID = p_AcctID AND COALESCE(l.DDCID, '') <> '' AND l.Approve = 'Y' AND l.OptnTypeID = 1
+    AND COALESCE(s.TxnType, IF(l.SetGLHeadID LIKE 'T%', 'D', 'C')) = 'C' AND l.BusnDt > p_FromDt AND l.BusnDt <= p_ToDt //
+CREATE PROCEDURE CHRG_sGetDDCVRDAmt(IN p_BrID VARCHAR(20), IN p_PrdID VARCHAR(20), IN p_AcctID VARCHAR(30), IN p_FromDt DATE, IN p_ToDt DATE)
+  SELECT COALESCE(SUM(IF(COALESCE(s.TxnType, IF(l.SetGLHeadID LIKE 'T%', 'D', 'C')) = 'C', l.TxnAmt, -l.TxnAmt)), 0) AS Amt
+  FROM DEP_tInstLdgr l LEFT JOIN SAM_tSetlmnt s ON s.SetlmntID = l.SetGLHeadID
+  WHERE l.BrID = p_BrID AND l.PrdID = p_PrdID AND l.AcctID = p_AcctID AND l.Approve = 'Y' AND l.OptnTypeID = 1 AND l.BusnDt <= p_ToDt //
+CREATE PROCEDURE CHRG_sGetDDCDays(IN p_BrID VARCHAR(20), IN p_PrdID VARCHAR(20), IN p_AcctID VARCHAR(30), IN p_FromDt DATE, IN p_ToDt DATE)
+  SELECT COUNT(DISTINCT l.BusnDt) AS Days FROM DEP_tInstLdgr l
+  WHERE l.BrID = p_BrID AND l.PrdID = p_PrdID AND l.AcctID = p_AcctID AND COALESCE(l.DDCID, '') <> '' AND l.Approve = 'Y' AND l.OptnTypeID = 1
+    AND l.BusnDt > p_FromDt AND l.BusnDt <= p_ToDt //
+DELIMITER ;

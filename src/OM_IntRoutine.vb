@@ -273,7 +273,7 @@ Public Class OM_IntRoutine
             ElseIf strbranchid <> "" And strproductid <> "" And strAcctID <> "" Then
                 arrTemp = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strbranchid, strproductid, strAcctID, strCalcToDt, strValueDt, strCalcToDt, strUsrID)
             ElseIf strbranchid <> "" And strproductid <> "" Then
-                arrTemp = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strbranchid, strproductid, strCalcToDt, strValueDt, strLogDt, strCalcToDt)
+                arrTemp = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strbranchid, strproductid, strCalcToDt, strValueDt, strCalcToDt, strUsrID)
             ElseIf strproductid <> "" Then
                 arrTemp = ObjIntRoutine.FnIntRoutine(strUnqID, strCalcType, strproductid, strCalcToDt, strValueDt, strCalcToDt, strUsrID)
             End If

@@ -184,13 +184,15 @@ Public Class clsInstLdgrPosting
     End Function
 
     ''' <summary>
-    ''' The balance columns that a line of the option type changes by @amt (signed: + money in).
+    ''' The balance columns that a line of the option type changes by @amt (signed: + money in);
+    ''' type 3 is interest credited to the account by the interest routine, type 9 changes none.
     ''' </summary>
     Private Shared Function FnBalnSet(ByVal OptnTypeID As Integer) As String
         Select Case OptnTypeID
             Case 1 : Return "PrinBaln = PrinBaln + @amt, "
             Case 2 : Return "IntPaid = IntPaid - @amt, IntBaln = GREATEST(IntBaln + @amt, 0), "
             Case 8 : Return "PnlColl = PnlColl + @amt, "
+            Case 3 : Return "IntBaln = IntBaln + @amt, "
         End Select
         Return ""
     End Function
@@ -199,7 +201,7 @@ Public Class clsInstLdgrPosting
     ''' The next group id of the branch and date: sequence InsGrpID under 'OprBrID|yyyy-mm-dd',
     ''' defined from the sequence's shared row on the first group of the day.
     ''' </summary>
-    Private Function FnNextGrp(ByVal UnqID As String, ByVal OprBrID As String, ByVal BusnDt As Date) As Integer
+    Friend Function FnNextGrp(ByVal UnqID As String, ByVal OprBrID As String, ByVal BusnDt As Date) As Integer
         Dim strKey As String = OprBrID & "|" & BusnDt.ToString("yyyy-MM-dd")
         Dim Seq As New TTSeqCreator.DAComCon_SeqCreator()
         If CInt(DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM FRW_tSequence WHERE Purpose = 'InsGrpID' AND BrID = @br", "@br", strKey)) = 0 Then
