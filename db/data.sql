@@ -116,8 +116,8 @@ INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('V850', 'en-US', 'No certificate was issued for the account');
 INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES
 ('CRC01', 'N'), ('CRC02', 'Y'), ('DUP01', 'N'), ('DUP02', 'Y'), ('PMC01', 'N'), ('PMC02', 'Y');
-INSERT IGNORE INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('ReceiptID', '', 0, 1, 1, 999999);
-INSERT IGNORE INTO FRW_tListItem (Purpose, SqlText) VALUES
+INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal) VALUES ('ReceiptID', '', 0, 1, 1, 999999);
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('InvType', 'SELECT DISTINCT DocType AS Value, DocType AS Text FROM DEP_tRcptRegister ORDER BY DocType'),
 ('CertType', 'SELECT DISTINCT DocType AS Value, DocType AS Text FROM DEP_tRcptRegister ORDER BY DocType');
 
@@ -226,7 +226,7 @@ INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('V950', 'en-US', '| : the deposit has not matured yet'),
 ('V951', 'en-US', '| : the deposit is renewed already'),
 ('V952', 'en-US', '| : no renewal of this deposit');
-INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('V015', 'en-US', 'The record status could not be read'),
 ('Err004', 'en-US', 'Draft not saved'),
 ('Err007', 'en-US', 'Draft could not be removed; nothing was saved'),
@@ -236,9 +236,7 @@ INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('RNW01', 'N'), ('RNW02', 'Y')
 -- Daily deposit collectors (OM_DDCEnty, OM_ChangeDDCID, OM_DDCTxtFleGen, OM_DDCUpload, OM_DDCPosting): menus DDC, CDD
 -- and DDU, 01 without a checker, 02 with one (file generation DDG01 and posting DDP01 have none); collector numbers from
 -- sequence DDC (one for all branches); the branch's collectors as list DDC.
-INSERT IGNORE INTO FRW_tResource (ResID, LangID, ResText) VALUES
-('Err004', 'en-US', 'Draft not saved'),
-('Err007', 'en-US', 'Draft could not be removed; nothing was saved'),
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
 ('V023', 'en-US', '| is the collector of another DDC of the branch'),
 ('V136', 'en-US', 'The folder for collectors'' files (FTPDDCPath) does not exist'),
 ('V139', 'en-US', 'Download file generated for DDC |'),
@@ -255,3 +253,36 @@ INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('DDC01', 'N'), ('DDC02', 'Y')
 INSERT INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, Prefix, PadLen) VALUES ('DDC', '', 0, 1, 1, 999, 'DDC', 3);
 INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
 ('DDC', 'SELECT d.DDCNo AS Value, c.ApplntLName AS Text FROM DEP_tDDCEntity d JOIN CUS_tCusMst c ON c.CusID = d.CusID WHERE d.BrID = @p_BrID AND d.Approve = ''Y'' AND d.Deleted = ''N'' ORDER BY d.DDCNo');
+
+-- Interest routines (OM_IntRoutine, menu DIR01) and data integrity (OM_DataIntegrity, menu DIC01), both run without a
+-- checker. Operations of the batch routines with their options and settlements: 120 interest credited (BINT) or its
+-- credit reversed (TINT), 121 DDC collection charge (TDDC), 122 interest payout (to transfer), 123 interest accrual and
+-- 124 overdue-interest provision (BACR, reversed by TACR). Lists: products with accounts at the branch, product types.
+INSERT INTO FRW_tResource (ResID, LangID, ResText) VALUES
+('V970', 'en-US', 'No account has interest to calculate up to this date'),
+('V971', 'en-US', 'No interest was credited on this date to reverse'),
+('V972', 'en-US', 'No calculated interest is waiting to be credited'),
+('V973', 'en-US', 'No interest payout is due'),
+('V974', 'en-US', 'No standing instruction is due'),
+('V975', 'en-US', 'Accruals proposed earlier must be reversed first'),
+('V976', 'en-US', 'No accrual is waiting to be reversed'),
+('V977', 'en-US', 'No matured deposit has overdue interest to propose'),
+('V978', 'en-US', 'No DDC collection charge is due');
+INSERT INTO FRW_tMenuAuth (MnuID, AuthReq) VALUES ('DIR01', 'N'), ('DIC01', 'N');
+INSERT INTO SAM_tOprtnMst (OprtnID, OprtnName, OprtnType, PrdID, ShowApprop, RDPnlRate) VALUES
+('120', 'Interest credit', 'INTCAPZ', NULL, 'N', 0), ('121', 'DDC collection charge', 'CHARGES', NULL, 'N', 0),
+('122', 'Interest payout', 'INTPAYOUT', NULL, 'N', 0), ('123', 'Interest accrual', 'ACCRUAL', NULL, 'N', 0),
+('124', 'Overdue interest provision', 'ACCRUAL', NULL, 'N', 0);
+INSERT INTO SAM_tOprtnOptn (OprtnID, GLHeadName, OptnTypeID, OptnName, GLHeadID, MainHead, SeqNo) VALUES
+('120', 'INT', 3, 'Interest credited', 'GL2105', 'Y', 1), ('121', 'PRIN', 1, 'Principal', 'GL2301', 'Y', 1),
+('122', 'INT', 2, 'Interest paid', 'GL2105', 'Y', 1), ('123', 'ACR', 9, 'Interest accrued', 'GL2106', 'Y', 1),
+('124', 'ODI', 9, 'Overdue interest', 'GL2107', 'Y', 1);
+INSERT INTO SAM_tSetlmnt (SetlmntID, SetlmntName, TxnType, GLHeadIdCD, GLHead, GLHeadGrp, VchType, AutoCr, IDHID) VALUES
+('BINT', 'Interest credited', 'C', 'GL', 'GL5101', 'JV', 'TR', 'N', NULL),
+('TINT', 'Interest credit reversed', 'D', 'GL', 'GL5101', 'JV', 'TR', 'N', NULL),
+('TDDC', 'DDC collection charge', 'D', 'GL', 'GL4201', 'JV', 'TR', 'N', NULL),
+('BACR', 'Interest provided', 'C', 'GL', 'GL5101', 'JV', 'TR', 'N', NULL),
+('TACR', 'Interest provision reversed', 'D', 'GL', 'GL5101', 'JV', 'TR', 'N', NULL);
+INSERT INTO FRW_tListItem (Purpose, SqlText) VALUES
+('IRPRD', 'SELECT p.PrdID AS Value, p.PrdDesc AS Text FROM SAM_tProductMst p WHERE p.Approve = ''Y'' AND EXISTS (SELECT 1 FROM DEP_tDepAcctMst a WHERE a.PrdID = p.PrdID AND a.BrID = @p_BrID) ORDER BY p.PrdID'),
+('DIPRDTYPE', 'SELECT ''DEP'' AS Value, ''Deposits'' AS Text');

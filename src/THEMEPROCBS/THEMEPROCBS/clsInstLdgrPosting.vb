@@ -184,13 +184,15 @@ Public Class clsInstLdgrPosting
     End Function
 
     ''' <summary>
-    ''' The balance columns that a line of the option type changes by @amt (signed: + money in).
+    ''' The balance columns that a line of the option type changes by @amt (signed: + money in);
+    ''' type 3 is interest credited to the account by the interest routine, type 9 changes none.
     ''' </summary>
     Private Shared Function FnBalnSet(ByVal OptnTypeID As Integer) As String
         Select Case OptnTypeID
             Case 1 : Return "PrinBaln = PrinBaln + @amt, "
             Case 2 : Return "IntPaid = IntPaid - @amt, IntBaln = GREATEST(IntBaln + @amt, 0), "
             Case 8 : Return "PnlColl = PnlColl + @amt, "
+            Case 3 : Return "IntBaln = IntBaln + @amt, "
         End Select
         Return ""
     End Function
