@@ -885,6 +885,7 @@ Public Class OM_LienMarking
                         TxnFlag = False
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        StrRet(0) = "0"
                         TxnFlag = False
                     End If
             End Select

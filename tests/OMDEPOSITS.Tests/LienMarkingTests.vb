@@ -58,7 +58,8 @@ Public Class LienMarkingTests
         Assert.Contains("LienCancDt=""15-12-2026""", Val(New OM_LienMarking().FnFetchFrmDB(LXml("V", "LIN01", ID))(1), "GrdLienDetails_GrdXml"))
         Dim Hist As String = CStr(Scalar("SELECT MAX(HistID) FROM SAM_tLienRefDet_H WHERE AcctID = @p0", ID))
         Assert.Contains("LienCancDt=""""", Val(New OM_LienMarking().FnFetchFrmDB(LXml("H", "LIN01", ID, Hdu:=Hist))(1), "GrdLienDetails_GrdXml"))
-        Assert.Equal("V099", Msgs(New OM_LienMarking().FnDeleteFrmDB(LXml("D", "LIN01", ID))(1)))
+        Dim Refused() As String = New OM_LienMarking().FnDeleteFrmDB(LXml("D", "LIN01", ID))
+        Assert.Equal({"0", "V099"}, {Refused(0), Msgs(Refused(1))})
     End Sub
 
     <Fact>
