@@ -10,11 +10,7 @@ Public MustInherit Class AcctPartyTests
     Protected ReadOnly Acct As String = "T" & DateTime.Now.Ticks.ToString()
 
     Protected Sub New()
-        Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(strDir, "examples/AcctParties.sql"))
-            strDir = Path.GetDirectoryName(strDir.TrimEnd("/"c, "\"c))
-        Loop
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/AcctParties.sql")))
+        Scalar(Example("AcctParties.sql"))
         Scalar("INSERT INTO DEP_tDepAcctMst (BrID, PrdID, AcctID, CusID, ApplntLName, AccType, Approve) VALUES ('001', 'FD01', @p0, 'C001', 'Asha Rao', 'JNTLY', 'Y')", Acct)
     End Sub
 

@@ -9,13 +9,9 @@ Imports OM_DEPOSITS.OM_Deposit
 Friend Module AcctSetup
 
     Public Function NewAccts() As String()
-        Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(strDir, "examples/AccountChanges.sql"))
-            strDir = Path.GetDirectoryName(strDir.TrimEnd("/"c, "\"c))
-        Loop
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/DepAcctCreation/setup.sql")))
+        Scalar(Example("DepAcctCreation/setup.sql"))
         Dim ID As Long = CLng(Scalar("SELECT COALESCE(MAX(CAST(AcctID AS UNSIGNED)), 900000) + 1 FROM DEP_tDepAcctMst WHERE AcctID LIKE '9%'"))
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/AccountChanges.sql")).Replace("900001", CStr(ID)).Replace("900002", CStr(ID + 1)))
+        Scalar(Example("AccountChanges.sql").Replace("900001", CStr(ID)).Replace("900002", CStr(ID + 1)))
         Return {CStr(ID), CStr(ID + 1)}
     End Function
 

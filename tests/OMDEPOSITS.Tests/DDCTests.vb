@@ -15,14 +15,10 @@ Public Class DDCTests
     Private Const EntCtl As String = "OpBrID=;BusnsDate=;Add=;Address="
 
     Public Sub New()
-        Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(strDir, "examples/DDC.sql"))
-            strDir = Path.GetDirectoryName(strDir.TrimEnd("/"c, "\"c))
-        Loop
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/DDC.sql")))
+        Scalar(Example("DDC.sql"))
         Dim strUp As String = ConfigurationManager.AppSettings("FTPDDCPath") & "001/Upload"
         Directory.CreateDirectory(strUp)
-        For Each strFile As String In Directory.GetFiles(Path.Combine(strDir, "examples/DDCUpload"), "coll*.xml")
+        For Each strFile As String In Directory.GetFiles(Path.Combine(ExamplesDir(), "DDCUpload"), "coll*.xml")
             File.Copy(strFile, Path.Combine(strUp, Path.GetFileName(strFile)), True)
         Next
     End Sub

@@ -17,11 +17,7 @@ Public Class DepAcctCreationTests
     Private Const Roi As String = "<NewDataSet><Table ROI=""7.000"" NETROI=""7.000"" /></NewDataSet>"
 
     Public Sub New()
-        Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(strDir, "examples/DepAcctCreation/setup.sql"))
-            strDir = Path.GetDirectoryName(strDir.TrimEnd("/"c, "\"c))
-        Loop
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/DepAcctCreation/setup.sql")))
+        Scalar(Example("DepAcctCreation/setup.sql"))
     End Sub
 
     Private Function Params(ByVal Calc As String) As String

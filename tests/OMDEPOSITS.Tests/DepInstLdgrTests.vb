@@ -12,12 +12,8 @@ Public Class DepInstLdgrTests
 
     Public Sub New()
         Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("hi-IN")
-        Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(strDir, "examples/DepInstLdgr/setup.sql"))
-            strDir = Path.GetDirectoryName(strDir.TrimEnd("/"c, "\"c))
-        Loop
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/DepAcctCreation/setup.sql")))
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/DepInstLdgr/setup.sql")))
+        Scalar(Example("DepAcctCreation/setup.sql"))
+        Scalar(Example("DepInstLdgr/setup.sql"))
     End Sub
 
     ''' <summary>

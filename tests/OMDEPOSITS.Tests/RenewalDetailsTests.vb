@@ -11,12 +11,8 @@ Public Class RenewalDetailsTests
 
     Public Sub New()
         Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("hi-IN")
-        Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(strDir, "examples/RenewalDetails/setup.sql"))
-            strDir = Path.GetDirectoryName(strDir.TrimEnd("/"c, "\"c))
-        Loop
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/DepAcctCreation/setup.sql")))
-        Scalar(File.ReadAllText(Path.Combine(strDir, "examples/RenewalDetails/setup.sql")))
+        Scalar(Example("DepAcctCreation/setup.sql"))
+        Scalar(Example("RenewalDetails/setup.sql"))
     End Sub
 
     ''' <summary>

@@ -1,5 +1,6 @@
 Imports System.Configuration
 Imports System.Globalization
+Imports System.IO
 Imports MySqlConnector
 
 ''' <summary>
@@ -46,6 +47,24 @@ Public Module Req
     ''' </summary>
     Public Function Val(ByVal Reply As String, ByVal Name As String) As String
         Return XElement.Parse(Reply).Descendants(Name).Select(Function(e) e.Value).FirstOrDefault()
+    End Function
+
+    ''' <summary>
+    ''' The repository's examples folder, found upwards from the test binaries.
+    ''' </summary>
+    Public Function ExamplesDir() As String
+        Dim strDir As String = AppDomain.CurrentDomain.BaseDirectory
+        Do Until Directory.Exists(Path.Combine(strDir, "examples"))
+            strDir = Path.GetDirectoryName(strDir.TrimEnd("/"c, "\"c))
+        Loop
+        Return Path.Combine(strDir, "examples")
+    End Function
+
+    ''' <summary>
+    ''' The text of a file of the examples folder (e.g. a screen's setup.sql).
+    ''' </summary>
+    Public Function Example(ByVal RelPath As String) As String
+        Return File.ReadAllText(Path.Combine(ExamplesDir(), RelPath))
     End Function
 
     Public Function Scalar(ByVal Sql As String, ByVal ParamArray Prms() As Object) As Object
