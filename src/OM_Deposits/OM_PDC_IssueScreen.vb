@@ -580,10 +580,14 @@ Public Class OM_PDC_IssueScreen
                     BrandingID = "Y"
                     objbl.ScrXmlSchema = _ScrXmlSchema
                     objbl.ScrXmlCaption = _ScrXmlCaption
-                    strxml = objtheysdll.FnDSToXML(ds)
 
                     D = ds.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo")
                     D = FuncGenCodeChk(strunqid, D, "PDCIssue", strBrID)
+                    ds.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo") = D
+                    dsobj.Tables("SAM_tPDC").Rows(0).Item("PDCReceiptRefNo") = D
+                    strscreenxml = objthedll.FnDSToXML(dsobj)
+                    strScrMnVal = strAcctID + "|" + CStr(D)
+                    strxml = objtheysdll.FnDSToXML(ds)
                     strxml = Replace(strxml, "&gt;", ">")
                     strxml = Replace(strxml, "&lt;", "<")
                     TxnFlag = True
@@ -624,7 +628,7 @@ Public Class OM_PDC_IssueScreen
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", "en-US", "MSG"), "")
                     StrRet(0) = "0"
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                    Return StrLclRet
+                    Return StrRet
                 Case "A"
                     ds = objthedll.FnXMLToDS(strscreenxml, "")
                     Dim StrLclApp() As String
@@ -702,7 +706,7 @@ Public Class OM_PDC_IssueScreen
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", "en-US", "MSG"), "")
                     StrRet(0) = "0"
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
-                    Return StrLclRet
+                    Return StrRet
                 Case Else
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     Return StrRet
@@ -954,8 +958,8 @@ Public Class OM_PDC_IssueScreen
             End If
             dtmsg = objtheysdll.FnXMLToDS(strres(1), "")
             If ctrlname = "TXTMICRNO" And Eventname = "TextChanged" Then
-                ds.Tables("SAM_tPDC").Rows(0).Item("BankName") = dtmsg.Tables("Table").Rows(0).Item("DraweeBankName")
-                ds.Tables("SAM_tPDC").Rows(0).Item("DraweeBranch") = dtmsg.Tables("Table").Rows(0).Item("BranchName")
+                ds.Tables("SAM_tPDC").Rows(0).Item("BankName") = If(strres(0) = "-1", dtmsg.Tables("Table").Rows(0).Item("DraweeBankName"), "")
+                ds.Tables("SAM_tPDC").Rows(0).Item("DraweeBranch") = If(strres(0) = "-1", dtmsg.Tables("Table").Rows(0).Item("BranchName"), "")
             End If
             StrRet(0) = "-1"
             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

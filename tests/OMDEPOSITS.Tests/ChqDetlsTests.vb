@@ -155,6 +155,32 @@ Public Class IssuePaymentChqDetlsTests
         Assert.Equal("R", Scalar("SELECT Status FROM FRW_tUnAuth WHERE UnAuthID = @p0", ChqQueueID("IPC02", Acct, ID)))
     End Sub
 
+    ''' <summary>
+    ''' A change of an approved issue (or stop request) on IPC02 (SPC02) waits: the instruction
+    ''' keeps its cheques and approval, so the issue's cheques can still be stopped and the stop
+    ''' still holds (V800); the approval applies the change (cheque 102 dropped); a rejected change
+    ''' leaves the instruction approved as it was.
+    ''' </summary>
+    <Theory>
+    <InlineData("I", "IPC02", "-1")>
+    <InlineData("S", "SPC02", "0")>
+    Public Sub ChangeOnCheckerMenu_WaitsForApproval_RejectKeepsApproved(ByVal Kind As String, ByVal Mnu As String, ByVal StopStatus As String)
+        Dim ID As String = Issue(Acct, "101,102,103")
+        If Kind = "S" Then ID = Val(StopChqs(Acct, "101,102")(1), "InstruId")
+        Dim Save As Func(Of String, String, String()) = Function(Tag, Chqs) If(Kind = "I",
+            New OM_IssuePaymentChqDetls().FnSetToDB(CXml(Tag, Mnu, Acct, ID, Chqs, Usr:=If(Tag = "MC", "MAKER", "CHECKER")), False),
+            New OM_StopPaymentChqDetls().FnSetToDB(CXml(Tag, Mnu, Acct, ID, Chqs, Usr:=If(Tag = "MC", "MAKER", "CHECKER")), False))
+        Dim Before As String = Leaves(Kind, ID)
+        Assert.Equal("-1", Save("MC", "101")(0))
+        Assert.Equal("Y|Y|" & Before, Instr(Kind, ID, "Approve, SendToEdit") & "|" & Leaves(Kind, ID))
+        Assert.Equal(StopStatus, StopChqs(Acct, "102")(0))
+        Assert.Equal("P003", Msgs(Save("A", "")(1)))
+        Assert.Equal("Y|N|101", Instr(Kind, ID, "Approve, SendToEdit") & "|" & Leaves(Kind, ID))
+        Assert.Equal("-1", Save("MC", "101,103")(0))
+        Assert.Equal("P004", Msgs(Save("R", "")(1)))
+        Assert.Equal("Y|N|N|101", Instr(Kind, ID, "Approve, SendToEdit, Reject") & "|" & Leaves(Kind, ID))
+    End Sub
+
     <Fact>
     Public Sub DraftSaveLoadUpdate_KeepsOneDraft()
         Dim Reply() As String = New OM_IssuePaymentChqDetls().FnSetToDB(CXml("NF", "IPC01", Acct, "", "101"), False)

@@ -146,6 +146,18 @@ Public Class PDCIssueScreenTests
     End Sub
 
     <Fact>
+    Public Sub ApprovedReceipt_ChangeAndReject_RefusedLeaveItApproved()
+        Dim Ref As String = NewRcpt("PDC01")
+        For Each Tag As String In {"MC", "R"}
+            Dim Reply() As String = New OM_PDC_IssueScreen().FnSetToDB(PXml(Tag, "PDC02", Ref, "15-03-2027", Usr:="CHECKER"), False)
+            Assert.Equal({"0", "E001"}, {Reply(0), Msgs(Reply(1))})
+        Next
+        Assert.Equal("Y|N|N", Rcpt(Ref, "Approve, Reject, SendToEdit"))
+        Assert.Equal("15-06-2027", CDate(Scalar("SELECT MAX(ChequeDt) FROM SAM_tPDCDetl WHERE AcctID = @p0 AND PDCReceiptRefNo = @p1", Acct, Ref)).ToString("dd-MM-yyyy"))
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM SAM_tPDC_H WHERE AcctID = @p0", Acct))
+    End Sub
+
+    <Fact>
     Public Sub Delete_RemovesReceiptsOfAccount()
         NewRcpt("PDC01")
         NewRcpt("PDC01")
@@ -158,6 +170,19 @@ Public Class PDCIssueScreenTests
     Public Sub MICRChanged_FillsBankAndBranch()
         Dim Reply() As String = New OM_PDC_IssueScreen().FnCallFrmUIEvent(PXml("N", "PDC01").Replace("State Bank", "").Replace(">Fort<", "><"), "TXTMICRNO", "TextChanged")
         Assert.Equal({"State Bank", "Fort, Mumbai"}, {Val(Reply(1), "BankName"), Val(Reply(1), "DraweeBranch")})
+    End Sub
+
+    ''' <summary>
+    ''' An unknown MICR code leaves bank and branch empty; a save under a number taken since the
+    ''' preview stores the next one.
+    ''' </summary>
+    <Fact>
+    Public Sub UnknownMICRAndTakenNumber_AnswerWithoutCrash()
+        Dim Reply() As String = New OM_PDC_IssueScreen().FnCallFrmUIEvent(PXml("N", "PDC01").Replace("400002001", "999999999"), "TXTMICRNO", "TextChanged")
+        Assert.Equal({"-1", "", ""}, {Reply(0), Val(Reply(1), "BankName"), Val(Reply(1), "DraweeBranch")})
+        Dim Ref As String = NewRcpt("PDC01")
+        Reply = New OM_PDC_IssueScreen().FnSetToDB(PXml("NC", "PDC01", Ref), False)
+        Assert.Equal({"-1", CStr(CLng(Ref) + 1), "Y"}, {Reply(0), Val(Reply(1), "PDCReceiptRefNo"), Rcpt(CStr(CLng(Ref) + 1), "Approve")})
     End Sub
 
     <Fact>

@@ -46,8 +46,10 @@ Friend Class ChqInstr
     End Function
 
     ''' <summary>
-    ''' By the XML's evOprtnTag: D deletes the instruction, R marks it rejected, MC and A write the
-    ''' columns it carries (never CrtdBy, CrtdDt) and replace the leaves when the grid has rows.
+    ''' By the XML's evOprtnTag: D deletes the instruction; R marks it rejected, or, when it is
+    ''' approved, only ends its pending change; an MC waiting for the checker (SendToEdit Y) only
+    ''' marks it (SendToEdit, LstModBy, LstModDt); MC and A write the columns it carries (never
+    ''' CrtdBy, CrtdDt) and replace the leaves when the grid has rows.
     ''' "0" when there is no such instruction, or a stop is refused as on insert.
     ''' </summary>
     Friend Function FnUpd(ByVal UnqID As String, ByVal XMLStr As String) As String()
@@ -62,10 +64,15 @@ Friend Class ChqInstr
                 DAComCon.FnExecute(UnqID, "DELETE FROM SAM_tIssueChqLeafDetl WHERE " & KeyWhere, Prms)
                 Cnt = DAComCon.FnExecute(UnqID, "DELETE FROM " & Hdr & " WHERE " & KeyWhere, Prms)
             Case "R"
-                Cnt = DAComCon.FnExecute(UnqID, "UPDATE " & Hdr & " SET Reject = 'Y', LstModBy = @by, LstModDt = @dt WHERE " & KeyWhere,
+                Cnt = DAComCon.FnExecute(UnqID, "UPDATE " & Hdr & " SET Reject = IF(Approve = 'Y', Reject, 'Y'), SendToEdit = IF(Approve = 'Y', 'N', SendToEdit), LstModBy = @by, LstModDt = @dt WHERE " & KeyWhere,
                     Prms.Concat({"@by", Row("LstModBy"), "@dt", CDate(Row("LstModDt"))}).ToArray())
             Case Else
                 If Not FnStoppable(UnqID, Row, Leaves, ColnEntVar, RetArr(1)) Then Return {"0", RetArr(1), Nothing}
+                If Row.Table.Columns.Contains("SendToEdit") AndAlso Row("SendToEdit").ToString() = "Y" Then
+                    Cnt = DAComCon.FnExecute(UnqID, "UPDATE " & Hdr & " SET SendToEdit = 'Y', LstModBy = @by, LstModDt = @dt WHERE " & KeyWhere,
+                        Prms.Concat({"@by", Row("LstModBy"), "@dt", CDate(Row("LstModDt"))}).ToArray())
+                    Exit Select
+                End If
                 For Each strCol As String In {"CrtdBy", "CrtdDt"}
                     If Row.Table.Columns.Contains(strCol) Then Row.Table.Columns.Remove(strCol)
                 Next

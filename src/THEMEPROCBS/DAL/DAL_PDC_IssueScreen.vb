@@ -36,7 +36,7 @@ Public Class DAL_PDC_IssueScreen
     ''' <summary>
     ''' N: the cheque schedule of the header, stored nowhere ("0" when the header gives none).
     ''' A: approves the receipt (ApprvdBy and LstApprvdBy are the XML's CrtdBy, the approver), or
-    ''' inserts it approved when it is not stored. R: marks it rejected.
+    ''' inserts it approved when it is not stored. R: marks it rejected; "0" when it is approved.
     ''' </summary>
     Public Function FnInsertPDC1(ByVal UnqID As String, ByVal BrID As String, ByVal XMLStr As String, ByVal Mode As String) As String()
         Dim Hdr As DataRow = FnXRow(XMLStr, "SAM_tPDC")
@@ -53,7 +53,7 @@ Public Class DAL_PDC_IssueScreen
                                       "ApprvdBy = @by, ApprvdDt = @dt WHERE " & KeyWhere, Prms) > 0 Then Return FnStatus(True)
                 Return FnUpdate(UnqID, XMLStr)
             Case Else
-                Return FnStatus(DAComCon.FnExecute(UnqID, "UPDATE SAM_tPDC SET Reject = 'Y', Approve = 'N', SendToEdit = 'N', LstModBy = @by, LstModDt = @dt WHERE " & KeyWhere,
+                Return FnStatus(DAComCon.FnExecute(UnqID, "UPDATE SAM_tPDC SET Reject = 'Y', Approve = 'N', SendToEdit = 'N', LstModBy = @by, LstModDt = @dt WHERE COALESCE(Approve, 'N') <> 'Y' AND " & KeyWhere,
                     FnKeyPrms(Hdr).Concat({"@by", FnFld(Hdr, "CrtdBy"), "@dt", CDate(FnFld(Hdr, "CrtdDt"))}).ToArray()) > 0)
         End Select
     End Function
@@ -139,10 +139,11 @@ Public Class DAL_PDC_IssueScreen
     ''' <summary>
     ''' Updates the receipt's columns that the XML carries, after keeping it in SAM_tPDC_H, and
     ''' replaces its cheques by those of the XML (see FnCheques), if any; "0" when there is no
-    ''' such receipt.
+    ''' such receipt or it is approved (see FnPDCchk_ForModify).
     ''' </summary>
     Public Function FnupdatePDC(ByVal UnqID As String, ByVal BrID As String, ByVal XMLStr As String, ByVal Mode As String) As String()
         Dim Hdr As DataRow = FnXRow(XMLStr, "SAM_tPDC")
+        If FnPDCchk_ForModify(UnqID, FnFld(Hdr, "BrID"), FnFld(Hdr, "PrdID"), FnFld(Hdr, "AcctID"), FnFld(Hdr, "PDCReceiptRefNo")) <> "-1" Then Return FnStatus(False)
         DAComCon.FnExecute(UnqID, "INSERT INTO SAM_tPDC_H SELECT NULL, t.* FROM SAM_tPDC t WHERE " & KeyWhere, FnKeyPrms(Hdr))
         If DAComCon.FnUpdRow(UnqID, "SAM_tPDC", Hdr, "BrID", "PrdID", "AcctID", "PDCReceiptRefNo") = 0 Then Return FnStatus(False)
         Dim dtChq As DataTable = FnCheques(XMLStr, Hdr)
