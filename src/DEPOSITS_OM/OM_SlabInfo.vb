@@ -243,6 +243,7 @@ Public Class OM_SlabInfo
                     Arr(0) = "0"
                 End If
             Else
+                StrErrMsg = retArr(1)
                 objTxn.FuncRollbackTransaction(strUnqID)
                 strTxnFlg = "N"
                 Arr(0) = "0"

@@ -677,10 +677,9 @@ Namespace OM_DEPOSITS
 
                         dsAuth = objthedll.FnXMLToDS(strxml)
 
-                        ' Every slab row in the queued copy is marked U, whatever status it had in
-                        ' the request.
+                        ' Every slab row in the queued copy but a deleted one (D) is marked U.
                         For i = 0 To dsAuth.Tables(0).Rows.Count - 1
-                            dsAuth.Tables(0).Rows(i).Item("GrdRecStatus") = "U"
+                            If dsAuth.Tables(0).Rows(i).Item("GrdRecStatus") <> "D" Then dsAuth.Tables(0).Rows(i).Item("GrdRecStatus") = "U"
                         Next i
                         strxml = objthedll.FnDSToXML(dsAuth)
                         dsobj.Tables("TBLCONTROL").Rows(0)("GrdIRDET_GrdXml") = strxml

@@ -527,7 +527,7 @@ Public Class OM_PrdIRDetl
                     dschk = objthedll.FnXMLToDS(strxml, "")
 
                     For i = 0 To dschk.Tables(0).Rows.Count - 1
-                        dschk.Tables(0).Rows(i)("GrdRecStatus") = "U"
+                        If dschk.Tables(0).Rows(i)("GrdRecStatus") <> "D" Then dschk.Tables(0).Rows(i)("GrdRecStatus") = "U"
 
                     Next
 

@@ -531,7 +531,7 @@ Public Class OM_ProdCharges
 
                     ds_seq = objthedll.FnXMLToDS(strxml, "")
                     For i = 0 To ds_seq.Tables(0).Rows.Count - 1
-                        ds_seq.Tables(0).Rows(i)("GrdRecStatus") = "U"
+                        If ds_seq.Tables(0).Rows(i)("GrdRecStatus") <> "D" Then ds_seq.Tables(0).Rows(i)("GrdRecStatus") = "U"
                     Next
 
                     strxml = objthedll.FnDSToXML(ds_seq)

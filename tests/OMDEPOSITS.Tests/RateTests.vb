@@ -146,6 +146,7 @@ Public MustInherit Class GridScreenTests
     <Theory>
     <InlineData(1, "6")>
     <InlineData(0, "x")>
+    <InlineData(0, "")>
     Public Sub SaveNew_WrongSlabTypeOrRate_RefusedV002(ByVal Slab As Integer, ByVal Rate As String)
         Dim Reply() As String = Save(Req("NC", Rows:=GrdRow(Slabs()(Slab), Rate)))
         Assert.Equal({"0", "V002"}, {Reply(0), Msgs(Reply(1))})
@@ -181,11 +182,21 @@ Public MustInherit Class GridScreenTests
     Public Sub SaveModify_WithChecker_AppliesChangeOnApproval()
         SaveNew("02")
         Save(Req("A", "02", "CHECKER"))
-        Dim Reply() As String = Save(Req("MC", "02", HdrID:=CStr(HdrVal(IDCol)), Rows:=TwoRows("8")))
+        Dim Reply() As String = Save(Req("MC", "02", HdrID:=CStr(HdrVal(IDCol)), Rows:=GrdRow(Slabs()(0), "5", "U") & GrdRow(Slabs()(0), "6", "D") & GrdRow(Slabs()(0), "8")))
         Assert.Equal({"-1", "P001"}, {Reply(0), Msgs(Reply(1))})
-        Assert.Equal("Y|Y|6", HdrVal("Approve, SendToEdit") & "|" & Rates().ToString().Split(","c)(1))
+        Assert.Equal("Y|Y|5,6", HdrVal("Approve, SendToEdit") & "|" & Rates().ToString())
         Assert.Equal("P003", Msgs(Save(Req("A", "02", "CHECKER"))(1)))
         Assert.Equal("Y|N|5,8", HdrVal("Approve, SendToEdit") & "|" & Rates().ToString())
+    End Sub
+
+    <Fact>
+    Public Sub RejectedChange_LeavesRecordApproved_DeleteRefusedV099()
+        SaveNew()
+        Save(Req("MC", "02", HdrID:=CStr(HdrVal(IDCol)), Rows:=TwoRows("8")))
+        Assert.Equal("P004", Msgs(Save(Req("R", "02", "CHECKER"))(1)))
+        Assert.Equal("Y|N|Y|5,6", HdrVal("Approve, SendToEdit, Reject") & "|" & Rates().ToString())
+        Dim Reply() As String = Delete(Req("D", "02"))
+        Assert.Equal({"0", "V099", "Y"}, {Reply(0), Msgs(Reply(1)), HdrVal("Approve")})
     End Sub
 
     <Fact>

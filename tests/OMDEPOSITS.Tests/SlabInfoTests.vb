@@ -65,9 +65,9 @@ Public Class SlabInfoTests
     <InlineData("SlabID=1;SlabType=Days", "V701")>
     <InlineData("SlabID=1;SlabType=Amount;LowerLimitAmt=x;UpperLimitAmt=10", "V002")>
     <InlineData("SlabID=1;SlabType=Percentage;LowerLimitPerc=5;UpperLimitPerc=5", "V702")>
-    Public Sub SaveNew_BrokenRange_Refused(ByVal Fields As String, ByVal MsgID As String)
+    Public Sub SaveNew_BrokenRange_RefusedWithRequest(ByVal Fields As String, ByVal MsgID As String)
         Dim Reply() As String = New OM_SlabInfo().FnSetToDB(Xml("NC", "SLB01", "MAKER", Slab, Fields), False)
-        Assert.Equal({"0", MsgID}, {Reply(0), Msgs(Reply(1))})
+        Assert.Equal({"0", MsgID, "NC", "1"}, {Reply(0), Msgs(Reply(1)), Val(Reply(1), "evOprtnTag"), Val(Reply(1), "SlabID")})
     End Sub
 
     <Fact>
@@ -98,9 +98,11 @@ Public Class SlabInfoTests
     End Sub
 
     <Fact>
-    Public Sub View_UnknownSlab_RefusedV002()
+    Public Sub ViewOrDelete_UnknownSlab_RefusedV002WithRequest()
         Dim Reply() As String = New OM_SlabInfo().FnFetchFrmDB(Xml("V", "SLB01", "MAKER", Slab, "SlabID=999999"))
-        Assert.Equal({"0", "V002"}, {Reply(0), Msgs(Reply(1))})
+        Assert.Equal({"0", "V002", "999999"}, {Reply(0), Msgs(Reply(1)), Val(Reply(1), "SlabID")})
+        Reply = New OM_SlabInfo().FnDeleteFrmDB(Xml("D", "SLB01", "MAKER", Slab, "SlabID=999999"))
+        Assert.Equal({"0", "V002", "999999"}, {Reply(0), Msgs(Reply(1)), Val(Reply(1), "SlabID")})
     End Sub
 
     <Fact>
@@ -135,6 +137,24 @@ Public Class SlabInfoTests
         Call New OM_SlabInfo().FnSetToDB(Xml("R", "SLB02", "CHECKER", Slab, Dur(ID, "0", "1")), False)
         Assert.Equal("V040", Msgs(New OM_SlabInfo().FnSetToDB(Xml("A", "SLB02", "CHECKER", Slab, "SlabID=" & ID), False)(1)))
         Assert.Equal("N", Scalar("SELECT Approve FROM SAM_tSlabInfo WHERE SlabID = @p0", ID))
+    End Sub
+
+    <Fact>
+    Public Sub SaveModify_WithChecker_MarksOnlyUntilApproval()
+        Dim ID As String = NewSlab("SLB01")
+        Dim Before As Object = Scalar("SELECT CONCAT_WS('|', SlabDetail, UpperLmtYrs, Approve, Reject) FROM SAM_tSlabInfo WHERE SlabID = @p0", ID)
+        Assert.Equal("-1", New OM_SlabInfo().FnSetToDB(Xml("MC", "SLB02", "MAKER", Slab, Dur(ID, "0", "5")), False)(0))
+        Assert.Equal(Before & "|Y|MAKER", Scalar("SELECT CONCAT_WS('|', SlabDetail, UpperLmtYrs, Approve, Reject, SendToEdit, LstModBy) FROM SAM_tSlabInfo WHERE SlabID = @p0", ID))
+        Assert.Equal("P003", Msgs(New OM_SlabInfo().FnSetToDB(Xml("A", "SLB02", "CHECKER", Slab, "SlabID=" & ID), False)(1)))
+        Assert.Equal("0-5 Years|Y|N", Scalar("SELECT CONCAT_WS('|', SlabDetail, Approve, SendToEdit) FROM SAM_tSlabInfo WHERE SlabID = @p0", ID))
+    End Sub
+
+    <Fact>
+    Public Sub RejectedChange_LeavesSlabApproved()
+        Dim ID As String = NewSlab("SLB01")
+        Call New OM_SlabInfo().FnSetToDB(Xml("MC", "SLB02", "MAKER", Slab, Dur(ID, "0", "5")), False)
+        Assert.Equal("P004", Msgs(New OM_SlabInfo().FnSetToDB(Xml("R", "SLB02", "CHECKER", Slab, Dur(ID, "0", "5")), False)(1)))
+        Assert.Equal("0-1 Years|1|Y|N|Y", Scalar("SELECT CONCAT_WS('|', SlabDetail, UpperLmtYrs, Approve, SendToEdit, Reject) FROM SAM_tSlabInfo WHERE SlabID = @p0", ID))
     End Sub
 
     <Fact>

@@ -90,9 +90,19 @@ Public Class SplRateDetlTests
         Save(Req("NC", "SPR02"))
         Save(Req("A", "SPR02", "CHECKER"))
         Save(Req("MC", "SPR02", Rate:="0.75"))
-        Assert.Equal("0.50|Y", RateVal("SplRate, SendToEdit"))
+        Assert.Equal("0.50|Y|Y", RateVal("SplRate, Approve, SendToEdit"))
         Assert.Equal("P003", Msgs(Save(Req("A", "SPR02", "CHECKER"))(1)))
         Assert.Equal("0.75|Y|N", RateVal("SplRate, Approve, SendToEdit"))
+    End Sub
+
+    <Fact>
+    Public Sub RejectedChange_LeavesRateApproved_DeleteRefusedV099()
+        Save(Req("NC"))
+        Save(Req("MC", "SPR02", Rate:="0.75"))
+        Assert.Equal("P004", Msgs(Save(Req("R", "SPR02", "CHECKER"))(1)))
+        Assert.Equal("0.50|Y|N|Y", RateVal("SplRate, Approve, SendToEdit, Reject"))
+        Dim Reply() As String = New OM_SplRateDetl().FnDeleteFrmDB(Req("D", "SPR02"))
+        Assert.Equal({"0", "V099", "Y"}, {Reply(0), Msgs(Reply(1)), RateVal("Approve")})
     End Sub
 
     <Fact>

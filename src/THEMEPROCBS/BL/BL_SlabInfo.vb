@@ -2,7 +2,8 @@ Imports THEMEPROCBSFRW.FRW
 
 Namespace THEMEPROCBS
 ''' <summary>
-''' Rules of the slab screen. Results: "-1" passed, "0" refused with the messages in (1).
+''' Rules of the slab screen. Results: "-1" passed, "0" refused with the request's XML and its
+''' messages in (1).
 ''' </summary>
 Public Class BL_SlabInfo
 
@@ -78,17 +79,21 @@ Public Class BL_SlabInfo
     End Function
 
     Private Function FnSlabRow(ByVal XMLStr As String, ByRef ErrMsg As String) As DataRow
-        Dim ColnEntVar() As Collection = Nothing, ds As DataSet = Nothing
-        objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, ds, ErrMsg, ScrXmlSchema)
-        _Lang = New THEMEPROCBSGEN.clsTHEMEPROCBSGEN().FnRtnEntColValue(ColnEntVar, "evUsrBrwLang")
-        Return ds.Tables("SAM_tSlabInfo").Rows(0)
+        objXMLMsg.FuncGetXMLString(XMLStr, _ColnEntVar, _ds, ErrMsg, ScrXmlSchema)
+        _Lang = New THEMEPROCBSGEN.clsTHEMEPROCBSGEN().FnRtnEntColValue(_ColnEntVar, "evUsrBrwLang")
+        Return _ds.Tables("SAM_tSlabInfo").Rows(0)
     End Function
 
     Private _Lang As String
+    Private _ColnEntVar() As Collection
+    Private _ds As DataSet
 
+    ''' <summary>
+    ''' The request's XML with message MsgID added to its messages (ErrMsg).
+    ''' </summary>
     Private Function FnMsg(ByVal ErrMsg As String, ByVal MsgID As String, ByVal strField As String) As String
         Dim strText As String = TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tSlabInfo", strField), objTTDepr.FNReadResource(MsgID, _Lang, "MSG"))
-        Return objXMLMsg.FuncAppendMessage(ErrMsg, MsgID, "VALIDATION", strText, "")
+        Return objXMLMsg.FuncSetXMLString(_ColnEntVar, _ds, objXMLMsg.FuncAppendMessage(ErrMsg, MsgID, "VALIDATION", strText, ""))
     End Function
 
 End Class

@@ -72,7 +72,7 @@ Friend Class clsRateRules
                         Bad.Add(Kind(1))
                     End If
                 Next
-                If Not (GrdRow.Table.Columns.Contains(RateCol) AndAlso IsNumeric(GrdRow(RateCol))) Then Bad.Add(RateCol)
+                If Not (GrdRow.Table.Columns.Contains(RateCol) AndAlso GrdRow(RateCol).ToString().Trim() <> "" AndAlso IsNumeric(GrdRow(RateCol))) Then Bad.Add(RateCol)
             Next
             For Each strCol As String In Bad.Distinct()
                 RetArr(1) = clsRateTbl.FnMsg(RetArr(1), "V002", strLang, TTXMLMessage.clsXMLMessage.FnReadCaption(CaptionXML, Tbl.DetTbl, strCol))

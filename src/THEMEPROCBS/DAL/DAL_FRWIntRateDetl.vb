@@ -36,7 +36,7 @@ Public Class DAL_FRWIntRateDetl
     End Function
 
     Public Function FnUpdate(ByVal UnqID As String, ByVal MnuID As String, ByVal XMLStr As String, ByVal Mode As String, ByVal Approve As String, ByVal Lang As String, ByVal IsRevActLvl As String) As String()
-        If Mode = "R" Then Return Tbl.FnMark(UnqID, XMLStr, "Reject = 'Y'")
+        If Mode = "R" Then Return Tbl.FnMark(UnqID, XMLStr, "Reject = 'Y', SendToEdit = 'N'")
         Return Tbl.FnApply(UnqID, XMLStr)
     End Function
 

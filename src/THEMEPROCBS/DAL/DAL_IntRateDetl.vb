@@ -51,7 +51,7 @@ Public Class DAL_IntRateDetl
     ''' (revise the rates of existing accounts) waits for the accounts' rate tables.
     ''' </summary>
     Public Function FnUpdate(ByVal UnqID As String, ByVal MnuID As String, ByVal XMLStr As String, ByVal Mode As String, ByVal Approve As String, ByVal Lang As String, ByVal IsRevActLvl As String) As String()
-        If Mode = "R" Then Return Tbl.FnMark(UnqID, XMLStr, "Reject = 'Y'")
+        If Mode = "R" Then Return Tbl.FnMark(UnqID, XMLStr, "Reject = 'Y', SendToEdit = 'N'")
         Return Tbl.FnApply(UnqID, XMLStr)
     End Function
 

@@ -23,19 +23,33 @@ Public Class DAL_SlabInfo
     End Function
 
     ''' <summary>
-    ''' Deletes the slab when the XML's evOprtnTag is "D", else updates the columns it carries;
-    ''' "0" when there is no such slab. (1) is the XML's message block.
+    ''' By the XML's evOprtnTag: "R" (the checker rejected a change) marks the slab rejected and no
+    ''' longer sent to edit, "MC" without APPROVE "Y" (a change waits for the checker) marks it sent
+    ''' to edit; both stamp LstModBy and LstModDt from evUsrId and evDateTime and leave the values
+    ''' and Approve as they are. Else the slab as it stands goes to history, then "D" deletes it and
+    ''' any other tag updates the columns the XML carries. "0" when there is no such slab. (1) is
+    ''' the XML's message block.
     ''' </summary>
     Public Function FnUPDSlabInfo(ByVal UnqID As String, ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Dim RetArr(2) As String
         Dim ColnEntVar() As Collection = Nothing, ds As DataSet = Nothing
         Call New TTXMLMessage.clsXMLMessage().FuncGetXMLString(XMLStr, ColnEntVar, ds, RetArr(1))
         Dim Row As DataRow = ds.Tables("SAM_tSlabInfo").Rows(0)
+        Dim objGen As New THEMEPROCBSGEN.clsTHEMEPROCBSGEN()
+        Dim strTag As String = objGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
+        Dim Cnt As Integer
+
+        If strTag = "R" OrElse (strTag = "MC" AndAlso Not (Row.Table.Columns.Contains("Approve") AndAlso Row("Approve").ToString() = "Y")) Then
+            Cnt = DAComCon.FnExecute(UnqID, "UPDATE SAM_tSlabInfo SET " & If(strTag = "R", "Reject = 'Y', SendToEdit = 'N'", "SendToEdit = 'Y'") &
+                ", LstModBy = @by, LstModDt = @dt WHERE SlabID = @id", "@id", Row("SlabID"),
+                "@by", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"), "@dt", CDate(objGen.FnRtnEntColValue(ColnEntVar, "evDateTime")))
+            RetArr(0) = If(Cnt > 0, "-1", "0")
+            Return RetArr
+        End If
 
         DAComCon.FnExecute(UnqID, "INSERT INTO SAM_tSlabInfo_H (" & SlabCols & ", " & StatCols & ") SELECT " & SlabCols & ", " & StatCols &
             " FROM SAM_tSlabInfo WHERE SlabID = @id", "@id", Row("SlabID"))
-        Dim Cnt As Integer
-        If New THEMEPROCBSGEN.clsTHEMEPROCBSGEN().FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "D" Then
+        If strTag = "D" Then
             Cnt = DAComCon.FnExecute(UnqID, "DELETE FROM SAM_tSlabInfo WHERE SlabID = @id", "@id", Row("SlabID"))
         Else
             Cnt = DAComCon.FnUpdRow(UnqID, "SAM_tSlabInfo", Row, "SlabID")

@@ -52,9 +52,9 @@ Public Class DAL_SplRateDetl
     ''' </summary>
     Public Function FnUpdPrdRate(ByVal MnuID As String, ByVal UnqID As String, ByVal XMLStr As String, ByVal DtTime As String, ByVal UsrID As String, ByVal AllowOverride As String,
                                  ByVal State As String, ByVal Approve As String, ByVal Mode As String, ByVal Lang As String) As String()
-        If State = "R" Then Return Tbl.FnMark(UnqID, XMLStr, "Reject = 'Y'")
+        If State = "R" Then Return Tbl.FnMark(UnqID, XMLStr, "Reject = 'Y', SendToEdit = 'N'")
         If Approve = "Y" Then Return Tbl.FnApply(UnqID, XMLStr)
-        Return Tbl.FnMark(UnqID, XMLStr, "SendToEdit = 'Y', Reject = 'N', LstModBy = @by, LstModDt = @dt", UsrID, DtTime)
+        Return Tbl.FnMark(UnqID, XMLStr, "SendToEdit = 'Y', LstModBy = @by, LstModDt = @dt", UsrID, DtTime)
     End Function
 
     Public Function FnSplRateAppChk(ByVal UnqID As String, ByVal PrdID As String, ByVal EffDate As String, ByVal SplRateID As String) As String

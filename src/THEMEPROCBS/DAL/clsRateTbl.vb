@@ -85,7 +85,7 @@ Friend Class clsRateTbl
         Dim RetArr(2) As String
         Dim ds As DataSet = FnParse(XMLStr, RetArr(1))
         Dim Row As DataRow = ds.Tables(HdrTbl).Rows(0)
-        If Mode = "MC" Then Return FnMark(UnqID, XMLStr, "SendToEdit = 'Y', Reject = 'N', LstModBy = @by, LstModDt = @dt", Row("CrtdBy"), Row("CrtdDt"))
+        If Mode = "MC" Then Return FnMark(UnqID, XMLStr, "SendToEdit = 'Y', LstModBy = @by, LstModDt = @dt", Row("CrtdBy"), Row("CrtdDt"))
         If FnExists(UnqID, FnRowKeys(Row)) Then
             RetArr(0) = "0"
             RetArr(1) = FnMsg(RetArr(1), "V730", Lang)
