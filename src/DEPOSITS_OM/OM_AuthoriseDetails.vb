@@ -281,19 +281,21 @@ Public Class OM_AuthoriseDetails
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp)
 
 
-                        ' Only row 0's address set has its STATUS values re-marked "U"; the
-                        ' address XML of the other grid rows is queued as it arrived. The table is
-                        ' renamed ITEMDET, the name the address XML carries everywhere else in
-                        ' this class.
+                        ' Each row's address set (a person may have none) has its STATUS values
+                        ' re-marked "U". The table is renamed ITEMDET, the name the address XML
+                        ' carries everywhere else in this class.
                         dsadd = objtll.FnXMLToDS(ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml"), "")
-                        strXmladd = dsadd.Tables(0).Rows(0).Item("AuthAddress")
-                        dsaddss = objtll.FnXMLToDS(strXmladd, "")
-                        dsaddss.Tables(0).TableName = "ITEMDET"
-                        For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
-                            dsaddss.Tables("ITEMDET").Rows(i)("STATUS") = "U"
+                        For inti = 0 To dsadd.Tables(0).Rows.Count - 1
+                            strXmladd = dsadd.Tables(0).Rows(inti).Item("AuthAddress")
+                            If strXmladd = "" Then Continue For
+                            dsaddss = objtll.FnXMLToDS(strXmladd, "")
+                            dsaddss.Tables(0).TableName = "ITEMDET"
+                            For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
+                                dsaddss.Tables("ITEMDET").Rows(i)("STATUS") = "U"
+                            Next
+                            stradd = objtll.FnXMLInAttrFrmt(dsaddss)
+                            dsGrdTp.Tables(0).Rows(inti)("AuthAddress") = stradd
                         Next
-                        stradd = objtll.FnXMLInAttrFrmt(dsaddss)
-                        dsGrdTp.Tables(0).Rows(0)("AuthAddress") = stradd
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnDSToXML(dsGrdTp)
 
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp)
@@ -327,6 +329,7 @@ Public Class OM_AuthoriseDetails
                     End If
 
                     If StrLclRet(0) = "-1" And strchkapp(0) <> "0" Then
+                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P006", "PROCESS", objtll.FNReadResource("P006", strLang, "MSG"), "")
                         If dsom.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") <> "" Then
                             For inti = 0 To dsadd.Tables(0).Rows.Count - 1
                                 If dsadd.Tables(0).Rows(inti)("AuthAddress") <> "" Then
@@ -427,14 +430,14 @@ Public Class OM_AuthoriseDetails
                     Else
 
                         ' As on the pending insert path, the queued copy marks every row as
-                        ' existing and updated.
+                        ' existing and every row not deleted as updated.
                         For inti = 0 To dsGrdTp.Tables(0).Rows.Count - 1
                             If dsGrdTp.Tables(0).Rows(inti)("IfExists") = "N" Then
                                 dsGrdTp.Tables(0).Rows(inti)("IfExists") = "Y"
                             End If
                         Next
                         For inti = 0 To dsGrdTp.Tables(0).Rows.Count - 1
-                            dsGrdTp.Tables(0).Rows(inti)("GrdRecStatus") = "U"
+                            If dsGrdTp.Tables(0).Rows(inti)("GrdRecStatus") <> "D" Then dsGrdTp.Tables(0).Rows(inti)("GrdRecStatus") = "U"
                         Next
 
                         FnAssignToDS(dsom, "Approve", "N")
@@ -442,14 +445,17 @@ Public Class OM_AuthoriseDetails
                         FnAssignToDS(dsGrdDtls, "Approve", "N")
                         FnAssignToDS(dsGrdDtls, "SendToEdit", "Y")
                         dsadd = objtll.FnXMLToDS(ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml"), "")
-                        strXmladd = dsadd.Tables(0).Rows(0).Item("AuthAddress")
-                        dsaddss = objtll.FnXMLToDS(strXmladd, "")
-                        dsaddss.Tables(0).TableName = "ITEMDET"
-                        For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
-                            dsaddss.Tables("ITEMDET").Rows(i)("STATUS") = "U"
+                        For inti = 0 To dsadd.Tables(0).Rows.Count - 1
+                            strXmladd = dsadd.Tables(0).Rows(inti).Item("AuthAddress")
+                            If strXmladd = "" Then Continue For
+                            dsaddss = objtll.FnXMLToDS(strXmladd, "")
+                            dsaddss.Tables(0).TableName = "ITEMDET"
+                            For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
+                                dsaddss.Tables("ITEMDET").Rows(i)("STATUS") = "U"
+                            Next
+                            stradd = objtll.FnXMLInAttrFrmt(dsaddss)
+                            dsGrdTp.Tables(0).Rows(inti)("AuthAddress") = stradd
                         Next
-                        stradd = objtll.FnXMLInAttrFrmt(dsaddss)
-                        dsGrdTp.Tables(0).Rows(0)("AuthAddress") = stradd
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnDSToXML(dsGrdTp)
                         If MyDelRows <> "" Then
                             dsom.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_DelRows") = objtll.FnXMLInAttrFrmt(dsGrdDeletedRows)
@@ -462,28 +468,16 @@ Public Class OM_AuthoriseDetails
                         strscreenxml = objtll.FnDSToXML(ds)
 
                         ' "0" means no pending entry exists for this key yet. In that case the
-                        ' link is written and a new queue entry is inserted, with the parent
+                        ' link is marked changed and a new queue entry is inserted, with the parent
                         ' screen handled as on the insert path. Otherwise the existing entry's
                         ' screen XML is replaced through FnUpdateUnAuth. Both branches pass the
-                        ' same stage flags.
+                        ' same stage flags. The persons and addresses are written at the approval.
                         StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
 
                         If StrRet(0) = "0" Then
                             Dim strstage = "Y", StrIsmod = "N"
                             StrLclRet = objdal.FuncUpdAuthtDet(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), blnAllowOverride, strstage, StrIsmod)
 
-                            If StrLclRet(0) = "-1" Then
-                                For inti = 0 To dsadd.Tables(0).Rows.Count - 1
-                                    If dsadd.Tables(0).Rows(inti)("AuthAddress") <> "" Then
-
-                                        Dim dsadd1 As New DataSet
-                                        FnAssignAddsToDS(dsadd1, "AUTH", dsGrdDtls.Tables(0).Rows(inti)("AuthID"), 1, dsadd.Tables(0).Rows(inti)("AuthAddress"), strDatetime, strCrtdBy, strmode)
-                                        StrRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsadd1), "Y", "")
-
-
-                                    End If
-                                Next
-                            End If
                             If StrLclRet(0) = "-1" Then
                                 If _ParentMnuId <> "" Then
                                     StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid)
@@ -519,18 +513,6 @@ Fnend:
 
                                 StrLclRet = objuna.FnUpdateUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strscreenxml, strCrtdBy, strDatetime)
 
-                            End If
-                            If StrLclRet(0) = "-1" Then
-                                For inti = 0 To dsadd.Tables(0).Rows.Count - 1
-                                    If dsadd.Tables(0).Rows(inti)("AuthAddress") <> "" Then
-
-                                        Dim dsadd1 As New DataSet
-                                        FnAssignAddsToDS(dsadd1, "AUTH", dsGrdDtls.Tables(0).Rows(inti)("AuthID"), 1, dsadd.Tables(0).Rows(inti)("AuthAddress"), strDatetime, strCrtdBy, strmode)
-                                        StrRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsadd1), "Y", "")
-
-
-                                    End If
-                                Next
                             End If
                         End If
 

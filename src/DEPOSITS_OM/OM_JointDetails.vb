@@ -301,9 +301,9 @@ Public Class OM_JointDetails
                         StrLclRet = objdal.FuncUpdJointDet(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), allowoverride, "Y", "Y")
                     Else
                         ' As in the insert path, only the copy returned and queued has its rows
-                        ' marked "U".
+                        ' marked "U", each row that is not deleted.
                         For inti = 0 To dsGrdTp.Tables(0).Rows.Count - 1
-                            dsGrdTp.Tables(0).Rows(inti)("GrdRecStatus") = "U"
+                            If dsGrdTp.Tables(0).Rows(inti)("GrdRecStatus") <> "D" Then dsGrdTp.Tables(0).Rows(inti)("GrdRecStatus") = "U"
                         Next
                         FnAssignToDS(dsom, "Approve", "N")
                         FnAssignToDS(dsom, "SendToEdit", "Y")
@@ -317,9 +317,9 @@ Public Class OM_JointDetails
                         dsom.Tables("TBLCONTROL").Rows(0).Item("GrdJointDet_GrdXml") = objtll.FnXMLInAttrFrmt(dstmp)
                         strscreenxml = objtll.FnDSToXML(ds)
                         ' "0" means this record has no pending entry. In that case the live rows
-                        ' are updated first and the entry is queued after. When an entry already
-                        ' exists, the queued XML is replaced first, and the rows are updated only
-                        ' if that succeeds.
+                        ' are marked changed first and the entry is queued after. When an entry
+                        ' already exists, the queued XML is replaced first, and the rows are marked
+                        ' only if that succeeds. The approval writes the queued rows.
                         StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
 
                         If StrRet(0) = "0" Then

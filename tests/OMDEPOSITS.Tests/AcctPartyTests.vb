@@ -48,4 +48,43 @@ Public MustInherit Class AcctPartyTests
         Return Scalar("SELECT " & strCol & " FROM FRW_tUnAuth WHERE MnuID = @p0 AND ScrMVal = @p1", Mnu, Key)
     End Function
 
+    ''' <summary>
+    ''' The screen's menu with a checker, its link table and the party's column.
+    ''' </summary>
+    Protected MustOverride ReadOnly Property Checker() As String()
+
+    ''' <summary>
+    ''' Runs job Tag of the screen (D deletes, any other saves) on the Checker menu as Usr with grid Rows.
+    ''' </summary>
+    Protected MustOverride Function Run(ByVal Tag As String, ByVal Usr As String, ByVal ParamArray Rows() As String) As String()
+
+    ''' <summary>
+    ''' Grid rows: two new parties (IDs Nothing), or a change of the stored parties IDs that keeps
+    ''' the first and deletes the second (GrdRecStatus D).
+    ''' </summary>
+    Protected MustOverride Function Rows(ByVal IDs() As String) As String()
+
+    ''' <summary>
+    ''' A change waits for the checker with the stored links as they were (only SendToEdit and
+    ''' LstModBy change); its reject leaves them approved and unmarked, so they cannot be deleted
+    ''' (V099); the approval of the change applies it and the deleted row stays deleted.
+    ''' </summary>
+    <Fact>
+    Public Sub Checker_ChangeWaits_RejectKeepsApproved_ApprovalApplies()
+        Run("NC", "MAKER", Rows(Nothing))
+        Assert.Equal("P003", Msgs(Run("A", "CHECKER")(1)))
+        Dim Before As String = Links(Checker(1), Checker(2))
+        Dim IDs() As String = Before.Replace(":Y", "").Split("|"c)
+        Dim Marks As String = "SELECT CONCAT_WS(',', GROUP_CONCAT(DISTINCT SendToEdit), GROUP_CONCAT(DISTINCT LstModBy)) FROM " & Checker(1) & " WHERE AcctID = @p0"
+        Assert.Equal("-1", Run("MC", "MAKER", Rows(IDs))(0))
+        Assert.Equal(Before & "|Y,MAKER", Links(Checker(1), Checker(2)) & "|" & CStr(Scalar(Marks, Acct)))
+        Assert.Equal("P004", Msgs(Run("R", "CHECKER", Rows(IDs))(1)))
+        Assert.Equal(Before & "|N,MAKER", Links(Checker(1), Checker(2)) & "|" & CStr(Scalar(Marks, Acct)))
+        Dim Reply() As String = Run("D", "MAKER")
+        Assert.Equal({"0", "V099"}, {Reply(0), Msgs(Reply(1))})
+        Run("MC", "MAKER", Rows(IDs))
+        Assert.Equal("P003", Msgs(Run("A", "CHECKER")(1)))
+        Assert.Equal(IDs(0) & ":Y", Links(Checker(1), Checker(2)))
+    End Sub
+
 End Class

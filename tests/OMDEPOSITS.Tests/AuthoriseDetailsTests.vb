@@ -99,7 +99,40 @@ Public Class AuthoriseDetailsTests
         Assert.Equal("P001", Msgs(Save("MC", "AUT02", Person(ID, St:="U", Address:=Moved))(1)))
         Reply = New OM_AuthoriseDetails().FnSetToDB(AXml("R", "AUT02", {Person(ID, St:="U")}, Usr:="CHECKER"), "false")
         Assert.Equal({"-1", "P004", "R"}, {Reply(0), Msgs(Reply(1)), CStr(Queue("AUT02", "Status"))})
+        Assert.Equal("7 Park Street", CStr(Scalar("SELECT Address1 FROM SAM_tAddDetl WHERE PURPOSE = 'AUTH' AND ID = @p0", ID)))
     End Sub
+
+    ''' <summary>
+    ''' Issue 21: a pending save of persons the first of whom has no address, the others one each,
+    ''' and its approval, which leaves the persons, links and addresses approved.
+    ''' </summary>
+    <Fact>
+    Public Sub Checker_PersonsWithAndWithoutAddress_ApprovedWithTheirAddresses()
+        Dim Reply() As String = Save("NC", "AUT02", Person(Name:="Gopal Rao", Address:=""), Person(Name:="Hema Rao"), Person(Name:="Esha Jain"))
+        Assert.Equal({"-1", "P006"}, {Reply(0), Msgs(Reply(1)).Trim()})
+        Assert.Equal("P003", Msgs(New OM_AuthoriseDetails().FnSetToDB(AXml("A", "AUT02", Usr:="CHECKER"), "false")(1)))
+        Dim strIn As String = " IN (SELECT AuthID FROM DEP_tAcctAuthLnk WHERE AcctID = @p0)"
+        Assert.Equal({"Y:N", "Y:N", "Y:N:2"}, {
+            CStr(Scalar("SELECT GROUP_CONCAT(DISTINCT CONCAT(Approve, ':', SendToEdit)) FROM DEP_tAcctAuthLnk WHERE AcctID = @p0", Acct)),
+            CStr(Scalar("SELECT GROUP_CONCAT(DISTINCT CONCAT(Approve, ':', SendToEdit)) FROM DEP_tAuthoriseDetl WHERE AuthID" & strIn, Acct)),
+            CStr(Scalar("SELECT CONCAT(GROUP_CONCAT(DISTINCT CONCAT(Approve, ':', SendToEdit)), ':', COUNT(*)) FROM SAM_tAddDetl WHERE PURPOSE = 'AUTH' AND ID" & strIn, Acct))})
+    End Sub
+
+    Protected Overrides ReadOnly Property Checker() As String()
+        Get
+            Return {"AUT02", "DEP_tAcctAuthLnk", "AuthID"}
+        End Get
+    End Property
+
+    Protected Overrides Function Run(ByVal Tag As String, ByVal Usr As String, ByVal ParamArray Rows() As String) As String()
+        If Tag = "D" Then Return New OM_AuthoriseDetails().FnDeleteFrmDB(AXml(Tag, "AUT02", Rows, Usr))
+        Return New OM_AuthoriseDetails().FnSetToDB(AXml(Tag, "AUT02", Rows, Usr), "false")
+    End Function
+
+    Protected Overrides Function Rows(ByVal IDs() As String) As String()
+        If IDs Is Nothing Then Return {Person(), Person(Name:="Leela Iyer")}
+        Return {Person(IDs(0), St:="U", Address:=""), Person(IDs(1), St:="D")}
+    End Function
 
     <Fact>
     Public Sub Drafts_SaveLoadUpdateConfirm()

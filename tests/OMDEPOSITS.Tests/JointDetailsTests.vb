@@ -88,16 +88,21 @@ Public Class JointDetailsTests
         Assert.Null(Queue("JNT02"))
     End Sub
 
-    <Fact>
-    Public Sub Checker_ModifyQueuedThenRejected()
-        Save("NC", "JNT02", "C011")
-        Call New OM_JointDetails().FnSetToDB(JXml("A", "JNT02", Usr:="CHECKER"), "False")
-        Assert.Equal("P001", Msgs(Save("MC", "JNT02", "C011", "C012")(1)))
-        Assert.Equal("C011:N|C012:N", Holders())
-        Dim Reply() As String = New OM_JointDetails().FnSetToDB(JXml("R", "JNT02", {Hldr("C011", "U"), Hldr("C012", "U")}, Usr:="CHECKER"), "False")
-        Assert.Equal({"-1", "P004", "R"}, {Reply(0), Msgs(Reply(1)), CStr(Queue("JNT02", "Status"))})
-        Assert.Equal(2L, CLng(Scalar("SELECT COUNT(*) FROM DEP_tAcctJntHldrLnk WHERE AcctID = @p0 AND Reject = 'Y'", Acct)))
-    End Sub
+    Protected Overrides ReadOnly Property Checker() As String()
+        Get
+            Return {"JNT02", "DEP_tAcctJntHldrLnk", "JntHldrID"}
+        End Get
+    End Property
+
+    Protected Overrides Function Run(ByVal Tag As String, ByVal Usr As String, ByVal ParamArray Rows() As String) As String()
+        If Tag = "D" Then Return New OM_JointDetails().FnDeleteFrmDB(JXml(Tag, "JNT02", Rows, Usr))
+        Return New OM_JointDetails().FnSetToDB(JXml(Tag, "JNT02", Rows, Usr), "False")
+    End Function
+
+    Protected Overrides Function Rows(ByVal IDs() As String) As String()
+        If IDs Is Nothing Then Return {Hldr("C011"), Hldr("C012")}
+        Return {Hldr(IDs(0), "U"), Hldr(IDs(1), "D")}
+    End Function
 
     <Fact>
     Public Sub Drafts_SaveLoadUpdateConfirm()

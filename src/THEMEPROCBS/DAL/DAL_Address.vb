@@ -45,9 +45,9 @@ Public Class DAL_Address
 
     ''' <summary>
     ''' Writes the ITEMDET rows of XMLStr (PURPOSE, ID, SUBID, AddType, address fields, STATUS and
-    ''' the approval columns): STATUS I inserts, any other updates the stored row (after copying it
-    ''' to history) or inserts it when there is none. Flag ("N" new, "Y" update) and Mode are the
-    ''' callers'; the rows say what to do. "-1", or "0" when nothing was written.
+    ''' the approval columns): a stored row is updated (after copying it to history), any other is
+    ''' inserted. Mode "A" (an approval) writes the rows approved. Flag ("N" new, "Y" update) is the
+    ''' callers'. "-1", or "0" when nothing was written.
     ''' </summary>
     Public Function FuncSetToDB(ByVal UnqID As String, ByVal XMLStr As String, ByVal Flag As String, ByVal Mode As String) As String()
         Dim RetArr(2) As String
@@ -57,13 +57,20 @@ Public Class DAL_Address
             Dim dt As DataTable = ds.Tables(0)
             If Not dt.Columns.Contains("SUBID") Then dt.Columns.Add("SUBID").DefaultValue = "1"
             If Not dt.Columns.Contains("AddType") Then dt.Columns.Add("AddType").DefaultValue = "PER"
+            If Mode = "A" Then
+                For Each strCol As String In {"Approve", "Reject", "SendToEdit"}
+                    If Not dt.Columns.Contains(strCol) Then dt.Columns.Add(strCol)
+                    For Each Row As DataRow In dt.Rows
+                        Row(strCol) = If(strCol = "Approve", "Y", "N")
+                    Next
+                Next
+            End If
             For Each Row As DataRow In dt.Rows
                 If IsDBNull(Row("SUBID")) OrElse Row("SUBID").ToString() = "" Then Row("SUBID") = "1"
                 If IsDBNull(Row("AddType")) OrElse Row("AddType").ToString() = "" Then Row("AddType") = "PER"
                 Dim Prms() As Object = {"@pur", Row("PURPOSE"), "@id", Row("ID"), "@sub", Row("SUBID"), "@typ", Row("AddType")}
                 Dim Exists As Boolean = CInt(DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM SAM_tAddDetl WHERE PURPOSE = @pur AND ID = @id AND SUBID = @sub AND AddType = @typ", Prms)) > 0
-                Dim strStatus As String = If(dt.Columns.Contains("STATUS"), Row("STATUS").ToString(), "")
-                If strStatus <> "I" AndAlso Exists Then
+                If Exists Then
                     DAComCon.FnExecute(UnqID, "INSERT INTO SAM_tAddDetl_H SELECT NULL, t.* FROM SAM_tAddDetl t WHERE PURPOSE = @pur AND ID = @id AND SUBID = @sub AND AddType = @typ", Prms)
                     Cnt += DAComCon.FnUpdRow(UnqID, "SAM_tAddDetl", Row, "PURPOSE", "ID", "SUBID", "AddType")
                 Else

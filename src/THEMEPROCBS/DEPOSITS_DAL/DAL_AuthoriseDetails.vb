@@ -36,11 +36,13 @@ Public Class DAL_AuthoriseDetails
     End Function
 
     ''' <summary>
-    ''' Stage "R" marks the links rejected; any other writes the grid over the links after keeping
-    ''' them in history (a change, pending or approved as its stamps say, or an approval).
+    ''' Stage "R" marks the links rejected, "Y" with IsMod "N" marks them changed (the change waits
+    ''' for a checker); any other writes the grid over the links after keeping them in history (an
+    ''' approved change or an approval).
     ''' </summary>
     Public Function FuncUpdAuthtDet(ByVal UnqID As String, ByVal XMLStr As String, ByVal AllowOverride As String, ByVal Stage As String, ByVal IsMod As String) As String()
         If Stage = "R" Then Return Lnk.FnReject(UnqID, XMLStr)
+        If Stage = "Y" AndAlso IsMod = "N" Then Return Lnk.FnPend(UnqID, XMLStr)
         Return Lnk.FnApply(UnqID, XMLStr, True, Sub(Row) FnPerson(UnqID, Row))
     End Function
 
@@ -93,11 +95,12 @@ Public Class DAL_AuthoriseDetails
     End Function
 
     ''' <summary>
-    ''' Stores the person of a grid row that is new (IfExists other than Y) or not on file.
+    ''' Stores the person of a grid row that is new (IfExists other than Y) or not approved on file
+    ''' (a pending person, whom the approval of the queued grid approves).
     ''' </summary>
     Private Sub FnPerson(ByVal UnqID As String, ByVal Row As DataRow)
         If Row.Table.Columns.Contains("IfExists") AndAlso Row("IfExists").ToString() = "Y" AndAlso
-           DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM DEP_tAuthoriseDetl WHERE AuthID = @id", "@id", Row("AuthID")) > 0 Then Exit Sub
+           DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM DEP_tAuthoriseDetl WHERE AuthID = @id AND Approve = 'Y'", "@id", Row("AuthID")) > 0 Then Exit Sub
         clsAcctLnk.FnUpsert(UnqID, "DEP_tAuthoriseDetl", Row, "AuthID")
     End Sub
 

@@ -20,11 +20,13 @@ Public Class DAL_Jointdetails
     End Function
 
     ''' <summary>
-    ''' Oprtn "R" marks the links rejected; any other writes the grid over the links after keeping
-    ''' them in history (a change, pending or approved as its stamps say, or an approval).
+    ''' Oprtn "R" marks the links rejected, "Y" with IsApprv "N" marks them changed (the change waits
+    ''' for a checker); any other writes the grid over the links after keeping them in history (an
+    ''' approved change or an approval).
     ''' </summary>
     Public Function FuncUpdJointDet(ByVal UnqID As String, ByVal XMLStr As String, ByVal AllowOverride As String, ByVal Oprtn As String, ByVal IsApprv As String) As String()
         If Oprtn = "R" Then Return Lnk.FnReject(UnqID, XMLStr)
+        If Oprtn = "Y" AndAlso IsApprv = "N" Then Return Lnk.FnPend(UnqID, XMLStr)
         Return Lnk.FnApply(UnqID, XMLStr, True)
     End Function
 

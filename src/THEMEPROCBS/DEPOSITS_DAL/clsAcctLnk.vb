@@ -7,7 +7,7 @@ Namespace THEMEPROCBS.DEPOSITS_DAL
 ''' TBLCONTROL.GrdCol of the screen XML (the account key in row 0 of its first table). Rows of
 ''' GrdRecStatus D and the rows of the grid's _DelRows twin lose their link; the others are written
 ''' with the columns they carry. Before a change the account's links are copied into LnkTbl_H
-''' under the next HistID.
+''' under the next HistID. A change that waits for a checker, or its reject, only marks the links.
 ''' </summary>
 Friend Class clsAcctLnk
 
@@ -47,11 +47,11 @@ Friend Class clsAcctLnk
     End Function
 
     ''' <summary>
-    ''' "-1" when a change of the account's links waits for a checker or was rejected; else "0" with V099.
+    ''' "-1" when a change of the account's links waits for a checker; else "0" with V099.
     ''' </summary>
     Friend Function FnEditChk(ByVal UnqID As String, ByVal BrID As String, ByVal PrdID As String, ByVal AcctID As String) As String()
         Dim RetArr(2) As String
-        RetArr(0) = FnChk(UnqID, BrID, PrdID, AcctID, "(SendToEdit = 'Y' OR Reject = 'Y')")
+        RetArr(0) = FnChk(UnqID, BrID, PrdID, AcctID, "SendToEdit = 'Y'")
         RetArr(1) = TTXMLMessage.clsXMLMessage.EmptyMsg
         If RetArr(0) = "0" Then RetArr(1) = FnMsg(RetArr(1), "V099")
         Return RetArr
@@ -84,13 +84,28 @@ Friend Class clsAcctLnk
     End Function
 
     ''' <summary>
-    ''' Marks the account's links rejected; "0" when it has none.
+    ''' Marks the account's links rejected: the change no longer waits (SendToEdit N) and the links
+    ''' stay as they were; "0" when it has none.
     ''' </summary>
     Friend Function FnReject(ByVal UnqID As String, ByVal XMLStr As String) As String()
+        Return FnMark(UnqID, XMLStr, "Reject = 'Y', SendToEdit = 'N'")
+    End Function
+
+    ''' <summary>
+    ''' Marks the account's links changed, the change waiting for a checker (SendToEdit Y, LstModBy
+    ''' and LstModDt from evUsrId and evDateTime); the links stay as they are. "0" when it has none.
+    ''' </summary>
+    Friend Function FnPend(ByVal UnqID As String, ByVal XMLStr As String) As String()
+        Return FnMark(UnqID, XMLStr, "SendToEdit = 'Y', LstModBy = @by, LstModDt = @dt")
+    End Function
+
+    Private Function FnMark(ByVal UnqID As String, ByVal XMLStr As String, ByVal strSet As String) As String()
         Dim RetArr(2) As String
         Dim ColnEntVar() As Collection = Nothing, ds As DataSet = Nothing
         Call New TTXMLMessage.clsXMLMessage().FuncGetXMLString(XMLStr, ColnEntVar, ds, RetArr(1))
-        RetArr(0) = If(DAComCon.FnExecute(UnqID, "UPDATE " & LnkTbl & " SET Reject = 'Y' WHERE " & AcctKey, FnKeyPrms(FnKey(ds))) > 0, "-1", "0")
+        Dim objGen As New THEMEPROCBSGEN.clsTHEMEPROCBSGEN
+        Dim Prms() As Object = FnKeyPrms(FnKey(ds)).Concat({"@by", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"), "@dt", CDate(objGen.FnRtnEntColValue(ColnEntVar, "evDateTime"))}).ToArray()
+        RetArr(0) = If(DAComCon.FnExecute(UnqID, "UPDATE " & LnkTbl & " SET " & strSet & " WHERE " & AcctKey, Prms) > 0, "-1", "0")
         Return RetArr
     End Function
 
