@@ -775,8 +775,8 @@ Public Class OM_DDCEnty
 
             ' Only status "1" writes to the main table. Column 0 of the reply row holds the queued
             ' dataset XML, and columns 1 onward hold values assigned onto the entity row before
-            ' the update. Statuses "2" to "5" only select a message and are treated as success, so
-            ' they commit.
+            ' the update. Statuses "2" to "5" only select a refusal message (nothing pending, the
+            ' maker approving, a rejected entry) and roll back.
             strRes = objUnAuth.FnApprove(strUnqID, strMnuID, strScrMVal, OprBrID, strUsrID, strLogDt)
             If strRes(0) = "1" Then
 
@@ -814,17 +814,17 @@ Public Class OM_DDCEnty
                     strErrCode = "Err014"
                 End If
             ElseIf strRes(0) = "2" Then
-                strErrCode = "P003"
-                strRes(0) = "-1"
+                strErrCode = "P014"
+                strRes(0) = "0"
             ElseIf strRes(0) = "3" Then
                 strErrCode = "P007"
-                strRes(0) = "-1"
+                strRes(0) = "0"
             ElseIf strRes(0) = "4" Then
-                strErrCode = "P010"
-                strRes(0) = "-1"
+                strErrCode = "V040"
+                strRes(0) = "0"
             ElseIf strRes(0) = "5" Then
                 strErrCode = "P008"
-                strRes(0) = "-1"
+                strRes(0) = "0"
             End If
 
             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strErrCode, "PROCESS", objTTDepr.FNReadResource(strErrCode, strLang, "MSG"))

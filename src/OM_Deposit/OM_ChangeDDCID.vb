@@ -649,6 +649,7 @@ Public Class OM_ChangeDDCID
                 Else
                     objTxn.FuncRollbackTransaction(strunqid)
                     TxnFlag = False
+                    StrLcRet(0) = "0"
                 End If
 
                 StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrErrCode, "PROCESS", objTTDepr.FNReadResource(StrErrCode, strLang, "MSG"), "")

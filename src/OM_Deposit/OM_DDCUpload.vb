@@ -415,10 +415,13 @@ Public Class OM_DDCUpload
                                 ' condition. Its XML is therefore replaced rather than a second
                                 ' entry being added.
                                 StrUnRet = objuna.FnFetchFrmUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
+                                FnAssignToDS(DsRtn, "LSTMODDT", strCrtdDtTime, "Dep_tDDCUpLoad")
+                                FnAssignToDS(DsRtn, "LSTMODBY", strCrtdBy, "Dep_tDDCUpLoad")
+                                strScrChangXML = objTDll.FnDSToXML(DsRtn)
                                 If StrUnRet(0) = "0" Then
                                     StrHist = "Y"
                                     StrHist = "N"
-                                    strLclRet = objDAL.Fn_DEP_sInsDDCUpLoad(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsBy, StrErrMsg), StrHist, AllowOverride, strOPRTN)
+                                    strLclRet = objDAL.Fn_DEP_sInsDDCUpLoad(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), StrHist, AllowOverride, strOPRTN)
                                     If strLclRet(0) <> "-1" Then
                                         lclRetVal = "0"
                                     End If
@@ -428,10 +431,6 @@ Public Class OM_DDCUpload
                                     End If
                                 Else
                                     strDBstatus = "N"
-                                    FnAssignToDS(DsRtn, "LSTMODDT", strCrtdDtTime, "Dep_tDDCUpLoad")
-                                    FnAssignToDS(DsRtn, "LSTMODBY", strCrtdBy, "Dep_tDDCUpLoad")
-
-                                    strScrChangXML = objTDll.FnDSToXML(DsRtn)
                                     StrUnRet = objuna.FnUpdateUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strScrChangXML, strCrtdBy, strCrtdDtTime)
                                     If StrUnRet(0) <> "-1" Then
                                         lclRetVal = "0"
@@ -535,8 +534,8 @@ Public Class OM_DDCUpload
                         strDocum = "Y"
                         ' Cleared so that, once approved, the record no longer shows as sent to
                         ' edit or rejected.
-                        DsBind.Tables("Dep_tDDCUpLoad").Rows(0)("SendToEdit") = "N"
-                        DsBind.Tables("Dep_tDDCUpLoad").Rows(0)("Reject") = "N"
+                        FnAssignToDSApp(DsBind, "SendToEdit", "N", "Dep_tDDCUpLoad")
+                        FnAssignToDSApp(DsBind, "Reject", "N", "Dep_tDDCUpLoad")
                         StrFileName = DsBind.Tables("Dep_tDDCUpLoad").Rows(0)("FileName")
                         fs = New System.IO.FileInfo(StrFileName)
                         ' Nothing is uploaded at approval, because the maker step already placed
@@ -596,6 +595,7 @@ Public Class OM_DDCUpload
                         End If
                     ElseIf StrAppRet(0) = "2" Then
                         strStatus = "P014"
+                        lclRetVal = "0"
                     ElseIf StrAppRet(0) = "3" Then
                         strStatus = "P007"
                         lclRetVal = "0"
@@ -610,12 +610,12 @@ Public Class OM_DDCUpload
                     If lclRetVal = "-1" Then
                         objTxn.FuncCommitTransaction(strUnqID)
                         strtxnflag = "N"
-                        StrRet(1) = "-1"
+                        StrRet(0) = "-1"
                     Else
 
                         objTxn.FuncRollbackTransaction(strUnqID)
                         strtxnflag = "N"
-                        StrRet(1) = "0"
+                        StrRet(0) = "0"
                     End If
                 Case "R"
 

@@ -183,13 +183,6 @@ Public Class DDCTests
     End Sub
 
     <Fact>
-    Public Sub ChangeDDC_WithChecker_Rejected()
-        Call New OM_ChangeDDCID().FnSetToDB(HXml("MC", "CDD02", "DDC902"), False)
-        Assert.Equal("P004", Msgs(New OM_ChangeDDCID().FnSetToDB(HXml("R", "CDD02", "DDC902", "CHECKER"), False)(1)))
-        Assert.Equal("DDC901|N|Y", HdrDDC())
-    End Sub
-
-    <Fact>
     Public Sub ChangeDDC_DraftSavedAndLoaded_DeleteRefused()
         Assert.Equal("P005", Msgs(New OM_ChangeDDCID().FnSetToDB(HXml("NF", "CDD01", "DDC902"), False)(1)))
         Dim DraftID As String = CStr(Scalar("SELECT MAX(DraftID) FROM FRW_tDraft WHERE MnuID = 'CDD01'"))
@@ -283,6 +276,89 @@ Public Class DDCTests
         Assert.Equal("P002", Msgs(New OM_DDCUpload().FnDeleteFrmDB(UXml("D", "DDU01", SLNo))(1)))
         Assert.Equal("0|", Loaded(SLNo))
         Assert.Equal("TopLevelEn", Val(New OM_DDCUpload().FnCallFrmUIEvent(UXml("N", "DDU01", ""), "TVDDC", "Click")(1), "evTASKNAME"))
+    End Sub
+
+    <Fact>
+    Public Sub Upload_ChangeOnCheckerMenu_WaitsForApproval()
+        Dim SLNo As String = New02("DDU02")
+        Assert.Equal("P001", Msgs(Save02("DDU02", "MC", "MAKER", SLNo)(1)))
+        Assert.Equal({"coll1.xml|Y|Y", "2|800.00"}, {Stored02("DDU02", SLNo), Loaded(SLNo)})
+        Assert.Equal("P003", Msgs(Save02("DDU02", "A", "CHECKER", SLNo)(1)))
+        Assert.Equal({"coll2.xml|Y|N", "1|1000.00"}, {Stored02("DDU02", SLNo), Loaded(SLNo)})
+    End Sub
+
+    ''' <summary>
+    ''' An approved record made on the menu without a checker: a collector (its number), ledger group 901
+    ''' of 200951 (""), a file of DDC901 (its SLNo).
+    ''' </summary>
+    Private Function New02(ByVal Mnu As String) As String
+        Select Case Mnu
+            Case "DDC02" : Return NewDDC("DDC01", NewCus())
+            Case "DDU02" : Return Val(NewUp("DDU01", "coll1.xml")(1), "SLNo")
+        End Select
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' Tag on checker menu Mnu as Usr: collector Key to a new customer, group 901 to DDC902, file Key to coll2.xml.
+    ''' </summary>
+    Private Function Save02(ByVal Mnu As String, ByVal Tag As String, ByVal Usr As String, ByVal Key As String) As String()
+        Select Case Mnu
+            Case "DDC02" : Return New OM_DDCEnty().FnSetToDB(EXml(Tag, Mnu, Key, If(Tag = "MC", NewCus(), ""), Usr), False)
+            Case "DDU02" : Return New OM_DDCUpload().FnSetToDB(UXml(Tag, Mnu, Key, "coll2.xml", Usr), False)
+        End Select
+        Return New OM_ChangeDDCID().FnSetToDB(HXml(Tag, Mnu, "DDC902", Usr), False)
+    End Function
+
+    ''' <summary>
+    ''' The stored record of New02: customer, collector or file name, then Approve and SendToEdit.
+    ''' </summary>
+    Private Function Stored02(ByVal Mnu As String, ByVal Key As String) As String
+        Select Case Mnu
+            Case "DDC02" : Return CStr(Scalar("SELECT CONCAT_WS('|', CusID, Approve, SendToEdit) FROM DEP_tDDCEntity WHERE BrID = '001' AND DDCNo = @p0", Key))
+            Case "DDU02" : Return CStr(Scalar("SELECT CONCAT_WS('|', FileName, Approve, SendToEdit) FROM " & Up & " WHERE DDCID = 'DDC901' AND BusnsDt = '2026-12-15' AND SLNo = @p0", Key))
+        End Select
+        Return CStr(Scalar("SELECT CONCAT_WS('|', DDCID, Approve, SendToEdit) FROM DEP_tInstLdgrHdr WHERE InsGrpID = 901 AND AcctID = '200951'"))
+    End Function
+
+    ''' <summary>
+    ''' A change on a checker menu only marks the approved record pending; a reject leaves it approved as
+    ''' it was, and the approval writes the change.
+    ''' </summary>
+    <Theory>
+    <InlineData("DDC02")>
+    <InlineData("CDD02")>
+    Public Sub CheckerMenu_ChangeWaits_RejectLeavesRecord_ApprovalWritesIt(ByVal Mnu As String)
+        Dim Key As String = New02(Mnu), Before As String = Stored02(Mnu, Key)
+        Assert.Equal("-1", Save02(Mnu, "MC", "MAKER", Key)(0))
+        Assert.Equal(Before.Remove(Before.Length - 1) & "Y", Stored02(Mnu, Key))
+        Assert.Equal("P004", Msgs(Save02(Mnu, "R", "CHECKER", Key)(1)))
+        Assert.Equal(Before, Stored02(Mnu, Key))
+        Assert.Equal("-1", Save02(Mnu, "MC", "MAKER", Key)(0))
+        Assert.Equal("P003", Msgs(Save02(Mnu, "A", "CHECKER", Key)(1)))
+        Assert.NotEqual(Before, Stored02(Mnu, Key))
+        Assert.EndsWith("|Y|N", Stored02(Mnu, Key))
+    End Sub
+
+    ''' <summary>
+    ''' Refused approvals answer "0" with their message and write nothing: nothing pending (P014), the
+    ''' maker approving his own change (P007), a rejected change (V040).
+    ''' </summary>
+    <Theory>
+    <InlineData("DDC02")>
+    <InlineData("CDD02")>
+    <InlineData("DDU02")>
+    Public Sub CheckerMenu_RefusedApprovals(ByVal Mnu As String)
+        Dim Key As String = New02(Mnu)
+        Dim Reply() As String = Save02(Mnu, "A", "CHECKER", Key)
+        Assert.Equal({"0", "P014"}, {Reply(0), Msgs(Reply(1))})
+        Save02(Mnu, "MC", "MAKER", Key)
+        Dim Pending As String = Stored02(Mnu, Key)
+        Reply = Save02(Mnu, "A", "MAKER", Key)
+        Assert.Equal({"0", "P007"}, {Reply(0), Msgs(Reply(1))})
+        Scalar("UPDATE FRW_tUnAuth SET Status = 'R' WHERE MnuID = @p0", Mnu)
+        Reply = Save02(Mnu, "A", "CHECKER", Key)
+        Assert.Equal({"0", "V040", Pending}, {Reply(0), Msgs(Reply(1)), Stored02(Mnu, Key)})
     End Sub
 
     Private Function PXml(ByVal BusnsDt As String) As String

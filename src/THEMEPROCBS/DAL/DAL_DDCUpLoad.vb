@@ -53,11 +53,17 @@ Public Class DAL_DDCUpLoad
 
     ''' <summary>
     ''' Inserts the file of the XML's Dep_tDDCUpLoad row with the flags it carries; Hist "Y" (saved
-    ''' approved) also keeps it in the history.
+    ''' approved) also keeps it in the history. Oprtn "MC" (a change queued for a checker) only marks
+    ''' the stored file pending: SendToEdit 'Y', LstModBy and LstModDt.
     ''' </summary>
     Public Function Fn_DEP_sInsDDCUpLoad(ByVal UnqID As String, ByVal XMLStr As String, ByVal Hist As String, ByVal AllowOverride As Boolean, ByVal Oprtn As String) As String()
         Dim RetArr(2) As String
         Dim Row As DataRow = FnRow(XMLStr, RetArr(1))
+        If Oprtn = "MC" Then
+            RetArr(0) = If(DAComCon.FnExecute(UnqID, "UPDATE Dep_tDDCUpLoad SET SendToEdit = 'Y', LstModBy = @usr, LstModDt = @mod WHERE " & UpKey, FnPrms(Row("BrID"), Row("DDCID"), Row("BusnsDt"), Row("SLNo")).Concat(
+                {"@usr", Row("LstModBy"), "@mod", DALAppropriation.clsDALAppropriation.FnDt(Row("LstModDt"))}).ToArray()) > 0, "-1", "0")
+            Return RetArr
+        End If
         RetArr(0) = If(DAComCon.FnInsRow(UnqID, "Dep_tDDCUpLoad", Row) > 0, "-1", "0")
         If RetArr(0) = "-1" AndAlso Hist = "Y" Then FnHist(UnqID, Row)
         Return RetArr
@@ -87,7 +93,8 @@ Public Class DAL_DDCUpLoad
     ''' CollAmt filled) in place of those loaded before for the key; rows with no amount are left out.
     ''' "-1" loaded; "0" the file is missing, unreadable or holds no collection; "1" a row names an
     ''' account that is not an open, approved account of the collector at the branch, names one twice,
-    ''' or has an amount that is not a positive number.
+    ''' or has an amount that is not a positive number. On MC of an approved file whose change waits for
+    ''' a checker the file is only checked: its approved collections stay until the approval loads it.
     ''' </summary>
     Public Function Fn_DEP_sInsDDCDataPost(ByVal UnqID As String, ByVal FilePath As String, ByVal BusnsDt As String, ByVal SLNo As String, ByVal Oprtn As String,
                                            ByVal DDCID As String, ByVal BrID As String, ByVal UsrID As String) As String()
@@ -107,6 +114,7 @@ Public Class DAL_DDCUpLoad
                                  "@br", BrID, "@prd", Row("PrdID"), "@acct", Row("AcctID"), "@ddc", DDCID) Is Nothing Then Return {"1", "", ""}
         Next
         Dim Prms() As Object = FnPrms(BrID, DDCID, BusnsDt, SLNo)
+        If Oprtn = "MC" AndAlso DAComCon.FnScalar(UnqID, "SELECT 1 FROM Dep_tDDCUpLoad WHERE " & UpKey & " AND Approve = 'Y' AND SendToEdit = 'Y'", Prms) IsNot Nothing Then Return {"-1", "", ""}
         DAComCon.FnExecute(UnqID, "DELETE FROM DEP_tDDCUpLoadData WHERE " & UpKey, Prms)
         For Indx As Integer = 0 To Rows.Count - 1
             DAComCon.FnExecute(UnqID, "INSERT INTO DEP_tDDCUpLoadData (BrID, DDCID, BusnsDt, SLNo, RowNo, PrdID, AcctID, CollAmt) VALUES (@br, @ddc, @dt, @sl, @row, @prd, @acct, @amt)",

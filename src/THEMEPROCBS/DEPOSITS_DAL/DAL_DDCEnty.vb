@@ -52,8 +52,9 @@ Public Class DAL_DDCEnty
 
     ''' <summary>
     ''' Changes the collector of the XML by its evOprtnTag: D marks it deleted, R rejected (sent back
-    ''' to the maker), A writes the queued version approved, any other writes the columns it carries.
-    ''' All but R first copy the row into the history. "0" when there is no such collector.
+    ''' to the maker), A writes the queued version approved, MC on a menu that needs a checker only
+    ''' marks it pending (SendToEdit, LstModBy, LstModDt), any other writes the columns it carries.
+    ''' Those that write first copy the row into the history. "0" when there is no such collector.
     ''' </summary>
     Public Function FnsDEPUpdDDCEnty(ByVal UnqID As String, ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Dim RetArr(2) As String
@@ -63,7 +64,8 @@ Public Class DAL_DDCEnty
         Dim Row As DataRow = ds.Tables("DEP_tDDCEntity").Rows(0)
         Dim Prms() As Object = {"@br", Row("BrID"), "@ddc", Row("DDCNo"), "@usr", Gen.FnRtnEntColValue(ColnEntVar, "evUsrId")}
         Dim strTag As String = Gen.FnRtnEntColValue(ColnEntVar, "evOprtnTag")
-        If strTag <> "R" Then
+        If strTag = "MC" AndAlso New TTUnAuthorized.TTUnAuthorized().FnChkApprv(UnqID, Gen.FnRtnEntColValue(ColnEntVar, "evMnuId"))(0) <> "0" Then strTag = "P"
+        If strTag <> "R" AndAlso strTag <> "P" Then
             DAComCon.FnExecute(UnqID, "INSERT INTO DEP_tDDCEntity_H (" & DDCCols & ") SELECT " & DDCCols & " FROM DEP_tDDCEntity WHERE " & DDCKey, Prms)
         End If
         Dim Cnt As Integer
@@ -72,6 +74,8 @@ Public Class DAL_DDCEnty
                 Cnt = DAComCon.FnExecute(UnqID, "UPDATE DEP_tDDCEntity SET Deleted = 'Y', LstModBy = @usr, LstModDt = NOW() WHERE " & DDCKey & " AND Deleted = 'N'", Prms)
             Case "R"
                 Cnt = DAComCon.FnExecute(UnqID, "UPDATE DEP_tDDCEntity SET Reject = 'Y', SendToEdit = 'N' WHERE " & DDCKey, Prms)
+            Case "P"
+                Cnt = DAComCon.FnExecute(UnqID, "UPDATE DEP_tDDCEntity SET SendToEdit = 'Y', LstModBy = @usr, LstModDt = @dt WHERE " & DDCKey, Prms.Concat({"@dt", CDate(Row("LstModDt"))}).ToArray())
             Case Else
                 If strTag = "A" Then
                     For Each Pair As String() In {({"Approve", "Y"}), ({"Reject", "N"}), ({"SendToEdit", "N"})}
