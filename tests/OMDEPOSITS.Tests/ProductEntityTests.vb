@@ -131,11 +131,13 @@ Public Class ProductEntityTests
     End Sub
 
     <Fact>
-    Public Sub SaveModify_WithChecker_MarksProductAndQueuesChange()
+    Public Sub SaveModify_WithChecker_MarksProductAndQueuesChange_RejectKeepsItApproved()
         Dim ID As String = NewPrd("PRD01")
         Assert.Equal("-1", New OM_ProductEntity().FnSetToDB(PXml("MC", "PRD02", "PrdID=" & ID & ";PrdDesc=Changed"), "False")(0))
         Assert.Equal("Deposit|Y|N|Y|AUTO|Y", Status(ID))
         Assert.Contains("Changed", CStr(Scalar("SELECT ScrXML FROM FRW_tUnAuth WHERE UnAuthID = @p0", QueueID(ID))))
+        Assert.Equal("-1", New OM_ProductEntity().FnSetToDB(PXml("R", "PRD02", "PrdID=" & ID, Usr:="CHECKER"), "False")(0))
+        Assert.Equal("Deposit|Y|Y|N|AUTO|Y", Status(ID))
     End Sub
 
     <Fact>

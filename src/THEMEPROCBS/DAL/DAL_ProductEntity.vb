@@ -67,7 +67,8 @@ Public Class DAL_ProductEntity
     End Function
 
     ''' <summary>
-    ''' Changes the product of the screen XML. State "R": rejected. State "Y": a change waits for
+    ''' Changes the product of the screen XML. State "R": rejected (a change of an approved product
+    ''' waits no more: SendToEdit N). State "Y": a change waits for
     ''' approval (SendToEdit Y, LstModBy/LstModDt from evUsrId/evDateTime); the data stays. State
     ''' "N" with Approve "Y" (any case): both rows go to history, then take the XML's columns and
     ''' become approved. "0" when there is no such product.
@@ -80,7 +81,7 @@ Public Class DAL_ProductEntity
         Dim Cnt As Integer
 
         If State = "R" Then
-            Cnt = DAComCon.FnExecute(UnqID, "UPDATE SAM_tProductMst SET Reject = 'Y' WHERE PrdID = @id", "@id", strPrdID)
+            Cnt = DAComCon.FnExecute(UnqID, "UPDATE SAM_tProductMst SET Reject = 'Y', SendToEdit = IF(Approve = 'Y', 'N', SendToEdit) WHERE PrdID = @id", "@id", strPrdID)
         ElseIf State = "Y" Then
             Cnt = DAComCon.FnExecute(UnqID, "UPDATE SAM_tProductMst SET SendToEdit = 'Y', LstModBy = @by, LstModDt = @dt WHERE PrdID = @id", "@id", strPrdID,
                 "@by", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"), "@dt", CDate(objGen.FnRtnEntColValue(ColnEntVar, "evDateTime")))
