@@ -629,6 +629,8 @@ Partial Public Class OM_DepAcctCreation
                                 dsGrdInstal2.Tables(0).Rows(intloop1)("NominID") = dsGrdAdd.Tables(0).Rows(intloop1)("NominID")
                             End If
                         Next
+                        ' The queued copy carries the new nominees' ids, as for new accounts.
+                        dsOM.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrdInstal2)
                     End If
                 End If
                 ' Approval is checked again, and the result decides between stamping records as
@@ -768,9 +770,9 @@ Partial Public Class OM_DepAcctCreation
                             dsGrdInstal1 = New DataSet
                             dsGrdInstal1 = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml"), "")
                             ' The screen copy of the grid is marked as existing and updated, as
-                            ' for new accounts.
+                            ' for new accounts; deleted rows stay D, so the approval deletes them.
                             For intloop1 = 0 To dsGrdInstal2.Tables(0).Rows.Count - 1
-                                dsGrdInstal2.Tables(0).Rows(intloop1)("GrdRecStatus") = "U"
+                                If dsGrdInstal2.Tables(0).Rows(intloop1)("GrdRecStatus") <> "D" Then dsGrdInstal2.Tables(0).Rows(intloop1)("GrdRecStatus") = "U"
                             Next
                             For intloop1 = 0 To dsGrdInstal2.Tables(0).Rows.Count - 1
                                 If dsGrdInstal2.Tables(0).Rows(intloop1)("IfExists") = "N" Then
@@ -819,8 +821,8 @@ Partial Public Class OM_DepAcctCreation
                         dsAuth.Tables("TBLCONTROL").Rows(0)("NominDtls_DelRows") = objTTDepr.FnXMLInAttrFrmt(dsdelGrdDtls)
                     End If
 
-                    ' This call's third result element is not read, so strAcctIDAddrParam keeps
-                    ' its earlier value on this path.
+                    ' A change waiting for the checker only marks the account (SendToEdit Y); the
+                    ' approval applies the queued copy.
                     arrTemp = objDAL.FnsDEPUpdAcctMst(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsAuth, strErrMsg), CStr(AllowOverride))
                     If arrTemp(0) = "0" Then
                         strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V890", "ERROR", objTTDepr.FNReadResource("V890", strLang, "MSG"), "")
@@ -887,9 +889,10 @@ Partial Public Class OM_DepAcctCreation
 
             '******************************************************************************
             ' Add address to Account Address table
-            If strOPRTN = "NC" Or strOPRTN = "MC" Or strOPRTN = "GC" Then
+            If strOPRTN = "NC" Or strOPRTN = "GC" Then
                 ' Addresses are written when the save has succeeded so far or when approval is
-                ' automatic.
+                ' automatic. A change waiting for the checker writes none: the approval writes
+                ' them from the queued copy.
                 If arrTemp(0) = "-1" Or arrTBA(0) = "0" Then
                     If dsOM.Tables("Dep_tDepAcctMst").Rows(0)("AcctLvlAddr") = "Y" AndAlso Not dsOM.Tables("TBLCONTROL").Rows(0)("ApplnAddr") = "" Then
 

@@ -453,15 +453,15 @@ Partial Public Class OM_DepAcctCreation
                                 RtrMsgNo = "E002"
                             End If
                         End If
-                    ElseIf StrLclRet(0) = "2 " Then
+                    ElseIf StrLclRet(0) = "2" Then
                         RtrMsgNo = "P014"
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = "0"
                     ElseIf StrLclRet(0) = "3" Then
                         RtrMsgNo = "P007"
                     ElseIf StrLclRet(0) = "4" Then
                         ' For "4", the dependent checks and the child approval run again. A result
                         ' other than "-1" returns its errors with slot 0 of strRet set to "0".
-                        ' Maker-checker always ends with V040.
+                        ' Maker-checker always ends with V040, refused: the rejected entry stays.
                         StrLclRet = objDAL.FnsDEPChkChildApprove(strUnqID, BrID, strprid, strAcctid)
                         If StrLclRet(0) = "0" Then
                             DsVald = objTTDepr.FnXMLToDS(StrLclRet(1), "")
@@ -480,7 +480,7 @@ Partial Public Class OM_DepAcctCreation
                         End If
                         If IsAutoApprove = "N" Then
                             If StrLclRet(0) = "-1" Then
-                                StrLclRet = objUnAuth.FnDeleteUnAuth(strUnqID, strMnuID, strScrMVal, stroprbrid)
+                                StrLclRet(0) = "0"
                                 RtrMsgNo = "V040"
                             End If
                             RtrMsgNo = "V040"

@@ -62,8 +62,9 @@ Partial Public Class OM_DepAcctCreation
 
     ''' <summary>
     ''' Rejects the pending record through the unauthorized store. Unless that returns "0", the
-    ''' account master is rewritten in the same transaction. The transaction commits with P004 only
-    ''' when the final status is "-1"; otherwise Err006 is added and it rolls back.
+    ''' account is marked rejected in the same transaction, its values as they were. The
+    ''' transaction commits with P004 only when the final status is "-1"; otherwise Err006 is added
+    ''' and it rolls back.
     ''' </summary>
     Public Function FnReject(ByVal Xmlstr As String, ByVal AllowOverride As Boolean) As String()
         Try
@@ -324,11 +325,11 @@ Partial Public Class OM_DepAcctCreation
                             tblControl.Rows(0).Item("NominDtls_GrdXml") = objTTDepr.FnXMLInAttrFrmt(tmpnom)
                         End If
                         ' "N" reads the address of the customer (cusID, "Cus"). Any other value
-                        ' reads the account-level address keyed by AcctID and PrdID ("DepCus").
+                        ' reads the account-level address keyed by BrID|PrdID|AcctID ("DepCus").
                         If dscustom.Tables("DEP_tDepAcctMst").Rows(0).Item("AcctLvlAddr") = "N" Then
                             straddresult = objAdds.FuncFetchAddDetail_H(strUnqID, strcusId, "Cus", "")
                         Else
-                            straddresult = objAdds.FuncFetchAddDetail_H(strUnqID, strAcctID, "DepCus", strPrdID)
+                            straddresult = objAdds.FuncFetchAddDetail_H(strUnqID, strScrMVal, "DepCus", strPrdID)
                         End If
                         If straddresult(0) = "-1" Then
                             dsaddresult = New DataSet

@@ -26,20 +26,20 @@ Public Class DepAcctCreationTests
 
     ''' <summary>
     ''' A request of the screen: account fields (FD, or RD on an RD menu) with Fields in place of
-    ''' the defaults, the hidden fields (a nominee grid when Nominee) and the other tables.
+    ''' the defaults, the hidden fields (the nominee Grid, one nominee when Nominee; the account
+    ''' address at Address) and the other tables.
     ''' </summary>
     Private Function AXml(ByVal Tag As String, ByVal Mnu As String, Optional ByVal Fields As String = "", Optional ByVal Nominee As Boolean = False,
                           Optional ByVal Hdu As String = "", Optional ByVal Usr As String = "MAKER", Optional ByVal RoiXml As String = Roi,
-                          Optional ByVal GuardID As String = "", Optional ByVal NominID As String = "") As String
+                          Optional ByVal GuardID As String = "", Optional ByVal NominID As String = "", Optional ByVal Grid As String = "",
+                          Optional ByVal Address As String = "12 MG Road") As String
         Dim blnRD As Boolean = Mnu.StartsWith("RD")
         Dim Map As New Dictionary(Of String, String)
         For Each strField As String In (FdFields & ";" & If(blnRD, RdFields, "") & ";" & Fields).Split(";"c).Where(Function(f) f <> "")
             Map(strField.Split("="c)(0)) = strField.Substring(strField.IndexOf("="c) + 1)
         Next
-        Dim Grid As String = If(Nominee, New XElement("NewDataSet", New XElement("ITEMDET", New XAttribute("NominID", ""), New XAttribute("Nomin_BrID", "001"),
-            New XAttribute("Title_DEP_tApplntNomneeDetl", "Mr"), New XAttribute("ApplnLName", "Ravi Rao"), New XAttribute("IsMinor", "N"), New XAttribute("NominReln", "SON"),
-            New XAttribute("IfExists", "N"), New XAttribute("GrdRecStatus", "N"), New XAttribute("NomAddr", Addr))).ToString(), "")
-        Dim Ctl As New XElement("TBLCONTROL", {New XElement("param", Params(If(blnRD, "CMP", "SMP"))), New XElement("ApplnAddr", Addr.Replace("""I""", """U""")),
+        If Nominee Then Grid = Noms(Nom("Ravi Rao"))
+        Dim Ctl As New XElement("TBLCONTROL", {New XElement("param", Params(If(blnRD, "CMP", "SMP"))), New XElement("ApplnAddr", Addr.Replace("""I""", """U""").Replace("12 MG Road", Address)),
             New XElement("NominDtls_GrdXml", Grid)}.Concat("NominDtls_TotXml NominDtls_DelRows NominDtls_GridRecCnt IfExists NomAddrs HDNAddr HdnSettlemt IsDDCNo MatReq".Split(" "c).
             Select(Function(n) New XElement(n, ""))).Concat({New XElement("ROI", RoiXml), New XElement("BusnsDate", "15-12-2026"), New XElement("OprtnBranch", "001"),
             New XElement("MnuID", ""), New XElement("ScrMVal", "")}))
@@ -49,6 +49,36 @@ Public Class DepAcctCreationTests
             Tbl("DEP_tApplntNomneeDetl", "NominID=" & NominID & ";Nomin_BrID=001;Title_DEP_tApplntNomneeDetl=;Initial_DEP_tApplntNomneeDetl=;ApplnLName=;IsMinor=N") &
             Tbl("DEP_tAcctNominLnk", "NominID=;NominReln=") & Tbl("DEP_tNominGuardnLnk", "GuardBr_ID=001;GuardID_DEP_tNominGuardnLnk=;RelnID=") &
             Tbl("Dep_tAcctCharges", "ChargeID="), If(blnRD, "DEPRD", "DEPFD"))
+    End Function
+
+    ''' <summary>
+    ''' A nominee grid row: Name, new (no ID: IfExists N, address to insert) or stored, with the
+    ''' address "Name Road".
+    ''' </summary>
+    Private Function Nom(ByVal Name As String, Optional ByVal ID As String = "", Optional ByVal Status As String = "N") As XElement
+        Return New XElement("ITEMDET", New XAttribute("NominID", ID), New XAttribute("Nomin_BrID", "001"), New XAttribute("Title_DEP_tApplntNomneeDetl", "Mr"),
+            New XAttribute("ApplnLName", Name), New XAttribute("IsMinor", "N"), New XAttribute("NominReln", "SON"), New XAttribute("IfExists", If(ID = "", "N", "Y")),
+            New XAttribute("GrdRecStatus", Status), New XAttribute("NomAddr", Addr.Replace("12 MG Road", Name & " Road").Replace("""I""", If(ID = "", """I""", """U"""))))
+    End Function
+
+    Private Function Noms(ByVal ParamArray Rows() As XElement) As String
+        Return New XElement("NewDataSet", Rows).ToString()
+    End Function
+
+    ''' <summary>
+    ''' The FD account's nominees by name, each with the first line of her address.
+    ''' </summary>
+    Private Function Nominees(ByVal ID As String) As String
+        Return CStr(Scalar("SELECT COALESCE(GROUP_CONCAT(CONCAT(n.ApplnLName, ':', COALESCE(a.Address1, '')) ORDER BY n.ApplnLName), '') FROM DEP_tAcctNominLnk l JOIN DEP_tApplntNomneeDetl n " &
+            "ON n.NominID = l.NominID LEFT JOIN SAM_tAddDetl a ON a.PURPOSE = 'NOM' AND a.ID = l.NominID WHERE l.PrdID = 'FD01' AND l.AcctID = @p0", ID))
+    End Function
+
+    Private Function AcctAddr(ByVal ID As String) As String
+        Return CStr(Scalar("SELECT COALESCE(MAX(Address1), '') FROM SAM_tAddDetl WHERE PURPOSE = 'DepCus' AND ID = @p0", "001|FD01|" & ID))
+    End Function
+
+    Private Function NomID(ByVal ID As String, ByVal Name As String) As String
+        Return CStr(Scalar("SELECT l.NominID FROM DEP_tAcctNominLnk l JOIN DEP_tApplntNomneeDetl n ON n.NominID = l.NominID WHERE l.PrdID = 'FD01' AND l.AcctID = @p0 AND n.ApplnLName = @p1", ID, Name))
     End Function
 
     ''' <summary>
@@ -116,8 +146,54 @@ Public Class DepAcctCreationTests
         Assert.Equal("-1", New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA01", "AcctID=" & ID & ";DepAmt=150000"), False)(0))
         Assert.Equal("150000.00|160500.00|Y", Acct("FD01", ID, "DepAmt, MatAmt, Approve"))
         Dim Hist As String = CStr(Scalar("SELECT MIN(HistID) FROM DEP_tDepAcctMst_H WHERE PrdID = 'FD01' AND AcctID = @p0", ID))
-        Reply = New OM_DepAcctCreation().FnFetchFrmDB(AXml("H", "FDA01", "AcctID=" & ID, Hdu:=Hist))
+        Reply = New OM_DepAcctCreation().FnFetchFrmDB(AXml("H", "FDA01", "AcctID=" & ID, Hdu:=Hist, Address:="X"))
         Assert.Equal({"-1", "100000.00"}, {Reply(0), Val(Reply(1), "DepAmt")})
+        Assert.Contains("12 MG Road", Val(Reply(1), "ApplnAddr"))
+    End Sub
+
+    <Fact>
+    Public Sub ModifySave_NomineeDroppedAndOneAdded_EachStoredOnceWithHerAddress()
+        Dim ID As String = Val(New OM_DepAcctCreation().FnSetToDB(AXml("NC", "FDA01", Grid:=Noms(Nom("Kavya"), Nom("Arjun"))), False)(1), "AcctID")
+        Dim Grid As String = Noms(Nom("Kavya", NomID(ID, "Kavya"), "U"), Nom("Arjun", NomID(ID, "Arjun"), "D"), Nom("Lakshmi"))
+        Assert.Equal("-1", New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA01", "AcctID=" & ID, Grid:=Grid), False)(0))
+        Assert.Equal("Kavya:Kavya Road,Lakshmi:Lakshmi Road", Nominees(ID))
+    End Sub
+
+    <Fact>
+    Public Sub History_ShowsTheAccountAddressOfThatVersion()
+        Dim ID As String = Val(New OM_DepAcctCreation().FnSetToDB(AXml("NC", "FDA01", "AcctLvlAddr=Y"), False)(1), "AcctID")
+        Call New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA01", "AcctLvlAddr=Y;AcctID=" & ID, Address:="5 FC Road"), False)
+        Dim Hist As String = CStr(Scalar("SELECT MIN(HistID) FROM DEP_tDepAcctMst_H WHERE PrdID = 'FD01' AND AcctID = @p0", ID))
+        Dim Reply() As String = New OM_DepAcctCreation().FnFetchFrmDB(AXml("H", "FDA01", "AcctLvlAddr=Y;AcctID=" & ID, Hdu:=Hist, Address:="5 FC Road"))
+        Assert.Contains("12 MG Road", Val(Reply(1), "ApplnAddr"))
+    End Sub
+
+    <Fact>
+    Public Sub Checker_ChangeWaitsForApproval_ApprovalAppliesIt_RejectLeavesAccountApproved()
+        Dim ID As String = NewAcct("FDA01", Nominee:=True)
+        Dim Grid As String = Noms(Nom("Ravi Rao", NomID(ID, "Ravi Rao"), "D"))
+        Dim Fields As String = "AcctID=" & ID & ";DepAmt=150000;AcctLvlAddr=Y"
+        Assert.Equal("P001", Msgs(New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA02", Fields, Grid:=Grid, Address:="5 FC Road"), False)(1)))
+        Assert.Equal("100000.00|107000.00|N|Y|Y|MAKER|Ravi Rao:Ravi Rao Road|", Acct("FD01", ID, "DepAmt, MatAmt, AcctLvlAddr, Approve, SendToEdit, LstModBy") & "|" & Nominees(ID) & "|" & AcctAddr(ID))
+        Assert.Equal("P003", Msgs(New OM_DepAcctCreation().FnSetToDB(AXml("A", "FDA02", "AcctID=" & ID, Usr:="CHECKER"), False)(1)))
+        Assert.Equal("150000.00|160500.00|Y|N||5 FC Road", Acct("FD01", ID, "DepAmt, MatAmt, Approve, SendToEdit") & "|" & Nominees(ID) & "|" & AcctAddr(ID))
+        Call New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA02", "AcctID=" & ID & ";DepAmt=200000"), False)
+        Assert.Equal("P004", Msgs(New OM_DepAcctCreation().FnSetToDB(AXml("R", "FDA02", "AcctID=" & ID, Usr:="CHECKER"), False)(1)))
+        Assert.Equal("150000.00|160500.00|Y|N|Y", Acct("FD01", ID, "DepAmt, MatAmt, Approve, SendToEdit, Reject"))
+    End Sub
+
+    <Fact>
+    Public Sub Approve_Refused_NothingPendingOwnChangeOrRejected_CommitsNothing()
+        Dim ID As String = NewAcct("FDA01")
+        Dim Reply() As String = New OM_DepAcctCreation().FnSetToDB(AXml("A", "FDA02", "AcctID=" & ID, Usr:="CHECKER"), False)
+        Assert.Equal({"0", "P014"}, {Reply(0), Msgs(Reply(1))})
+        Call New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA02", "AcctID=" & ID & ";DepAmt=150000"), False)
+        Reply = New OM_DepAcctCreation().FnSetToDB(AXml("A", "FDA02", "AcctID=" & ID), False)
+        Assert.Equal({"0", "P007", "100000.00|Y"}, {Reply(0), Msgs(Reply(1)), Acct("FD01", ID, "DepAmt, SendToEdit")})
+        Call New OM_DepAcctCreation().FnSetToDB(AXml("R", "FDA02", "AcctID=" & ID, Usr:="CHECKER"), False)
+        Reply = New OM_DepAcctCreation().FnSetToDB(AXml("A", "FDA02", "AcctID=" & ID, Usr:="CHECKER"), False)
+        Assert.Equal({"0", "V040", "100000.00", "R"}, {Reply(0), Msgs(Reply(1)), Acct("FD01", ID, "DepAmt"),
+                      CStr(Scalar("SELECT Status FROM FRW_tUnAuth WHERE MnuID = 'FDA02' AND ScrMVal = @p0", "001|FD01|" & ID))})
     End Sub
 
     <Fact>
@@ -166,6 +242,13 @@ Public Class DepAcctCreationTests
         Dim ID As String = NewAcct("RDA01")
         Assert.Equal("12000.00|12462.13", Acct("RD01", ID, "DepAmt, MatAmt"))
         Assert.Equal("Pune", CStr(Scalar("SELECT City FROM SAM_tAddDetl WHERE PURPOSE = 'DepCus' AND ID = @p0", "001|RD01|" & ID)))
+    End Sub
+
+    <Fact>
+    Public Sub MaturityButton_FDWhoseInstallmentEqualsItsAmount_IsNoRD()
+        Dim Reply As String = New OM_DepAcctCreation().FnCallFrmUIEvent(AXml("N", "FDA01", "DepAmt=250000;InstallAmt=250000;PerdMnth=18", RoiXml:=Roi.Replace("7.000", "7.900")),
+                                                                         "BTNMaturityAmt", "ServerClick")(1)
+        Assert.Equal("279625", Val(Reply, "MatAmt"))
     End Sub
 
     <Fact>

@@ -22,12 +22,15 @@ Public Class DAL_Address
 
     ''' <summary>
     ''' The addresses of the id for the purpose as they stood before their last change (SubID as in
-    ''' FuncFetchAddDetail).
+    ''' FuncFetchAddDetail); addresses that never changed have no history copy and are read as they
+    ''' stand.
     ''' </summary>
     Public Function FuncFetchAddDetail_H(ByVal UnqID As String, ByVal ID As String, ByVal Purpose As String, Optional ByVal SubID As String = Nothing) As String()
-        Return FnAnyRtn(DEPOSITS_DAL.DAL_DepAcctCreation.FnRtn(DAComCon.FnGetDS(UnqID, "SELECT " & AddCols & " FROM SAM_tAddDetl_H h WHERE PURPOSE = @pur AND ID = @id " &
+        Dim ds As DataSet = DAComCon.FnGetDS(UnqID, "SELECT " & AddCols & " FROM SAM_tAddDetl_H h WHERE PURPOSE = @pur AND ID = @id " &
             "AND HistID = (SELECT MAX(HistID) FROM SAM_tAddDetl_H x WHERE x.PURPOSE = h.PURPOSE AND x.ID = h.ID AND x.SUBID = h.SUBID AND x.AddType = h.AddType) " &
-            "ORDER BY SUBID, AddType", "@pur", Purpose, "@id", ID)), SubID)
+            "ORDER BY SUBID, AddType", "@pur", Purpose, "@id", ID)
+        If ds.Tables(0).Rows.Count = 0 Then Return FuncFetchAddDetail(UnqID, ID, Purpose, SubID)
+        Return FnAnyRtn(DEPOSITS_DAL.DAL_DepAcctCreation.FnRtn(ds), SubID)
     End Function
 
     Private Function FnAnyRtn(ByVal RetArr() As String, ByVal SubID As String) As String()

@@ -158,8 +158,10 @@ Public Class DAL_DepAcctCreation
 
     ''' <summary>
     ''' Copies the account as it stood into DEP_tDepAcctMst_H (next LnkID of the key), then writes
-    ''' the columns the XML carries (approval columns only when present), the guardian, the
-    ''' nominees by GrdRecStatus and the charges. "0" when there is no such account; (2) "Y".
+    ''' the columns the XML carries, the guardian, the nominees by GrdRecStatus and the charges.
+    ''' Without approval columns (a change waiting for the checker, or its reject, evOprtnTag R) the
+    ''' data stays: the change only sets SendToEdit Y, LstModBy and LstModDt (evUsrId, evDateTime),
+    ''' the reject Reject Y and SendToEdit N. "0" when there is no such account; (2) "Y".
     ''' </summary>
     Public Function FnsDEPUpdAcctMst(ByVal UnqID As String, ByVal XMLStr As String, ByVal AllowOverride As String) As String()
         Dim RetArr(2) As String
@@ -169,6 +171,13 @@ Public Class DAL_DepAcctCreation
         Dim Key() As Object = {Mst("BrID"), Mst("PrdID"), Mst("AcctID")}
         RetArr(0) = "0"
         RetArr(2) = "Y"
+        If Not Mst.Table.Columns.Contains("APPROVE") Then
+            Dim objGen As New THEMEPROCBSGEN.clsTHEMEPROCBSGEN
+            Dim strSet As String = If(objGen.FnRtnEntColValue(ColnEntVar, "evOprtnTag") = "R", "Reject = 'Y', SendToEdit = 'N'", "SendToEdit = 'Y', LstModBy = @by, LstModDt = @dt")
+            If DAComCon.FnExecute(UnqID, "UPDATE DEP_tDepAcctMst SET " & strSet & " WHERE " & AcctKey, FnKeyPrms(Key).Concat({"@by", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"),
+                                  "@dt", CDate(objGen.FnRtnEntColValue(ColnEntVar, "evDateTime"))}).ToArray()) > 0 Then RetArr(0) = "-1"
+            Return RetArr
+        End If
         Dim LnkID As Object = DAComCon.FnScalar(UnqID, "SELECT COALESCE(MAX(LnkID), 0) + 1 FROM DEP_tDepAcctMst_H WHERE " & AcctKey, FnKeyPrms(Key))
         If DAComCon.FnExecute(UnqID, "INSERT INTO DEP_tDepAcctMst_H SELECT NULL, @lnk, t.* FROM DEP_tDepAcctMst t WHERE " & AcctKey,
                               FnKeyPrms(Key).Concat({"@lnk", LnkID}).ToArray()) = 0 Then Return RetArr

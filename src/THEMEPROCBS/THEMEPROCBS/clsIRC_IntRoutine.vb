@@ -12,8 +12,8 @@ Public Class clsIRC_IntRoutine
     ''' PerdDays) and table INTPARAMS (the screen's hidden fields: ROI, the rate XML with NETROI, and
     ''' NewDataSet, the interest parameters with IntCalcType), nested as elements. A fixed deposit
     ''' earns simple interest P·r·t/100 for t = months/12 + days/365, or, when IntCalcType starts with
-    ''' C, interest compounded quarterly: P·((1 + r/400)^(4t) − 1). A recurring deposit of n monthly
-    ''' installments I (DepAmt = InstallAmt) earns I·r/1200·n(n+1)/2, or compounded quarterly the sum over k = 1…n of
+    ''' C, interest compounded quarterly: P·((1 + r/400)^(4t) − 1). A recurring deposit (its product PrdID
+    ''' of group RD in SAM_tPrdGroup) of n monthly installments I (DepAmt) earns I·r/1200·n(n+1)/2, or compounded quarterly the sum over k = 1…n of
     ''' I·((1 + r/400)^(k/3) − 1). The result's Tables(0) has column INTEREST (2 decimals), or, with
     ''' no rate, a first cell V760.
     ''' </summary>
@@ -35,7 +35,7 @@ Public Class clsIRC_IntRoutine
         Dim Mnths As Integer = CInt(Val(FnValue(Acct, "PerdMnth")))
         Dim Days As Integer = CInt(Val(FnValue(Acct, "PerdDays")))
         Dim blnCmp As Boolean = UCase(FnValue(Prms, "IntCalcType")).StartsWith("C")
-        Dim blnRD As Boolean = Amt > 0 AndAlso Val(FnValue(Acct, "InstallAmt")) = Amt
+        Dim blnRD As Boolean = CStr(DAComCon.FnScalar(UnqID, "SELECT GroupID FROM SAM_tPrdGroup WHERE PrdID = @prd", "@prd", FnValue(Acct, "PrdID"))) = "RD"
         Dim Interest As Double
         If blnRD Then
             For k As Integer = 1 To Mnths
