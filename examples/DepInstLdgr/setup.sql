@@ -15,3 +15,5 @@ DELETE FROM FRW_tUnAuth WHERE MnuID = 'FDA02' AND ScrMVal = '001|FD01|100903';
 INSERT INTO FRW_tUnAuth (MnuID, ScrMVal, BrID, DispVal, ScrXML, Status, CrtdBy, CrtdDt) VALUES ('FDA02', '001|FD01|100903', '001', 'Mohan Rao',
   '<DETAIL><DEP_tDepAcctMst><BrID>001</BrID><PrdID>FD01</PrdID><AcctID>100903</AcctID></DEP_tDepAcctMst><TBLCONTROL><MnuID /><ScrMVal /><NominDtls_GrdXml /></TBLCONTROL></DETAIL>',
   'P', 'MAKER', '15-12-2026 09:00:00');
+-- RD 200901's ledger lines go too: its penalty counts the instalments posted to it.
+DELETE FROM DEP_tInstLdgr WHERE BrID = '001' AND PrdID = 'RD01' AND AcctID = '200901';

@@ -111,6 +111,24 @@ Public Class DepInstLdgrTests
         Assert.Equal({3000D, 60D}, {App("1"), App("8")})
     End Sub
 
+    ''' <summary>
+    ''' The penalty stays earned by the instalments paid late and is asked once: none after 1000
+    ''' and the penalty 60 are posted, 60 after all three instalments are posted without it.
+    ''' </summary>
+    <Fact>
+    Public Sub AccountEvent_PenaltyEarnedUntilPaid_LessCollected()
+        Dim Due As New List(Of Decimal)
+        For Each Heads As String In {"PRIN=1000;PNL=60", "PRIN=3000"}
+            Scalar(Example("DepInstLdgr/setup.sql"))
+            Call New OM_DepInstLdgr().FnSetToDB(LXml("NC", "DM160", "102", "200901", "RD01", "1", Grid:=Grid(Row("200901", "RD01", "102", Heads, "BCSH"))), False)
+            Dim Reply As String = New OM_DepInstLdgr().FnCallFrmUIEvent(LXml("N", "DM160", "102", "200901", "RD01", "1"), "TXTAcctID", "Change")(1)
+            Dim App As New DataSet()
+            App.ReadXml(New StringReader(Val(Reply, "ActualApp")))
+            Due.Add(CDec(App.Tables("ApprRec").Select("OptnTypeID = '8'")(0)("OverDueAmt")))
+        Next
+        Assert.Equal({0D, 60D}, Due)
+    End Sub
+
     <Fact>
     Public Sub AccountEvent_PrematureClosureFramesReversalOfExcessInterest()
         Dim Reply As String = New OM_DepInstLdgr().FnCallFrmUIEvent(LXml("N", "DM401", "104", "100901", "FD01", "1"), "TXTAcctID", "Change")(1)

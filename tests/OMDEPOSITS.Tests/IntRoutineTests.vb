@@ -30,9 +30,9 @@ Public Class IntRoutineTests
     End Sub
 
     Private Function Run(ByVal Calc As String, Optional ByVal Br As String = "011", Optional ByVal Prd As String = "IRFD", Optional ByVal Acct As String = "",
-                         Optional ByVal TxnID As String = "N") As String()
+                         Optional ByVal TxnID As String = "N", Optional ByVal ToDt As String = "15-12-2026") As String()
         Return New OM_IntRoutine().FnSetToDB(Xml("E", "DIR01", "MAKER", "TBLCONTROL", "CalcType=" & Calc & ";BrID=" & Br & ";PrdID=" & Prd & ";AcctID=" & Acct &
-            ";CalcToDt=15-12-2026;ValueDt=15-12-2026;TxnID=" & TxnID, Ctrl:=""), False)
+            ";CalcToDt=" & ToDt & ";ValueDt=" & ToDt & ";TxnID=" & TxnID, Ctrl:=""), False)
     End Function
 
     Private Function Calc(ByVal Acct As String, ByVal Cols As String) As String
@@ -95,11 +95,14 @@ Public Class IntRoutineTests
     Public Sub Reversal_TakesTheCreditBackAndLetsThePeriodBeCalculatedAgain()
         Run("Interest")
         Run("Capitalise")
+        Run("Interest", ToDt:="15-01-2027")
         Assert.Equal("-1", Run("Reversal")(0))
         Assert.Equal("100000.00|0.00|0.00", Baln("1"))
-        Run("Interest", Br:="")
-        Assert.Equal("V|3509.59 C|3509.59", Calc("1", "Status, Amt"))
         Assert.Equal("V971", Msgs(Run("Reversal")(1)))
+        Run("Interest", Br:="")
+        Run("Capitalise")
+        Assert.Equal("V|3509.59 V|594.52 P|3509.59", Calc("1", "Status, Amt"))
+        Assert.Equal("100000.00|3509.59|0.00", Baln("1"))
     End Sub
 
     <Fact>

@@ -22,7 +22,7 @@ Public Class clsDALAppropriation
     '''           month of the date current, at most PerdMnth), else the deposit DepAmt, less
     '''           PrinBaln (earlier months paid first); closures PrinBaln, all of it payable.
     '''   type 2: closures the interest earned less IntPaid (OSAmt IntBaln).
-    '''   type 8: the RD penalty on instalments late (FnPenalty), as an earlier due.
+    '''   type 8: the RD penalty on instalments late less that collected (FnPenalty), as an earlier due.
     ''' </summary>
     Public Function FnGetODAmt(ByVal UnqID As String, ByVal AcctID As String, ByVal PrdID As String, ByVal BrID As String, ByVal OprID As String,
                                ByVal BusnDt As String, ByVal ValueDt As String, ByVal OprtnType As String) As String
@@ -101,9 +101,11 @@ Public Class clsDALAppropriation
     End Function
 
     ''' <summary>
-    ''' The RD penalty of the account as of AsOf: on each instalment due and not paid (PrinBaln
-    ''' covers the earliest), the whole months it is late × InstallAmt × the product's rate / 100
-    ''' (RDPnlRate of its operation that carries one). 0 for accounts without instalments.
+    ''' The RD penalty due of the account as of AsOf: on each instalment due, the whole months it
+    ''' was late up to the day it was paid (while unpaid, AsOf) × InstallAmt × the product's rate
+    ''' / 100 (RDPnlRate of its operation that carries one), less the penalty collected (PnlColl).
+    ''' The posted type 1 lines of the account pay the instalments in turn, by value date; what
+    ''' PrinBaln holds beyond them was paid in time. 0 for accounts without instalments.
     ''' </summary>
     Friend Shared Function FnPenalty(ByVal UnqID As String, ByVal Acct As DataRow, ByVal AsOf As Date) As Double
         Dim Inst As Double = CDbl(Acct("InstallAmt"))
@@ -111,11 +113,24 @@ Public Class clsDALAppropriation
         Dim Rate As Double = CDbl(DAComCon.FnScalar(UnqID, "SELECT COALESCE(MAX(RDPnlRate), 0) FROM SAM_tOprtnMst WHERE PrdID = @prd", "@prd", Acct("PrdID")))
         Dim EffDt As Date = CDate(Acct("DepEffDt"))
         Dim Due As Integer = Math.Min(FnMonths(EffDt, AsOf) + 1, CInt(Acct("PerdMnth")))
-        Dim Pnl As Double = 0
-        For Inst_i As Integer = CInt(Math.Floor(CDbl(Acct("PrinBaln")) / Inst)) To Due - 1
-            Pnl += Math.Max(FnMonths(EffDt.AddMonths(Inst_i), AsOf), 0) * Inst * Rate / 100
+        Dim Pays As DataTable = DAComCon.FnGetDS(UnqID, "SELECT COALESCE(l.ValueDt, l.BusnDt) AS PaidDt, IF(COALESCE(s.TxnType, IF(l.SetGLHeadID LIKE 'T%', 'D', 'C')) = 'D', " &
+            "-l.TxnAmt, l.TxnAmt) AS Amt FROM DEP_tInstLdgr l LEFT JOIN SAM_tSetlmnt s ON s.SetlmntID = l.SetGLHeadID WHERE l.BrID = @br AND l.PrdID = @prd " &
+            "AND l.AcctID = @acct AND l.OptnTypeID = 1 AND l.Approve = 'Y' ORDER BY PaidDt, l.PK_ID", "@br", Acct("BrID"), "@prd", Acct("PrdID"), "@acct", Acct("AcctID")).Tables(0)
+        Dim Paid As Double = CDbl(Acct("PrinBaln"))
+        For Each PayRow As DataRow In Pays.Rows
+            Paid -= CDbl(PayRow("Amt"))
         Next
-        Return Math.Round(Pnl, 2)
+        Dim PaidDt As Date = Date.MinValue, Pay As Integer = 0, Pnl As Double = 0
+        For Inst_i As Integer = 0 To Due - 1
+            Do While Paid < (Inst_i + 1) * Inst AndAlso Pay < Pays.Rows.Count
+                Paid += CDbl(Pays.Rows(Pay)("Amt"))
+                PaidDt = CDate(Pays.Rows(Pay)("PaidDt"))
+                Pay += 1
+            Loop
+            Dim LateTo As Date = If(Paid >= (Inst_i + 1) * Inst AndAlso PaidDt < AsOf, PaidDt, AsOf)
+            Pnl += Math.Max(FnMonths(EffDt.AddMonths(Inst_i), LateTo), 0) * Inst * Rate / 100
+        Next
+        Return Math.Max(Math.Round(Pnl - CDbl(Acct("PnlColl")), 2), 0)
     End Function
 
     ''' <summary>

@@ -143,7 +143,8 @@ Public Class clsIRC_IntRoutine
     ''' line of operation 120 (option INT, type 3: into IntBaln) by settlement BINT per account,
     ''' posted on BusnDt with value date ValueDt; its rows become credited (P) by the capitalisation
     ''' of CalcToDt (CapzDt). Reversal takes back what the capitalisation of CalcToDt credited
-    ''' (settlement TINT) and marks its rows reversed (V), so that the period is calculated anew.
+    ''' (settlement TINT) and marks its rows reversed (V), with the same accounts' later rows not
+    ''' credited (no RevGrpID), so that the period is calculated anew.
     ''' (0) "-1" and (1) the lines, or "0" and V972 (V971) when there is nothing to credit (reverse).
     ''' </summary>
     Public Function FnCapitaliseRoutine(ByVal UnqID As String, ByVal CalcType As String, ByVal PrdID As String, ByVal CalcToDt As String, ByVal ValueDt As String,
@@ -157,6 +158,8 @@ Public Class clsIRC_IntRoutine
         Dim Lines As DataTable = IntPosting.FnLines()
         For Each Row As DataRow In Rows.Rows
             IntPosting.FnAddLine(Lines, Row, "120", "INT", If(blnRev, "TINT", "BINT"), Row("Amt"), If(blnRev, "Interest credit reversed, to ", "Interest to ") & CalcToDt, Row("CalcIDs"))
+            If blnRev Then DAComCon.FnExecute(UnqID, "UPDATE DEP_tIntCalc SET Status = 'V', LstModDt = NOW() WHERE BrID = @br AND PrdID = @prd AND AcctID = @acct AND CalcCd = 'INT' " &
+                "AND Status = 'C' AND ToDt > @cdt", "@br", Row("BrID"), "@prd", Row("PrdID"), "@acct", Row("AcctID"), "@cdt", CDate(CalcToDt))
         Next
         IntPosting.FnPost(UnqID, CDate(BusnDt), CDate(ValueDt), UsrID, Lines)
         IntPosting.FnMark(UnqID, Lines, CDate(BusnDt), If(blnRev, "Status = 'V', RevGrpID = @grp", "Status = 'P', CapzDt = @cdt, OprBrID = @obr, BusnDt = @dt, InsGrpID = @grp"),
