@@ -320,7 +320,7 @@ Partial Public Class OM_DepInstLdgr
 
 
                     ' Approval codes: "1" posts the ledger. "2" gives P014, "3" P007, "4" V040 and
-                    ' "5" P008. Every code other than "0" is committed below.
+                    ' "5" P008: refusals, rolled back below.
                     _RetFldLst = objApprval.FnApproveTXN(strUniqueID, FnRtnXMLForApprvl())
 
                     If _RetFldLst(0) = "1" Then
@@ -395,7 +395,7 @@ Partial Public Class OM_DepInstLdgr
                         ''changes based on expiry 
                     ElseIf _RetFldLst(0) = "2" Then
                         strMsgID = "P014"
-                        _RetFldLst(0) = "-1"
+                        _RetFldLst(0) = "0"
 
                     ElseIf _RetFldLst(0) = "3" Then
                         strMsgID = "P007"
@@ -410,9 +410,9 @@ Partial Public Class OM_DepInstLdgr
                 _RetFldLst(0) = "0"
             End If
 
-            ' Any code other than "0" is normalised to "-1" and committed. "0" rolls back, after a
-            ' zero InsGrpID is reset to 1.
-            If _RetFldLst(0) <> "0" Then
+            ' Only "-1" is committed. Any other code answers "0" and rolls back, after a zero
+            ' InsGrpID is reset to 1.
+            If _RetFldLst(0) = "-1" Then
                 _RetFldLst(0) = "-1"
                 strTxnFlg = "N"
                 objTxn.FuncCommitTransaction(strUniqueID)

@@ -185,6 +185,23 @@ Public Class DepInstLdgrTests
         Assert.Equal({"-1", "P003 P042", "0.00|C"}, {Reply(0), Msgs(Reply(1)), Acct("100901", "PrinBaln, AcctStatus")})
     End Sub
 
+    ''' <summary>
+    ''' Refused approvals answer "0" with their message and post nothing: by the maker (P007), of
+    ''' the group once rejected (V040), of a group with nothing pending (P014).
+    ''' </summary>
+    <Fact>
+    Public Sub Approve_Refused_AnswersZeroAndPostsNothing()
+        Dim Group As String = Grp(PendingClosure()(1))
+        Dim Loaded As String = New OM_DepInstLdgr().FnFetchFrmDB(LXml("U", "DM401", "", Usr:="CHECKER", Hdu:=QueueID("DM401", Group)))(1)
+        Dim Replies As New List(Of String())
+        Replies.Add(New OM_DepInstLdgr().FnSetToDB(Again(Loaded, "A", "MAKER"), False))
+        Call New OM_DepInstLdgr().FnSetToDB(LXml("R", "DM401", "104", "100901", "FD01", Group, "CHECKER"), False)
+        Replies.Add(New OM_DepInstLdgr().FnSetToDB(Again(Loaded, "A", "CHECKER"), False))
+        Replies.Add(New OM_DepInstLdgr().FnSetToDB(Again(Loaded.Replace("<InsGrpID>" & Group & "<", "<InsGrpID>99999<"), "A", "CHECKER"), False))
+        Assert.Equal({"0 P007", "0 V040", "0 P014"}, Replies.Select(Function(r) r(0) & " " & Msgs(r(1))))
+        Assert.Equal("100000.00|O", Acct("100901", "PrinBaln, AcctStatus"))
+    End Sub
+
     <Fact>
     Public Sub Reject_MarksGroup_ThenDelete_ThenDeleteAgainRefusedV900()
         Dim Group As String = Grp(PendingClosure()(1))
