@@ -111,6 +111,24 @@ Public Class DepInstLdgrTests
         Assert.Equal({3000D, 60D}, {App("1"), App("8")})
     End Sub
 
+    ''' <summary>
+    ''' The penalty stays earned by the instalments paid late and is asked once: none after 1000
+    ''' and the penalty 60 are posted, 60 after all three instalments are posted without it.
+    ''' </summary>
+    <Fact>
+    Public Sub AccountEvent_PenaltyEarnedUntilPaid_LessCollected()
+        Dim Due As New List(Of Decimal)
+        For Each Heads As String In {"PRIN=1000;PNL=60", "PRIN=3000"}
+            Scalar(Example("DepInstLdgr/setup.sql"))
+            Call New OM_DepInstLdgr().FnSetToDB(LXml("NC", "DM160", "102", "200901", "RD01", "1", Grid:=Grid(Row("200901", "RD01", "102", Heads, "BCSH"))), False)
+            Dim Reply As String = New OM_DepInstLdgr().FnCallFrmUIEvent(LXml("N", "DM160", "102", "200901", "RD01", "1"), "TXTAcctID", "Change")(1)
+            Dim App As New DataSet()
+            App.ReadXml(New StringReader(Val(Reply, "ActualApp")))
+            Due.Add(CDec(App.Tables("ApprRec").Select("OptnTypeID = '8'")(0)("OverDueAmt")))
+        Next
+        Assert.Equal({0D, 60D}, Due)
+    End Sub
+
     <Fact>
     Public Sub AccountEvent_PrematureClosureFramesReversalOfExcessInterest()
         Dim Reply As String = New OM_DepInstLdgr().FnCallFrmUIEvent(LXml("N", "DM401", "104", "100901", "FD01", "1"), "TXTAcctID", "Change")(1)
@@ -165,6 +183,23 @@ Public Class DepInstLdgrTests
         Assert.Equal("P007", Msgs(New OM_DepInstLdgr().FnSetToDB(Again(Loaded, "A", "MAKER"), False)(1)))
         Dim Reply() As String = New OM_DepInstLdgr().FnSetToDB(Again(Loaded, "A", "CHECKER"), False)
         Assert.Equal({"-1", "P003 P042", "0.00|C"}, {Reply(0), Msgs(Reply(1)), Acct("100901", "PrinBaln, AcctStatus")})
+    End Sub
+
+    ''' <summary>
+    ''' Refused approvals answer "0" with their message and post nothing: by the maker (P007), of
+    ''' the group once rejected (V040), of a group with nothing pending (P014).
+    ''' </summary>
+    <Fact>
+    Public Sub Approve_Refused_AnswersZeroAndPostsNothing()
+        Dim Group As String = Grp(PendingClosure()(1))
+        Dim Loaded As String = New OM_DepInstLdgr().FnFetchFrmDB(LXml("U", "DM401", "", Usr:="CHECKER", Hdu:=QueueID("DM401", Group)))(1)
+        Dim Replies As New List(Of String())
+        Replies.Add(New OM_DepInstLdgr().FnSetToDB(Again(Loaded, "A", "MAKER"), False))
+        Call New OM_DepInstLdgr().FnSetToDB(LXml("R", "DM401", "104", "100901", "FD01", Group, "CHECKER"), False)
+        Replies.Add(New OM_DepInstLdgr().FnSetToDB(Again(Loaded, "A", "CHECKER"), False))
+        Replies.Add(New OM_DepInstLdgr().FnSetToDB(Again(Loaded.Replace("<InsGrpID>" & Group & "<", "<InsGrpID>99999<"), "A", "CHECKER"), False))
+        Assert.Equal({"0 P007", "0 V040", "0 P014"}, Replies.Select(Function(r) r(0) & " " & Msgs(r(1))))
+        Assert.Equal("100000.00|O", Acct("100901", "PrinBaln, AcctStatus"))
     End Sub
 
     <Fact>
