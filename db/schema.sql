@@ -210,7 +210,7 @@ CREATE TABLE SAM_tRptParam (
   ParameterField VARCHAR(60), ParamSection CHAR(1) NOT NULL, ParamValue VARCHAR(200), PRIMARY KEY (RptID, ParamOrder));
 
 -- Cheques (OM_PDC_IssueScreen, OM_IssuePaymentChqDetls, OM_StopPaymentChqDetls). A PDC receipt
--- (SAM_tPDC, numbered per branch by sequence PDCIssue) holds one row a post-dated cheque in
+-- (SAM_tPDC, numbered by sequence PDCIssue, one for all branches) holds one row a post-dated cheque in
 -- SAM_tPDCDetl; a change first copies the receipt as it stood into SAM_tPDC_H. The MICR master
 -- comes from the loans module. Issued cheques and stop-payment requests share
 -- SAM_tIssueChqDetls and its leaf rows, kept apart by InstrKind: I issue, S stop payment.

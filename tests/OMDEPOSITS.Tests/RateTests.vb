@@ -323,6 +323,24 @@ Public Class PrdIRDetlTests
     Public Sub FetchNew_ShowsProductDescription()
         Assert.Equal("Test product", Val(Fetch(Req("N"))(1), "DPrdID"))
     End Sub
+
+    ''' <summary>
+    ''' Two approved FD accounts of the product opened at 7% (100000 and 50000 for 12 months): a change
+    ''' of the table to 7.5% revises their rates and maturity amounts with IsRevActLvl Y only.
+    ''' </summary>
+    <Theory>
+    <InlineData("Y", "7.500|107500.00|7.500|53750.00")>
+    <InlineData("N", "7.000|107000.00|7.000|53500.00")>
+    Public Sub SaveModify_IsRevActLvlY_RevisesAccountRates(ByVal Rev As String, ByVal Expected As String)
+        Scalar("INSERT INTO SAM_tPrdGroup VALUES (@p0, 'FD'); INSERT INTO SAM_tIntParam (IntLvl, LvlID, IntCalcType, IntRepayFreq) VALUES ('P', @p0, 'SMP', 'ONE'); " &
+               "INSERT INTO DEP_tDepAcctMst (BrID, PrdID, AcctID, AcctCyID, DepDt, DepAmt, PerdMnth, PerdDays, MatAmt, Approve) VALUES " &
+               "('001', @p0, 'A1', 'INR', '2026-12-05', 100000, 12, 0, 107000, 'Y'), ('001', @p0, 'A2', 'INR', '2026-12-10', 50000, 12, 0, 53500, 'Y'); " &
+               "INSERT INTO DEP_tPrdIntRateDetl (BrID, PrdID, AcctID, NETROI) VALUES ('001', @p0, 'A1', 7), ('001', @p0, 'A2', 7)", ID)
+        Save(Req("NC", Rows:=GrdRow(Slabs()(0), "7")))
+        Save(Req("MC", Rows:=GrdRow(Slabs()(0), "7.5", "U")).Replace("<IsRevActLvl>N<", "<IsRevActLvl>" & Rev & "<"))
+        Assert.Equal(Expected, Scalar("SELECT GROUP_CONCAT(r.NETROI, '|', a.MatAmt ORDER BY a.AcctID SEPARATOR '|') FROM DEP_tDepAcctMst a " &
+                                      "JOIN DEP_tPrdIntRateDetl r USING (BrID, PrdID, AcctID) WHERE a.PrdID = @p0", ID))
+    End Sub
 End Class
 
 Public Class FRWprdIRDetlTests

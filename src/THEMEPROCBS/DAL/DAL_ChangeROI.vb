@@ -100,21 +100,28 @@ Public Class DAL_ChangeROI
         Dim RetArr(2) As String
         RetArr(0) = If(DAComCon.FnUpdRow(UnqID, "DEP_tDepAcctMst", DEPOSITS_DAL.DAL_ChgAcctStat.FnRow(Upd), "BrID", "PrdID", "AcctID") > 0, "-1", "0")
         If RetArr(0) = "-1" AndAlso Upd.ContainsKey("MatAmt") Then
-            Dim dsRoi As DataSet = objStr.FnXMLToDS(ds.Tables("TBLCONTROL").Rows(0)("ROI").ToString())
-            If dsRoi.Tables.Count > 0 AndAlso dsRoi.Tables(0).Rows.Count > 0 Then
-                Dim Rate As New Dictionary(Of String, Object) From {{"BrID", Mst("BrID")}, {"PrdID", Mst("PrdID")}, {"AcctID", Mst("AcctID")},
-                    {"LstApprvdBy", Upd("LstApprvdBy")}, {"LstApprvdDt", Upd("LstApprvdDt")}, {"DepAmt", Mst("DepAmt")}}
-                For Each Col As DataColumn In dsRoi.Tables(0).Columns
-                    Rate(Col.ColumnName) = dsRoi.Tables(0).Rows(0)(Col)
-                Next
-                Dim RateRow As DataRow = DEPOSITS_DAL.DAL_ChgAcctStat.FnRow(Rate)
-                If DAComCon.FnUpdRow(UnqID, "DEP_tPrdIntRateDetl", RateRow, "BrID", "PrdID", "AcctID") = 0 Then DAComCon.FnInsRow(UnqID, "DEP_tPrdIntRateDetl", RateRow)
-            End If
+            FnSetRate(UnqID, New Dictionary(Of String, Object) From {{"BrID", Mst("BrID")}, {"PrdID", Mst("PrdID")}, {"AcctID", Mst("AcctID")},
+                {"LstApprvdBy", Upd("LstApprvdBy")}, {"LstApprvdDt", Upd("LstApprvdDt")}, {"DepAmt", Mst("DepAmt")}}, ds.Tables("TBLCONTROL").Rows(0)("ROI").ToString())
         End If
         RetArr(1) = TTXMLMessage.clsXMLMessage.EmptyMsg
         If RetArr(0) = "0" Then RetArr(1) = New TTXMLMessage.clsXMLMessage().FuncAppendMessage(RetArr(1), "V017", "VALIDATION", objStr.FNReadResource("V017", Lang, "MSG"))
         Return RetArr
     End Function
+
+    ''' <summary>
+    ''' Writes the account's row in DEP_tPrdIntRateDetl: the columns of Rate (with BrID, PrdID and
+    ''' AcctID) and of the rate XML Roi (FnGetROI's ROI, SPLROI, IntDevPerc, GROSSROI, NETROI); nothing
+    ''' when Roi holds no rate.
+    ''' </summary>
+    Friend Shared Sub FnSetRate(ByVal UnqID As String, ByVal Rate As Dictionary(Of String, Object), ByVal Roi As String)
+        Dim dsRoi As DataSet = New TTDeveloper.StrManip().FnXMLToDS(Roi)
+        If dsRoi.Tables.Count = 0 OrElse dsRoi.Tables(0).Rows.Count = 0 Then Exit Sub
+        For Each Col As DataColumn In dsRoi.Tables(0).Columns
+            Rate(Col.ColumnName) = dsRoi.Tables(0).Rows(0)(Col)
+        Next
+        Dim RateRow As DataRow = DEPOSITS_DAL.DAL_ChgAcctStat.FnRow(Rate)
+        If DAComCon.FnUpdRow(UnqID, "DEP_tPrdIntRateDetl", RateRow, "BrID", "PrdID", "AcctID") = 0 Then DAComCon.FnInsRow(UnqID, "DEP_tPrdIntRateDetl", RateRow)
+    End Sub
 
     Private Function FnKeyPrms(ByVal BrID As Object, ByVal PrdID As Object, ByVal AcctID As Object) As Object()
         Return {"@br", BrID, "@prd", PrdID, "@acct", AcctID}

@@ -2,7 +2,9 @@ Namespace THEMEPROCBS.DAL_DEPOSITS
 ''' <summary>
 ''' Interest-rate tables per reference, borrower and claim: header Ref_tFRWPrdIRHdr keyed by RefID,
 ''' BorrwID, ClaimNo, CyID, IRType and EffDate, its slab rows in Ref_tFRWPrdIRDetl under the
-''' header's IRID (shared handling in clsRateTbl; members as DAL_IntRateDetl).
+''' header's IRID (shared handling in clsRateTbl; members as DAL_IntRateDetl). FnUpdate revises no
+''' account (IsRevActLvl): the accounts of a reference, borrower and claim are the loans module's,
+''' whose rates are outside this project.
 ''' </summary>
 Public Class DAL_FRWIntRateDetl
 
