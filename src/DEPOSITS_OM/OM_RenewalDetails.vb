@@ -270,7 +270,7 @@ Public Class OM_RenewalDetails
                         strddep = Replace(strddep, "&lt;", "<")
                         strddep = Replace(strddep, "&gt;", ">")
 
-                        strIntRate = objDAL.FnGetROI_Renewal(strUnqID, strprid, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepEffDt"), 0, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdMnth"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdDays"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepAmt"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDev"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDevPerc"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PrdSplRateID"), strddep)
+                        strIntRate = objDAL.FnGetROI_Renewal(strUnqID, strRnewprid, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepEffDt"), 0, dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdMnth"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PerdDays"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("DepAmt"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDev"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("IntDevPerc"), dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("PrdSplRateID"), strddep)
                         ' The rate XML goes into TBLCONTROL.ROI, or "0.00" when the lookup fails
                         ' or returns no table.
                         If strIntRate(0) = -1 Then
@@ -394,16 +394,17 @@ Public Class OM_RenewalDetails
             dsDeposit.Tables("DEP_tDepAcctMst").Rows(0).Item("ODInterest") = 0
         End If
 
-        ' Outside modify mode the renewed deposit takes in the overdue principal. Example: old
-        ' amount 10,000 and overdue principal 1,000 give DepAmt 11,000, with Int and TotIntDueTo
-        ' both set to 1,000.
+        ' Outside modify mode the renewed deposit takes in the overdue principal and, with IsODReq
+        ' Y, the overdue interest. Example: old amount 10,000, overdue principal 1,000 and overdue
+        ' interest 10 give DepAmt 11,010, with Int and TotIntDueTo both set to 1,000.
         If strOprMode <> "M" Then
 
             dsDeposit.Tables("TBLCONTROL").Rows(0).Item("OldDepAmt") = Strdoldamount
             dsDeposit.Tables("TBLCONTROL").Rows(0).Item("Int") = strOverdueprin
             dsDeposit.Tables("DEP_tAcctBaln").Rows(0).Item("TotIntDueTo") = strOverdueprin
 
-            dsDeposit.Tables("DEP_tDepAcctMst").Rows(0).Item("DepAmt") = CDbl(Strdoldamount) + CDbl(strOverdueprin)
+            dsDeposit.Tables("DEP_tDepAcctMst").Rows(0).Item("DepAmt") = CDbl(Strdoldamount) + CDbl(strOverdueprin) +
+                If(dsDeposit.Tables("TBLCONTROL").Rows(0).Item("IsODReq").ToString() = "Y", Val(dsDeposit.Tables("DEP_tDepAcctMst").Rows(0).Item("ODInterest").ToString()), 0)
         Else
             ' In modify mode DepAmt is left as saved, and the interest already demanded on the old
             ' account is split out instead. Example: overdue principal 1,000 and demand 300 give
@@ -1316,8 +1317,8 @@ Public Class OM_RenewalDetails
                 End If
             ElseIf strOPRTN = "MC" Then
                 ' In modify mode without a checker, the change is stamped approved and saved
-                ' through objARC at once. With a checker nothing is saved here, and the change is
-                ' only queued below.
+                ' through objARC at once. With a checker the stored renewal is only marked
+                ' (SendToEdit, LstModBy, LstModDt), and the change is queued below.
                 StrChkApp = objUnAuth.FnChkApprv(strUnqID, strMnuID)
                 If StrChkApp(0) = "0" Then
                     FnAssignDS(DsMain, "DEP_tDepAcctMst", "APPROVE", "Y")
@@ -1328,11 +1329,11 @@ Public Class OM_RenewalDetails
                     StrErrMsg = StrApp(1)
                     strAppr = StrApp(2)
                 Else
-                    StrApp(0) = -1
                     FnAssignDS(DsMain, "DEP_tDepAcctMst", "APPROVE", "Y")
                     FnAssignDS(DsMain, "DEP_tDepAcctMst", "SENDTOEDIT", "Y")
                     FnAssignDS(DsMain, "DEP_tDepAcctMst", "LSTMODDT", strDatetime)
                     FnAssignDS(DsMain, "DEP_tDepAcctMst", "LSTMODBY", strUsrID)
+                    StrApp = objDAL.FnAutoRenewalApp(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsMain, StrErrMsg), "N", True)
                 End If
                 strXml = objTTDepr.FnDSToXML(DsMain)
                 StrApp = objbr.FnBrValidation(strMnuID, strXml, strOPRTN, strUnqID, strLang, AllowOverride, _XMLSchema, strLogDt, strUsrID, "", "")

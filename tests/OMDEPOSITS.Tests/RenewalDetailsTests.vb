@@ -5,7 +5,7 @@ Imports OM_DEPOSITS.DEPOSITS_OM
 ''' Deposit renewal through OM_RenewalDetails: RNW01 saves without a checker, RNW02 with one; business
 ''' date 15-12-2026. The matured deposits of examples/RenewalDetails/setup.sql are loaded afresh before
 ''' each test: FD 100951 (matured 01-12-2026, within FD01's 30 days), 100952 (matured 15-10-2026, past
-''' them), 100953 (not matured), 100954.
+''' them), 100953 (not matured), 100954, 100974 (to renew into FD03 at 8%).
 ''' </summary>
 Public Class RenewalDetailsTests
 
@@ -71,7 +71,7 @@ Public Class RenewalDetailsTests
     Public Sub FetchNew_TermFromOldMaturityWithinGrace_ElseFromBusinessDate()
         Dim Reply() As String = New OM_RenewalDetails().FnFetchFrmDB(RXml("N", "100951"))
         Dim Nxt As String = CStr(CLng(Scalar("SELECT CurrVal + IncrBy FROM FRW_tSequence WHERE Purpose = 'FD01' AND BrID = '001'")))
-        Assert.Equal({"-1", Nxt, "01-12-2026", "01-12-2027", "107000", "18.79", "100000.00", "Main Branch"},
+        Assert.Equal({"-1", Nxt, "01-12-2026", "01-12-2027", "107018.79", "18.79", "100000.00", "Main Branch"},
                      {Reply(0), Val(Reply(1), "AcctID"), Val(Reply(1), "DepEffDt"), Val(Reply(1), "MatDt"), Val(Reply(1), "DepAmt"), Val(Reply(1), "ODInterest"), Val(Reply(1), "OldDepAmt"), Val(Reply(1), "DBrID")})
         Reply = New OM_RenewalDetails().FnFetchFrmDB(RXml("N", "100952"))
         Assert.Equal({"15-10-2026", "15-12-2027", "40.95"}, {Val(Reply(1), "DepEffDt"), Val(Reply(1), "MatDt"), Val(Reply(1), "ODInterest")})
@@ -90,7 +90,7 @@ Public Class RenewalDetailsTests
     Public Sub Events_MaturityAmount_RateDialog_ParamDialog()
         Dim Form As String = Again(New OM_RenewalDetails().FnFetchFrmDB(RXml("N", "100951"))(1), "N")
         Dim Reply As String = New OM_RenewalDetails().FnCallFrmUIEvent(Form, "BTNMaturityAmt", "ServerClick")(1)
-        Assert.Equal("114490", Val(Reply, "MatAmt"))
+        Assert.Equal("114510.11", Val(Reply, "MatAmt"))
         Assert.Contains("LBLMatAmt", Val(Reply, "evOMSplValue"))
         Reply = New OM_RenewalDetails().FnCallFrmUIEvent(Form, "BTNROint", "ServerClick")(1)
         Assert.Contains("NETROI=""7.000""", Val(Reply, "ROI"))
@@ -103,8 +103,8 @@ Public Class RenewalDetailsTests
         Dim Reply() As String = Renew("100951")
         Assert.Equal({"-1", "P010 P020"}, {Reply(0), Msgs(Reply(1))})
         Dim NewID As String = Val(Reply(1), "AcctID")
-        Assert.Equal("107000.00|114490.00|107000.00|Y|O|18.79", Acct("AcctID = '" & NewID & "' AND OldAcctID = '100951'", "DepAmt, MatAmt, PrinBaln, Approve, AcctStatus, ODInterest"))
-        Assert.Equal("0.00|7000.00|C|2026-12-15", Acct("AcctID = '100951'", "PrinBaln, IntPaid, AcctStatus, ClsDt"))
+        Assert.Equal("107018.79|114510.11|107018.79|Y|O|18.79", Acct("AcctID = '" & NewID & "' AND OldAcctID = '100951'", "DepAmt, MatAmt, PrinBaln, Approve, AcctStatus, ODInterest"))
+        Assert.Equal("0.00|7018.79|C|2026-12-15", Acct("AcctID = '100951'", "PrinBaln, IntPaid, AcctStatus, ClsDt"))
         Assert.Equal("SMP", CStr(Scalar("SELECT IntCalcType FROM SAM_tIntParam WHERE IntLvl = 'A' AND LvlID = @p0", "001|FD01|" & NewID)))
     End Sub
 
@@ -124,8 +124,8 @@ Public Class RenewalDetailsTests
         Assert.Equal({"-1", "100952"}, {Loaded(0), Val(Loaded(1), "OldAcctID")})
         Dim Reply() As String = New OM_RenewalDetails().FnSetToDB(Again(Loaded(1), "A", "CHECKER"), False)
         Assert.Equal({"-1", "P003"}, {Reply(0), Msgs(Reply(1))})
-        Assert.Equal("Y|53500.00|7.000", Acct("OldAcctID = '100952'", "Approve, PrinBaln, (SELECT NETROI FROM DEP_tPrdIntRateDetl r WHERE r.AcctID = DEP_tDepAcctMst.AcctID AND r.PrdID = 'FD01')"))
-        Assert.Equal("C|3500.00", Acct("AcctID = '100952'", "AcctStatus, IntPaid"))
+        Assert.Equal("Y|53540.95|7.000", Acct("OldAcctID = '100952'", "Approve, PrinBaln, (SELECT NETROI FROM DEP_tPrdIntRateDetl r WHERE r.AcctID = DEP_tDepAcctMst.AcctID AND r.PrdID = 'FD01')"))
+        Assert.Equal("C|3540.95", Acct("AcctID = '100952'", "AcctStatus, IntPaid"))
         Assert.Null(Queue("100952"))
     End Sub
 
@@ -151,7 +151,7 @@ Public Class RenewalDetailsTests
     Public Sub View_Approved_PendingRefusedP019()
         Dim NewID As String = Val(Renew("100951")(1), "AcctID")
         Dim Reply() As String = New OM_RenewalDetails().FnFetchFrmDB(RXml("V", "100951"))
-        Assert.Equal({"-1", NewID, "114490.00", "Authorised"}, {Reply(0), Val(Reply(1), "AcctID"), Val(Reply(1), "MatAmt"), Val(Reply(1), "EVRECSTATUS")})
+        Assert.Equal({"-1", NewID, "114510.11", "Authorised"}, {Reply(0), Val(Reply(1), "AcctID"), Val(Reply(1), "MatAmt"), Val(Reply(1), "EVRECSTATUS")})
         Renew("100952", "RNW02")
         Reply = New OM_RenewalDetails().FnFetchFrmDB(RXml("V", "100952", "RNW02"))
         Assert.Equal({"0", "P019"}, {Reply(0), Msgs(Reply(1))})
@@ -170,24 +170,55 @@ Public Class RenewalDetailsTests
     Public Sub FetchModify_LoadsRenewal_UnknownV952()
         Dim NewID As String = Val(Renew("100951")(1), "AcctID")
         Dim Reply() As String = New OM_RenewalDetails().FnFetchFrmDB(RXml("M", "100951"))
-        Assert.Equal({"-1", NewID, "107000.00", "N"}, {Reply(0), Val(Reply(1), "AcctID"), Val(Reply(1), "DepAmt"), Val(Reply(1), "evRecModifiedStatus")})
+        Assert.Equal({"-1", NewID, "107018.79", "N"}, {Reply(0), Val(Reply(1), "AcctID"), Val(Reply(1), "DepAmt"), Val(Reply(1), "evRecModifiedStatus")})
         Assert.Equal("V952", Msgs(New OM_RenewalDetails().FnFetchFrmDB(RXml("M", "100954"))(1)))
     End Sub
 
     <Fact>
     Public Sub ModifyNoChecker_SavedAtOnce_ThenHistoryShowsEarlierVersion()
         Dim Reply() As String = New OM_RenewalDetails().FnSetToDB(Modified("RNW01"), False)
-        Assert.Equal({"-1", "P010 P001", "24|121980.00|Y"}, {Reply(0), Msgs(Reply(1)), Acct("OldAcctID = '100951'", "PerdMnth, MatAmt, Approve")})
+        Assert.Equal({"-1", "P010 P001", "24|122001.42|Y"}, {Reply(0), Msgs(Reply(1)), Acct("OldAcctID = '100951'", "PerdMnth, MatAmt, Approve")})
         Dim Hist As String = CStr(Scalar("SELECT MAX(HistID) FROM DEP_tDepAcctMst_H WHERE OldAcctID = '100951'"))
         Reply = New OM_RenewalDetails().FnFetchFrmDB(Again(Reply(1), "H", Hdu:=Hist))
-        Assert.Equal({"-1", "12", "114490.00"}, {Reply(0), Val(Reply(1), "PerdMnth"), Val(Reply(1), "MatAmt")})
+        Assert.Equal({"-1", "12", "114510.11"}, {Reply(0), Val(Reply(1), "PerdMnth"), Val(Reply(1), "MatAmt")})
     End Sub
 
     <Fact>
-    Public Sub ModifyChecker_OnlyQueued()
+    Public Sub ModifyChecker_OnlyQueuedAndMarked_RejectLeavesItApproved()
         Dim Reply() As String = New OM_RenewalDetails().FnSetToDB(Modified("RNW02"), False)
-        Assert.Equal({"-1", "P010 P001", "12"}, {Reply(0), Msgs(Reply(1)), Acct("OldAcctID = '100951'", "PerdMnth")})
+        Assert.Equal({"-1", "P010 P001", "12|Y|Y|MAKER"}, {Reply(0), Msgs(Reply(1)), Acct("OldAcctID = '100951'", "PerdMnth, Approve, SendToEdit, LstModBy")})
         Assert.Contains("<PerdMnth>24", CStr(Scalar("SELECT ScrXML FROM FRW_tUnAuth WHERE UnAuthID = @p0", Queue("100951"))))
+        Reply = New OM_RenewalDetails().FnSetToDB(Again(Reply(1), "R", "CHECKER"), False)
+        Assert.Equal({"-1", "P004", "12|114510.11|Y|N|N"}, {Reply(0), Msgs(Reply(1)), Acct("OldAcctID = '100951'", "PerdMnth, MatAmt, Approve, SendToEdit, Reject")})
+    End Sub
+
+    ''' <summary>
+    ''' 100951 renewed approved at once (NC on RNW01), from a draft (GC) or by the checker (A on
+    ''' RNW02): the new account has its rate and earns interest (OM_IntRoutine to 31-12-2026), and the
+    ''' overdue interest (18.79, IsODReq Y) is paid out of the old account into the new DepAmt, the
+    ''' transfer head of the day book balanced.
+    ''' </summary>
+    <Theory, InlineData("NC"), InlineData("GC"), InlineData("A")>
+    Public Sub Approved_RateFrozen_EarnsInterest_OverdueInterestPosted(ByVal Path As String)
+        Dim Form As String = New OM_RenewalDetails().FnFetchFrmDB(RXml("N", "100951", If(Path = "A", "RNW02", "RNW01")))(1)
+        If Path = "GC" Then Call New OM_RenewalDetails().FnSetToDB(Again(Form, "NF"), False)
+        Dim Saved As String = New OM_RenewalDetails().FnSetToDB(Again(Form, If(Path = "A", "NC", Path), Hdu:=CStr(Scalar("SELECT COALESCE(MAX(DraftID), '') FROM FRW_tDraft"))), False)(1)
+        If Path = "A" Then Call New OM_RenewalDetails().FnSetToDB(Again(Saved, "A", "CHECKER"), False)
+        Dim NewID As String = Acct("OldAcctID = '100951'", "AcctID")
+        Assert.Equal({"107018.79|107018.79|7.000", "7018.79|C"}, {Acct("AcctID = '" & NewID & "'", "DepAmt, PrinBaln, (SELECT NETROI FROM DEP_tPrdIntRateDetl r WHERE r.AcctID = DEP_tDepAcctMst.AcctID AND r.PrdID = 'FD01')"),
+                     Acct("AcctID = '100951'", "IntPaid, AcctStatus")})
+        Assert.Equal(0D, CDec(Scalar("SELECT SUM(IF(DrCr = 'D', Amt, -Amt)) FROM FAS_tDayBook WHERE GLHead = 'GL1101' AND JVNo = (SELECT TxnJVNo FROM DEP_tInstLdgr WHERE AcctID = @p0)", NewID)))
+        Dim Reply() As String = New OM_DEPOSITS.OM_IntRoutine().FnSetToDB(Xml("E", "DIR01", "MAKER", "TBLCONTROL", "CalcType=Interest;BrID=001;PrdID=FD01;AcctID=" & NewID &
+            ";CalcToDt=31-12-2026;ValueDt=15-12-2026;TxnID=N", Ctrl:=""), False)
+        Assert.Equal({"-1", "615.72"}, {Reply(0), CStr(Scalar("SELECT Amt FROM DEP_tIntCalc WHERE BrID = '001' AND AcctID = @p0", NewID))})
+    End Sub
+
+    <Fact>
+    Public Sub RenewIntoOtherProduct_ShowsAndStoresItsRate()
+        Dim Form() As String = New OM_RenewalDetails().FnFetchFrmDB(RXml("N", "100974").Replace("<RPrdID>FD01<", "<RPrdID>FD03<"))
+        Assert.Contains("NETROI=""8.000""", Val(Form(1), "ROI"))
+        Dim NewID As String = Val(New OM_RenewalDetails().FnSetToDB(Again(Form(1), "NC"), False)(1), "AcctID")
+        Assert.Equal("FD03|86012.33|92893.32|8.000", Acct("AcctID = '" & NewID & "' AND OldAcctID = '100974'", "PrdID, DepAmt, MatAmt, (SELECT NETROI FROM DEP_tPrdIntRateDetl r WHERE r.AcctID = DEP_tDepAcctMst.AcctID AND r.PrdID = 'FD03')"))
     End Sub
 
     <Fact>

@@ -71,8 +71,8 @@ Public Class DAL_RenewalDetails
     End Function
 
     ''' <summary>
-    ''' Inserts the renewal (the new account, see FnAcctRow) with the stamps of the XML; approved, it
-    ''' closes the old account into it. (1) the XML's messages.
+    ''' Inserts the renewal (the new account, see FnAcctRow) with the stamps of the XML; approved, its
+    ''' rate is frozen (FnFreezeRate) and the old account closed into it. (1) the XML's messages.
     ''' </summary>
     Public Function FnAutoRenewal(ByVal UnqID As String, ByVal XMLStr As String, ByVal Approve As String, ByVal InTxn As Boolean) As String()
         Dim RetArr(2) As String
@@ -80,19 +80,27 @@ Public Class DAL_RenewalDetails
         objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, ds, RetArr(1))
         Dim Mst As DataRow = FnAcctRow(UnqID, ds, True)
         RetArr(0) = objAcct.FnsDEPInsAcctMst(UnqID, objXMLMsg.FuncSetXMLString(Nothing, ds, ""), "")(0)
+        If RetArr(0) = "-1" AndAlso UCase(Mst("APPROVE").ToString()) = "Y" Then RetArr(0) = FnFreezeRate(UnqID, Mst)
         If RetArr(0) = "-1" Then FnRollover(UnqID, ColnEntVar, Mst)
         Return RetArr
     End Function
 
     ''' <summary>
     ''' Writes the renewal from the XML (its earlier version into history first, as account opening
-    ''' does); approved, an old account still open is closed into it. "0" when there is no renewal.
+    ''' does); approved, an old account still open is closed into it. Approve "N" (a change waiting
+    ''' for the checker) only marks the stored renewal SendToEdit 'Y' with the XML's LSTMODBY and
+    ''' LSTMODDT. "0" when there is no renewal.
     ''' </summary>
     Public Function FnAutoRenewalApp(ByVal UnqID As String, ByVal XMLStr As String, ByVal Approve As String, ByVal InTxn As Boolean) As String()
         Dim RetArr(2) As String
         Dim ColnEntVar() As Collection = Nothing, ds As DataSet = Nothing
         objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, ds, RetArr(1))
         Dim Mst As DataRow = FnAcctRow(UnqID, ds, False)
+        If Approve = "N" Then
+            RetArr(0) = If(DAComCon.FnExecute(UnqID, "UPDATE DEP_tDepAcctMst SET SendToEdit = 'Y', LstModBy = @by, LstModDt = @dt WHERE " & AcctKey, "@br", Mst("BrID"),
+                "@prd", Mst("PrdID"), "@acct", Mst("AcctID"), "@by", Mst("LSTMODBY"), "@dt", CDate(Mst("LSTMODDT"))) > 0, "-1", "0")
+            Return RetArr
+        End If
         RetArr(0) = objAcct.FnsDEPUpdAcctMst(UnqID, objXMLMsg.FuncSetXMLString(Nothing, ds, ""), "")(0)
         If RetArr(0) = "-1" Then FnRollover(UnqID, ColnEntVar, Mst)
         Return RetArr
@@ -115,8 +123,22 @@ Public Class DAL_RenewalDetails
     End Function
 
     ''' <summary>
+    ''' Freezes the renewal product's rate on the approved new account Mst, as the checker's approval
+    ''' does (FnGetROI_REW, FnINSRateDetl_REW); "-1" also when the product has no rate structure.
+    ''' </summary>
+    Private Function FnFreezeRate(ByVal UnqID As String, ByVal Mst As DataRow) As String
+        Dim RateArr() As String = FnGetROI_REW(UnqID, CStr(Mst("PrdID")), CStr(Mst("AcctCyID")), "CRDT", CStr(Mst("DepEffDt")))
+        If RateArr(0) <> "1" Then Return "-1"
+        Dim IntRateType As String = CStr(New TTDeveloper.StrManip().FnXMLToDS(objParam.FnGetPrdIntParam(UnqID, CStr(Mst("PrdID")), "", "")(1)).Tables(0).Rows(0)("IntRateType"))
+        Return FnINSRateDetl_REW(UnqID, RateArr(1), CStr(Mst("BrID")), CStr(Mst("PrdID")), CStr(Mst("AcctID")), CStr(Mst("AcctCyID")), Mst("IntDev").ToString(), Mst("IntDevPerc").ToString(),
+            Mst("PrdSplRateID").ToString(), IntRateType, CStr(Mst("DepEffDt")), "0", Mst("PerdMnth").ToString(), Mst("PerdDays").ToString(), Mst("DepAmt").ToString(),
+            Mst("LSTAPPRVDDT").ToString(), Mst("LSTAPPRVDBY").ToString())(0)
+    End Function
+
+    ''' <summary>
     ''' Marks the renewal of the XML rejected and sent back, unless it is approved already (a
-    ''' rejected change of an approved renewal leaves it as it is). "0" when there is no renewal.
+    ''' rejected change of an approved renewal leaves its values as they are, no longer sent to
+    ''' edit). "0" when there is no renewal.
     ''' </summary>
     Public Function FnsDEPUpdAcctMstReject(ByVal UnqID As String, ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Dim RetArr(2) As String
@@ -126,6 +148,7 @@ Public Class DAL_RenewalDetails
         Dim Prms() As Object = {"@br", Mst("BrID"), "@prd", ds.Tables("TBLCONTROL").Rows(0)("RPrdID"), "@acct", Mst("AcctID")}
         RetArr(0) = If(CInt(DAComCon.FnScalar(UnqID, "SELECT COUNT(*) FROM DEP_tDepAcctMst WHERE OldAcctID IS NOT NULL AND " & AcctKey, Prms)) > 0, "-1", "0")
         DAComCon.FnExecute(UnqID, "UPDATE DEP_tDepAcctMst SET Reject = 'Y', SendToEdit = 'Y' WHERE COALESCE(Approve, 'N') <> 'Y' AND " & AcctKey, Prms)
+        DAComCon.FnExecute(UnqID, "UPDATE DEP_tDepAcctMst SET SendToEdit = 'N' WHERE Approve = 'Y' AND " & AcctKey, Prms)
         Return RetArr
     End Function
 
@@ -234,9 +257,9 @@ Public Class DAL_RenewalDetails
     ''' When the renewal Mst is approved and its old account still open: one ledger group of the
     ''' operating branch and business date, posted at once (clsInstLdgrPosting.FnPost). The old
     ''' account's dues on closure as of the business date (FnGetODAmt: type 1 the principal held,
-    ''' type 2 the interest due) go out by transfer (TTFR) under its product's CLOSURE operation, which
-    ''' closes it; the new account's DepAmt comes in by transfer (BTFR) under the renewal product's
-    ''' OPENING operation.
+    ''' type 2 the interest due, with IsODReq Y and the overdue interest ODInterest) go out by transfer
+    ''' (TTFR) under its product's CLOSURE operation, which closes it; the new account's DepAmt comes
+    ''' in by transfer (BTFR) under the renewal product's OPENING operation.
     ''' </summary>
     Private Sub FnRollover(ByVal UnqID As String, ByVal ColnEntVar() As Collection, ByVal Mst As DataRow)
         If Not Mst.Table.Columns.Contains("APPROVE") OrElse UCase(Mst("APPROVE").ToString()) <> "Y" Then Exit Sub
@@ -251,7 +274,7 @@ Public Class DAL_RenewalDetails
             BusnDt.ToString("dd-MM-yyyy"), BusnDt.ToString("dd-MM-yyyy"), "CLOSURE")).Tables(0)
         Dim InsGrpID As Integer = clsInstLdgrPosting.FnNextGrp(UnqID, OprBrID, BusnDt)
         Dim SlNo As Integer = 0
-        For Each Line As Object() In {({OldPrdID, OldAcctID, ClsOpr, 1, FnDue(dtDues, 1), "TTFR"}), ({OldPrdID, OldAcctID, ClsOpr, 2, FnDue(dtDues, 2), "TTFR"}),
+        For Each Line As Object() In {({OldPrdID, OldAcctID, ClsOpr, 1, FnDue(dtDues, 1), "TTFR"}), ({OldPrdID, OldAcctID, ClsOpr, 2, FnDue(dtDues, 2) + If(UCase(Mst("IsODReq").ToString()) = "Y", Val(Mst("ODInterest").ToString()), 0), "TTFR"}),
                                       ({CStr(Mst("PrdID")), CStr(Mst("AcctID")), OpnOpr, 1, Val(Mst("DepAmt").ToString()), "BTFR"})}
             Dim Prms() As Object = {"@obr", OprBrID, "@dt", BusnDt, "@grp", InsGrpID, "@br", BrID, "@prd", Line(0), "@acct", Line(1), "@opr", Line(2),
                                     "@typ", Line(3), "@amt", Line(4), "@set", Line(5), "@cy", Mst("AcctCyID"), "@usr", UsrID, "@sl", SlNo + 1}
