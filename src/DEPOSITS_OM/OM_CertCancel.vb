@@ -142,7 +142,7 @@ Public Class OM_CertCancel
                 If (StrLclRet(0) = "-1") Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V340", "VALIDATION", objtll.FNReadResource("V340", strLang, "MSG"), "")
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                    StrLclRet(0) = "-1"
+                    StrLclRet(0) = "0"
                     FnSetToDB = StrLclRet
                     Exit Function
                 ElseIf StrLclRet(0) = "0" Then
@@ -292,7 +292,7 @@ Public Class OM_CertCancel
                 If StrLclRet(0) = "0" Then
                     strerrmsg = StrLclRet(1)
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                    StrLclRet(0) = "-1"
+                    StrLclRet(0) = "0"
                     FnSetToDB = StrLclRet
                     Exit Function
 

@@ -757,7 +757,6 @@ Public Class OM_LienMarking
                         If StrLclRet(0) = "-1" Then strPtr = "P003" Else strPtr = "E014"
                     ElseIf ApprvRet(0) = "2" Then
                         strPtr = "P014"
-                        StrLclRet(0) = "-1"
                     ElseIf ApprvRet(0) = "3" Then
                         strPtr = "P007"
                     ElseIf ApprvRet(0) = "4" Then
@@ -765,6 +764,7 @@ Public Class OM_LienMarking
                     ElseIf ApprvRet(0) = "5" Then
                         strPtr = "P008"
                     End If
+                    If ApprvRet(0) <> "1" Then StrLclRet(0) = "0"
 
                     If StrLclRet(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)

@@ -175,7 +175,7 @@ Public Class OM_ChgAcctStat
                             objsys.FnReturnRecStatusEnt(strUnqID, strLang, strMnuID, strScrMVal, ColnEntVar, strOPRTN, stropbrid, "Y", "N")
                             Dim DsStat As New DataSet
                             StrLclRet = objdal.FnFetchRecStat(strUnqID, Strbrid, strprdid, stracctid)
-                            If StrLclRet(0) = "1" Then
+                            If StrLclRet(0) = "-1" Then
                                 DsStat = objTheDll.FnXMLToDS(StrLclRet(1), "")
                                 objBSGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", DsStat.Tables(0).Rows(0)("SendToEdit"))
                                 objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", DsStat.Tables(0).Rows(0)("LstModBy"))
@@ -213,7 +213,7 @@ Public Class OM_ChgAcctStat
                     strprdid = dsScreen.Tables(0).Rows(0)("PrdID")
                     Dim DsStat As New DataSet
                     StrLclRet = objdal.FnFetchRecStat(strUnqID, Strbrid, strprdid, stracctid)
-                    If StrLclRet(0) = "1" Then
+                    If StrLclRet(0) = "-1" Then
                         DsStat = objTheDll.FnXMLToDS(StrLclRet(1), "")
                         objBSGen.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", DsStat.Tables(0).Rows(0)("SendToEdit"))
                         objBSGen.FnChngEntColValues(ColnEntVar, "evModifiedBy", DsStat.Tables(0).Rows(0)("LstModBy"))
@@ -495,6 +495,7 @@ Public Class OM_ChgAcctStat
                         If StrLclRet(1) <> "" Then
                             StrErrMsg = StrLclRet(1)
                         End If
+                        StrLclRet(0) = "0"
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
@@ -506,8 +507,8 @@ Public Class OM_ChgAcctStat
                     ds = objTheDll.FnXMLToDS(strscreenxml, "")
                     strXML = objTheDll.FnDSToXML(ds)
 
-                    ' "R" in the remade position marks the update as a rejection.
-                    StrLclRet = objdal.FnUpdchgAcctStat(strMnuID, strUnqID, strXML, strDtTime, strUsrID, sturesult, intid, strOPRTN, strLang)
+                    ' "R" in the remade position marks the update as a rejection, when there was an entry to reject.
+                    If StrLclRet(0) = "-1" Then StrLclRet = objdal.FnUpdchgAcctStat(strMnuID, strUnqID, strXML, strDtTime, strUsrID, sturesult, intid, strOPRTN, strLang)
 
 
                     ' The transaction is committed only when the rejection update succeeds. When
@@ -526,6 +527,8 @@ Public Class OM_ChgAcctStat
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
                         End If
+                    Else
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", strLang, "MSG"), "")
                     End If
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet

@@ -520,14 +520,14 @@ Public Class OM_ChangeROI
                         Else
                             ' When validation fails, neither commit nor rollback runs here.
                             ' txnScope stays True, and the Finally block rolls back.
-                            StrRet(0) = "0"
+                            strVal = "0"
                             StrErrMsg = StrRet(1)
                         End If
 
                     Else
                         ' Likewise when the maturity calculation fails, the Finally block does the
                         ' rollback.
-                        StrRet(0) = "0"
+                        strVal = "0"
                         StrErrMsg = StrRet(1)
                     End If
 
@@ -592,7 +592,7 @@ Public Class OM_ChangeROI
 
                     End If
                     If strdelete = "P014" Or strdelete = "P007" Or strdelete = "V040" Or strdelete = "P008" Then
-
+                        StrLclRet(0) = "0"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strdelete, "PROCESS",
                                                                 objTheDll.FNReadResource(strdelete, strLang, "MSG"), "")
 
@@ -814,6 +814,13 @@ Public Class OM_ChangeROI
                 fnROICalc(strUnqID, strgroupID, strprdid, stracctid, DSOBJ2)
                 ds.Tables("TBLCONTROL").Rows(0)("ROI") = DSOBJ2.Tables("TBLCONTROL").Rows(0)("ROI")
                 strval = ds.Tables("TBLCONTROL").Rows(0)("ROI")
+                ' "0.00" is no rate (none covers the deposit, or the product has no group): V760.
+                If strval = "0.00" Then
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V760", "Validation", objTheDll.FNReadResource("V760", strLang, "MSG"), "")
+                    StrRet(0) = "0"
+                    StrRet(1) = StrErrMsg
+                    Return StrRet
+                End If
                 ' ROI holds attribute-format XML from fnROICalc. Switching every column to element
                 ' mapping and reparsing the GetXml output lets GROSSROI and NetROI be read as
                 ' plain columns of the first row.

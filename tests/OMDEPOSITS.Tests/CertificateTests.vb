@@ -88,8 +88,8 @@ Public Class CertCancelTests
         Assert.Equal("0 V407", StatMsgs(Om.FnSetToDB(C("NC", "CRC01", Rcpt, Acct:="T7002"), False)))
         Assert.Equal("N", Canc(Rcpt, "c.Approve, r.Cancelled"))
         Om.FnSetToDB(C("NC", "CRC01", Rcpt, Chq:="Q" & Rcpt), False)
-        Assert.Equal("V340", Msgs(Om.FnSetToDB(C("NC", "CRC01", NewCertRcpt(), Chq:="Q" & Rcpt), False)(1)))
-        Assert.Equal("V017", Msgs(Om.FnSetToDB(C("MC", "CRC01", Rcpt, Acct:="T7002"), False)(1)))
+        Assert.Equal("0 V340", StatMsgs(Om.FnSetToDB(C("NC", "CRC01", NewCertRcpt(), Chq:="Q" & Rcpt), False)))
+        Assert.Equal("0 V017", StatMsgs(Om.FnSetToDB(C("MC", "CRC01", Rcpt, Acct:="T7002"), False)))
     End Sub
 
     <Fact>

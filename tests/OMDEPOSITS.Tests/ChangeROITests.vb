@@ -10,7 +10,7 @@ Public Class ChangeROITests
         "PerdYrs=;PrdSplRateID=SNR;AcctCyID=INR;MatAmt=107000;IntDev=;IntDevPerc="
     Private Const Param As String = "<NewDataSet><ITEMDET IntRateType=""FIXED"" IntCalcType=""SMP"" IntRepayFreq=""ONE"" /></NewDataSet>"
 
-    Private Function CXml(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Hdu As String = "", Optional ByVal Usr As String = "MAKER") As String
+    Friend Shared Function CXml(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Hdu As String = "", Optional ByVal Usr As String = "MAKER") As String
         Return Xml(Tag, Mnu, Usr, "DEP_tDepAcctMst", "BrID=001;PrdID=FD01;AcctID=" & ID & ";" & Terms, Hdu,
                    "OldROI=;IntRepayFreq=ONE;param=" & Param & ";ROI=;GROSSROI=;NetROI=;OprBrID=", Scr:="CHGROI")
     End Function
@@ -56,6 +56,16 @@ Public Class ChangeROITests
         Assert.Equal(ID, Val(New OM_ChangeROI().FnCallFrmUIEvent(CXml("M", "ROI01", ID), "TXTAcctID", "TextChanged", False)(1), "AcctID"))
         Dim Reply() As String = New OM_ChangeROI().FnDeleteFrmDB(CXml("D", "ROI01", ID), False)
         Assert.Equal({"-1", ID, "107000.00"}, {Reply(0), Val(Reply(1), "AcctID"), Acct(ID, "MatAmt")})
+    End Sub
+
+    <Theory>
+    <InlineData("<IntDev></IntDev><IntDevPerc></IntDevPerc>", "<IntDev>N</IntDev><IntDevPerc>10</IntDevPerc>")>
+    <InlineData("<DepDt>15-12-2026</DepDt>", "<DepDt>01-01-2026</DepDt>")>
+    <InlineData("<PrdID>FD01</PrdID>", "<PrdID>T0GROUP</PrdID>")>
+    Public Sub Save_NoRate_DeviationOrBeforeAnyRateOrNoProductGroup_RefusedV760(ByVal Field As String, ByVal Value As String)
+        Dim ID As String = NewAccts()(0)
+        Dim Reply() As String = New OM_ChangeROI().FnSetToDB(CXml("MC", "ROI01", ID).Replace(Field, Value), "False")
+        Assert.Equal({"0", "V760", "107000.00|N"}, {Reply(0), Msgs(Reply(1)), Acct(ID, "MatAmt, SendToEdit")})
     End Sub
 
     <Fact>

@@ -1,5 +1,7 @@
 Imports System.IO
 Imports OM_DEPOSITS.OM_Deposit
+Imports OM_DEPOSITS.OM_Deposits
+Imports OM_DEPOSITS.DEP_OM
 
 ''' <summary>
 ''' Sample rows for the account status, rate change and lien tests: the rows of
@@ -30,7 +32,7 @@ End Module
 ''' </summary>
 Public Class ChgAcctStatTests
 
-    Private Function SXml(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Freezed As String = "N", Optional ByVal FreezedDt As String = "",
+    Friend Shared Function SXml(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Freezed As String = "N", Optional ByVal FreezedDt As String = "",
                           Optional ByVal Hdu As String = "", Optional ByVal Usr As String = "MAKER", Optional ByVal PrevDate As String = "") As String
         Return Xml(Tag, Mnu, Usr, "DEP_tDepAcctMst", "BrID=001;PrdID=FD01;AcctID=" & ID & ";ApplntLName=Asha Rao;Freezed=" & Freezed & ";FreezedDt=" & FreezedDt, Hdu,
                    "PrevStatus=N;PrevDate=" & PrevDate & ";OprBrID=").Replace("<evBrId>", "<evJobRole>MGR</evJobRole><evBrId>")
@@ -89,6 +91,49 @@ Public Class ChgAcctStatTests
         If ID = "" Then ID = NewAccts()(0)
         Dim Reply() As String = If(Tag = "M", New OM_ChgAcctStat().FnFetchFrmDB(SXml(Tag, "AST01", ID)), New OM_ChgAcctStat().FnSetToDB(SXml(Tag, "AST01", ID, "Y", FreezedDt), "False"))
         Assert.Equal({"0", Msg}, {Reply(0), Msgs(Reply(1))})
+    End Sub
+
+    <Fact>
+    Public Sub RejectWithNothingQueued_RefusedE001_AccountUntouched_ModifyShowsWhoChangedIt()
+        Dim ID As String = NewAccts()(0)
+        Call New OM_ChgAcctStat().FnSetToDB(SXml("MC", "AST01", ID, "Y", "15-12-2026"), "False")
+        Dim Reply() As String = New OM_ChgAcctStat().FnSetToDB(SXml("R", "AST02", ID, Usr:="CHECKER"), "False")
+        Assert.Equal({"0", "E001", "N"}, {Reply(0), Msgs(Reply(1)), Acct(ID, "Reject")})
+        Assert.Equal("MAKER", Val(New OM_ChgAcctStat().FnFetchFrmDB(SXml("M", "AST01", ID))(1), "evModifiedBy"))
+    End Sub
+
+End Class
+
+''' <summary>
+''' Refused approvals on the checker menus of account status, rate change and liens: the maker
+''' approving his own change (P007), a rejected change (V040) and nothing pending (P014) answer "0"
+''' and leave the queue entry as it was.
+''' </summary>
+Public Class RefusedApprovalTests
+
+    Private Function Save(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Usr As String = "MAKER") As String()
+        Select Case Mnu
+            Case "AST02" : Return New OM_ChgAcctStat().FnSetToDB(ChgAcctStatTests.SXml(Tag, Mnu, ID, "Y", "15-12-2026", Usr:=Usr), "False")
+            Case "ROI02" : Return New OM_ChangeROI().FnSetToDB(ChangeROITests.CXml(Tag, Mnu, ID, Usr:=Usr), "False")
+        End Select
+        Dim Grd As String = LienMarkingTests.Grid(CStr(Scalar("SELECT COALESCE(MAX(LienID), '') FROM SAM_tLienRefDet WHERE AcctID = @p0", ID)), "10000", Status:="U")
+        Return New OM_LienMarking().FnSetToDB(LienMarkingTests.LXml(Tag, Mnu, ID, Grd, Usr:=Usr), False)
+    End Function
+
+    <Theory>
+    <InlineData("AST02")>
+    <InlineData("ROI02")>
+    <InlineData("LIN02")>
+    Public Sub RefusedApproval_AnswersZero_EntryStays(ByVal Mnu As String)
+        Dim ID() As String = NewAccts()
+        Call New OM_LienMarking().FnSetToDB(LienMarkingTests.LXml("NC", "LIN01", ID(0), LienMarkingTests.Grid("", "10000")), False)
+        Save("MC", Mnu, ID(0))
+        Dim Own() As String = Save("A", Mnu, ID(0))
+        Assert.Equal("P004", Msgs(Save("R", Mnu, ID(0), "CHECKER")(1)))
+        Dim Rejected() As String = Save("A", Mnu, ID(0), "CHECKER")
+        Dim None() As String = Save("A", Mnu, ID(1), "CHECKER")
+        Assert.Equal({"0 P007", "0 V040", "0 P014"}, {Own(0) & " " & Msgs(Own(1)), Rejected(0) & " " & Msgs(Rejected(1)), None(0) & " " & Msgs(None(1))})
+        Assert.Equal("R", Scalar("SELECT Status FROM FRW_tUnAuth WHERE MnuID = @p0 AND ScrMVal = @p1", Mnu, "001|FD01|" & ID(0)))
     End Sub
 
 End Class

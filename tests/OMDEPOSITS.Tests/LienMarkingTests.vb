@@ -6,12 +6,12 @@ Imports OM_DEPOSITS.DEP_OM
 ''' </summary>
 Public Class LienMarkingTests
 
-    Private Function Grid(ByVal LienID As String, ByVal Amt As String, Optional ByVal Canc As String = "", Optional ByVal Status As String = "NI") As String
+    Friend Shared Function Grid(ByVal LienID As String, ByVal Amt As String, Optional ByVal Canc As String = "", Optional ByVal Status As String = "NI") As String
         Return "<NewDataSet><ITEMDET LienID=""" & LienID & """ LienBrID=""001"" LienPrdID=""735"" LienAcctID=""L0001"" LienAmt=""" & Amt &
             """ LienMrkDt=""15-12-2026"" LienCancDt=""" & Canc & """ GrdRecStatus=""" & Status & """ /></NewDataSet>"
     End Function
 
-    Private Function LXml(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Grd As String = "", Optional ByVal Hdu As String = "",
+    Friend Shared Function LXml(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Grd As String = "", Optional ByVal Hdu As String = "",
                           Optional ByVal Usr As String = "MAKER", Optional ByVal Lien As String = "LienPrdID=;LienAcctID=", Optional ByVal Scr As String = "DEPLIEN",
                           Optional ByVal Prd As String = "FD01") As String
         Return Xml(Tag, Mnu, Usr, "SAM_tLienRefDet", "BrID=001;PrdID=" & Prd & ";AcctID=" & ID & ";DBrID=;DPrdID=;DAcctID=;LienBrID=001;" & Lien &
