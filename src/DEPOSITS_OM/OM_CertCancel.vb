@@ -420,6 +420,8 @@ Public Class OM_CertCancel
                         FnAssignToDS(dsnew, dssupd.Tables(0).Columns(I).ToString, dssupd.Tables(0).Rows(0)(I))
                     Next
                     dsnew.Tables.Add(dt1)
+                    ' The queued cancel cheque number (TBLCONTROL.ChqNo) goes with it.
+                    dsnew.Tables.Add(ds.Tables("TBLCONTROL").Copy)
 
                     dsnew.DataSetName = "DETAIL"
 

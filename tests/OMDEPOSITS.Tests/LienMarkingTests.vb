@@ -82,6 +82,22 @@ Public Class LienMarkingTests
     End Sub
 
     <Fact>
+    Public Sub Checker_LienAddedToApprovedLiens_WaitsForApproval_RejectLeavesNone()
+        Dim ID As String = NewAccts()(1)
+        Call New OM_LienMarking().FnSetToDB(LXml("NC", "LIN01", ID, Grid("", "10000")), False)
+        Dim Old As String = Grid(Lien(ID, "LienID"), "10000", Status:="U")
+        Dim Added As String = Old.Replace("</NewDataSet>", "") & Grid("", "5000").Replace("<NewDataSet>", "")
+        Dim Cols As String = "(SELECT COUNT(*) FROM SAM_tLienRefDet WHERE AcctID = @p0), LienAmt, Approve, SendToEdit"
+        Call New OM_LienMarking().FnSetToDB(LXml("MC", "LIN02", ID, Added), False)
+        Assert.Equal("1|10000.00|Y|Y", Lien(ID, Cols))
+        Assert.Equal("P004", Msgs(New OM_LienMarking().FnSetToDB(LXml("R", "LIN02", ID, Old, Usr:="CHECKER"), False)(1)))
+        Assert.Equal("1|10000.00|Y|N", Lien(ID, Cols))
+        Call New OM_LienMarking().FnSetToDB(LXml("MC", "LIN02", ID, Added), False)
+        Assert.Equal("P003", Msgs(New OM_LienMarking().FnSetToDB(LXml("A", "LIN02", ID, Usr:="CHECKER"), False)(1)))
+        Assert.Equal("2|5000.00|Y|N", Lien(ID, Cols))
+    End Sub
+
+    <Fact>
     Public Sub Mark_MoreThanTheDeposit_RefusedV821()
         Dim Reply() As String = New OM_LienMarking().FnSetToDB(LXml("NC", "LIN01", NewAccts()(1), Grid("", "60000")), False)
         Assert.Equal({"0", "V821"}, {Reply(0), Msgs(Reply(1))})

@@ -120,19 +120,22 @@ Public Class DAL_LienMarking
 
     ''' <summary>
     ''' Writes the grid of XMLStr (TBLCONTROL.GrdLienDetails_GrdXml, rows with the account key,
-    ''' LienID and approval columns): a new lien is inserted as it comes; a stored one gets only the
-    ''' mark that a change of it waits (SendToEdit, LstModBy/Dt from CrtdBy/Dt), its fields and
-    ''' Approve staying until the change is approved. (1) is the XML's message block.
+    ''' LienID and approval columns): a new lien is inserted as it comes while none of the account's
+    ''' liens is approved (else it waits in the queued change); a stored one gets only the mark that
+    ''' a change of it waits (SendToEdit, LstModBy/Dt from CrtdBy/Dt), its fields and Approve
+    ''' staying until the change is approved. (1) is the XML's message block.
     ''' </summary>
     Public Function FnDEP_sLienDet_Ins(ByVal UnqID As String, ByVal XMLStr As String, ByVal AllowOverride As Boolean, ByVal GroupID As String) As String()
         Dim strMsg As String = "", strLang As String = ""
         Dim Cnt As Integer = 0
-        For Each Row As DataRow In FnGrid(XMLStr, strMsg, "", strLang).Rows
+        Dim dt As DataTable = FnGrid(XMLStr, strMsg, "", strLang)
+        Dim blnApproved As Boolean = dt.Rows.Count > 0 AndAlso FnLienAppChk(UnqID, dt.Rows(0)("BrID"), dt.Rows(0)("PrdID"), dt.Rows(0)("AcctID"), GroupID) <> "-1"
+        For Each Row As DataRow In dt.Rows
             If FnExists(UnqID, Row) Then
                 Cnt += DAComCon.FnUpdRow(UnqID, "SAM_tLienRefDet", DEPOSITS_DAL.DAL_ChgAcctStat.FnRow(New Dictionary(Of String, Object) From {{"BrID", Row("BrID")},
                     {"PrdID", Row("PrdID")}, {"AcctID", Row("AcctID")}, {"LienID", Row("LienID")}, {"SendToEdit", Row("SendToEdit")},
                     {"LstModBy", Row("CrtdBy")}, {"LstModDt", Row("CrtdDt")}}), "BrID", "PrdID", "AcctID", "LienID")
-            Else
+            ElseIf Not blnApproved Then
                 Cnt += DAComCon.FnInsRow(UnqID, "SAM_tLienRefDet", Row)
             End If
         Next

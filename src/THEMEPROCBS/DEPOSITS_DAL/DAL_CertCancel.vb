@@ -97,9 +97,10 @@ Public Class DAL_CertCancel
 
     ''' <summary>
     ''' Changes the cancellation of the XML. AppryN (case matters): "y" a change approved at once,
-    ''' "Y" a change waiting for a checker (the data is written, the row pending), "N" the approval
-    ''' (the queued Reason and Remarks, LstApprvdBy/Dt), "R" the reject. An approved row cancels the
-    ''' receipt. RejYN carries nothing.
+    ''' "Y" a change waiting for a checker (the row is only marked: SendToEdit, LstModBy/Dt), "N" the
+    ''' approval (the queued Reason, Remarks and TBLCONTROL.ChqNo, LstApprvdBy/Dt; an approved row
+    ''' goes to history first), "R" the reject. An approved row cancels the receipt. RejYN carries
+    ''' nothing.
     ''' </summary>
     Public Function FuncupdCertCancel(ByVal UnqID As String, ByVal XMLStr As String, ByVal AllowOverride As String, ByVal AppryN As String, ByVal RejYN As String) As String()
         Dim RetArr(2) As String
@@ -110,24 +111,24 @@ Public Class DAL_CertCancel
         Select Case AppryN
             Case "R"
                 Cnt = DAComCon.FnExecute(UnqID, "UPDATE DEP_tInstrCancDetl SET Reject = 'Y', SendToEdit = 'N' WHERE " & CancKey, FnKeyPrms(Row))
-            Case "N"
+            Case "Y"
+                Cnt = DAComCon.FnUpdRow(UnqID, "DEP_tInstrCancDetl", DAL_ChgAcctStat.FnRow(New Dictionary(Of String, Object) From {{"BrID", Row("BrID")}, {"InvType", Row("InvType")},
+                    {"ReceiptNo", Row("ReceiptNo")}, {"SendToEdit", "Y"}, {"LstModBy", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId")},
+                    {"LstModDt", objGen.FnRtnEntColValue(ColnEntVar, "evLogDt")}}), "BrID", "InvType", "ReceiptNo")
+            Case Else
+                If ds.Tables.Contains("TBLCONTROL") Then FnSet(Row, "CancelChkNo", ds.Tables("TBLCONTROL").Rows(0)("ChqNo"))
                 FnSet(Row, "Approve", "Y")
                 FnSet(Row, "Reject", "N")
                 FnSet(Row, "SendToEdit", "N")
-                If Not Row.Table.Columns.Contains("LstApprvdBy") Then
+                If AppryN <> "N" Then
+                    FnSet(Row, "LstModBy", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"))
+                    FnSet(Row, "LstModDt", objGen.FnRtnEntColValue(ColnEntVar, "evLogDt"))
+                ElseIf Not Row.Table.Columns.Contains("LstApprvdBy") Then
                     FnSet(Row, "LstApprvdBy", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"))
                     FnSet(Row, "LstApprvdDt", objGen.FnRtnEntColValue(ColnEntVar, "evLogDt"))
                 End If
-                Cnt = DAComCon.FnUpdRow(UnqID, "DEP_tInstrCancDetl", Row, "BrID", "InvType", "ReceiptNo")
-            Case Else
-                If ds.Tables.Contains("TBLCONTROL") Then FnSet(Row, "CancelChkNo", ds.Tables("TBLCONTROL").Rows(0)("ChqNo"))
-                FnSet(Row, "Approve", If(AppryN = "y", "Y", "N"))
-                FnSet(Row, "Reject", "N")
-                FnSet(Row, "SendToEdit", If(AppryN = "y", "N", "Y"))
-                FnSet(Row, "LstModBy", objGen.FnRtnEntColValue(ColnEntVar, "evUsrId"))
-                FnSet(Row, "LstModDt", objGen.FnRtnEntColValue(ColnEntVar, "evLogDt"))
                 DAComCon.FnExecute(UnqID, "INSERT INTO DEP_tInstrCancDetl_H (" & CancCols & ", " & StatCols & ") SELECT " & CancCols & ", " & StatCols &
-                                   " FROM DEP_tInstrCancDetl WHERE " & CancKey, FnKeyPrms(Row))
+                                   " FROM DEP_tInstrCancDetl WHERE Approve = 'Y' AND " & CancKey, FnKeyPrms(Row))
                 Cnt = DAComCon.FnUpdRow(UnqID, "DEP_tInstrCancDetl", Row, "BrID", "InvType", "ReceiptNo")
         End Select
         RetArr(0) = If(Cnt > 0, "-1", "0")
