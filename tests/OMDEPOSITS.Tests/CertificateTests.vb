@@ -88,8 +88,8 @@ Public Class CertCancelTests
         Assert.Equal("0 V407", StatMsgs(Om.FnSetToDB(C("NC", "CRC01", Rcpt, Acct:="T7002"), False)))
         Assert.Equal("N", Canc(Rcpt, "c.Approve, r.Cancelled"))
         Om.FnSetToDB(C("NC", "CRC01", Rcpt, Chq:="Q" & Rcpt), False)
-        Assert.Equal("V340", Msgs(Om.FnSetToDB(C("NC", "CRC01", NewCertRcpt(), Chq:="Q" & Rcpt), False)(1)))
-        Assert.Equal("V017", Msgs(Om.FnSetToDB(C("MC", "CRC01", Rcpt, Acct:="T7002"), False)(1)))
+        Assert.Equal("0 V340", StatMsgs(Om.FnSetToDB(C("NC", "CRC01", NewCertRcpt(), Chq:="Q" & Rcpt), False)))
+        Assert.Equal("0 V017", StatMsgs(Om.FnSetToDB(C("MC", "CRC01", Rcpt, Acct:="T7002"), False)))
     End Sub
 
     <Fact>
@@ -113,10 +113,13 @@ Public Class CertCancelTests
         Assert.Equal({"LOST", "Pending authorisation", "Y"}, {Val(Reply(1), "Reason"), Val(Reply(1), "EVRECSTATUS"), Val(Reply(1), "evRecModifiedStatus")})
         Assert.Equal("-1 P003", StatMsgs(Om.FnSetToDB(C("A", "CRC02", Rcpt, "CHECKER"), False)))
         Assert.Equal("Y|CHECKER|Y", Canc(Rcpt, "c.Approve, c.LstApprvdBy, r.Cancelled"))
-        Om.FnSetToDB(C("MC", "CRC02", Rcpt, Reason:="STOLEN"), False)
-        Assert.Equal("STOLEN|N|Y", Canc(Rcpt, "c.Reason, c.Approve, c.SendToEdit"))
+        Om.FnSetToDB(C("MC", "CRC02", Rcpt, Reason:="STOLEN", Chq:="S" & Rcpt), False)
+        Assert.Equal("LOST|Y|Y", Canc(Rcpt, "c.Reason, c.Approve, c.SendToEdit"))
         Assert.Equal("-1 P003", StatMsgs(Om.FnSetToDB(C("A", "CRC02", Rcpt, "CHECKER"), False)))
-        Assert.Equal("Y|N", Canc(Rcpt, "c.Approve, c.SendToEdit"))
+        Assert.Equal("STOLEN|S" & Rcpt & "|Y|N", Canc(Rcpt, "c.Reason, c.CancelChkNo, c.Approve, c.SendToEdit"))
+        Om.FnSetToDB(C("MC", "CRC02", Rcpt, Reason:="TORN"), False)
+        Assert.Equal("-1 P004", StatMsgs(Om.FnSetToDB(C("R", "CRC02", Rcpt, "CHECKER"), False)))
+        Assert.Equal("STOLEN|Y|N", Canc(Rcpt, "c.Reason, c.Approve, c.SendToEdit"))
         Rcpt = NewCertRcpt()
         Om.FnSetToDB(C("NC", "CRC02", Rcpt), False)
         Assert.Equal("-1 P004", StatMsgs(Om.FnSetToDB(C("R", "CRC02", Rcpt, "CHECKER"), False)))

@@ -6,12 +6,12 @@ Imports OM_DEPOSITS.DEP_OM
 ''' </summary>
 Public Class LienMarkingTests
 
-    Private Function Grid(ByVal LienID As String, ByVal Amt As String, Optional ByVal Canc As String = "", Optional ByVal Status As String = "NI") As String
+    Friend Shared Function Grid(ByVal LienID As String, ByVal Amt As String, Optional ByVal Canc As String = "", Optional ByVal Status As String = "NI") As String
         Return "<NewDataSet><ITEMDET LienID=""" & LienID & """ LienBrID=""001"" LienPrdID=""735"" LienAcctID=""L0001"" LienAmt=""" & Amt &
             """ LienMrkDt=""15-12-2026"" LienCancDt=""" & Canc & """ GrdRecStatus=""" & Status & """ /></NewDataSet>"
     End Function
 
-    Private Function LXml(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Grd As String = "", Optional ByVal Hdu As String = "",
+    Friend Shared Function LXml(ByVal Tag As String, ByVal Mnu As String, ByVal ID As String, Optional ByVal Grd As String = "", Optional ByVal Hdu As String = "",
                           Optional ByVal Usr As String = "MAKER", Optional ByVal Lien As String = "LienPrdID=;LienAcctID=", Optional ByVal Scr As String = "DEPLIEN",
                           Optional ByVal Prd As String = "FD01") As String
         Return Xml(Tag, Mnu, Usr, "SAM_tLienRefDet", "BrID=001;PrdID=" & Prd & ";AcctID=" & ID & ";DBrID=;DPrdID=;DAcctID=;LienBrID=001;" & Lien &
@@ -79,6 +79,22 @@ Public Class LienMarkingTests
         Call New OM_LienMarking().FnSetToDB(LXml("MC", "LIN02", ID, Release), False)
         Assert.Equal("P002", Msgs(New OM_LienMarking().FnDeleteFrmDB(LXml("D", "LIN02", ID))(1)))
         Assert.Null(Scalar("SELECT 1 FROM SAM_tLienRefDet WHERE AcctID = @p0", ID))
+    End Sub
+
+    <Fact>
+    Public Sub Checker_LienAddedToApprovedLiens_WaitsForApproval_RejectLeavesNone()
+        Dim ID As String = NewAccts()(1)
+        Call New OM_LienMarking().FnSetToDB(LXml("NC", "LIN01", ID, Grid("", "10000")), False)
+        Dim Old As String = Grid(Lien(ID, "LienID"), "10000", Status:="U")
+        Dim Added As String = Old.Replace("</NewDataSet>", "") & Grid("", "5000").Replace("<NewDataSet>", "")
+        Dim Cols As String = "(SELECT COUNT(*) FROM SAM_tLienRefDet WHERE AcctID = @p0), LienAmt, Approve, SendToEdit"
+        Call New OM_LienMarking().FnSetToDB(LXml("MC", "LIN02", ID, Added), False)
+        Assert.Equal("1|10000.00|Y|Y", Lien(ID, Cols))
+        Assert.Equal("P004", Msgs(New OM_LienMarking().FnSetToDB(LXml("R", "LIN02", ID, Old, Usr:="CHECKER"), False)(1)))
+        Assert.Equal("1|10000.00|Y|N", Lien(ID, Cols))
+        Call New OM_LienMarking().FnSetToDB(LXml("MC", "LIN02", ID, Added), False)
+        Assert.Equal("P003", Msgs(New OM_LienMarking().FnSetToDB(LXml("A", "LIN02", ID, Usr:="CHECKER"), False)(1)))
+        Assert.Equal("2|5000.00|Y|N", Lien(ID, Cols))
     End Sub
 
     <Fact>
