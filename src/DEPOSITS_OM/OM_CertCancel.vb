@@ -396,8 +396,7 @@ Public Class OM_CertCancel
                 ds1 = ds.Copy
 
                 ' FnApprove returns a status. "1" means a pending entry was found and must be
-                ' applied. "2" to "5" only select a message and count as success, so the
-                ' transaction still commits.
+                ' applied. "2" to "5" are refusals: they select a message, answer "0" and roll back.
                 StrLclRet = objuna.FnApprove(struniqueid, strscreen, strScrMnVal, stropbrid, strCrtdBy, strCrtdDt)
 
 
@@ -441,18 +440,18 @@ Public Class OM_CertCancel
                         strMsgID = "Err014"
                     End If
                 ElseIf StrLclRet(0) = "2" Then
-                    strMsgID = "P003"
-                    StrLclRet(0) = "-1"
+                    strMsgID = "P014"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "3" Then
                     strMsgID = "P007"
-                    StrLclRet(0) = "-1"   'Record Deleted
+                    StrLclRet(0) = "0"
 
                 ElseIf StrLclRet(0) = "4" Then
                     strMsgID = "Prc008"
-                    StrLclRet(0) = "-1"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "5" Then
                     strMsgID = "P008"
-                    StrLclRet(0) = "-1"
+                    StrLclRet(0) = "0"
                 End If
 
                 strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, strLang, "MSG"), "")

@@ -437,9 +437,8 @@ Public Class OM_DupCertissue
                 End If
 
             ElseIf strmode = "A" Then
-                ' Approve. FnApprove returns "1" together with the queued entry. Codes "2" and "5"
-                ' are turned into "-1" and committed with messages P003 and P008. Codes "3" and
-                ' "4" are rolled back with P007 and Prc008.
+                ' Approve. FnApprove returns "1" together with the queued entry. Codes "2" to "5"
+                ' are refusals, answered "0" and rolled back with P014, P007, Prc008 and P008.
                 strconn = objconfig.GetCnStr
 
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, 4096)
@@ -494,18 +493,20 @@ Public Class OM_DupCertissue
 
                 ElseIf StrLclRet(0) = "2" Then
 
-                    strMsgID = "P003"
-                    StrLclRet(0) = "-1"
+                    strMsgID = "P014"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "3" Then
 
                     strMsgID = "P007"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "4" Then
 
                     strMsgID = "Prc008"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "5" Then
 
                     strMsgID = "P008"
-                    StrLclRet(0) = "-1"
+                    StrLclRet(0) = "0"
 
 
                 End If

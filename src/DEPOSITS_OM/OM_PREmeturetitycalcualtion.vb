@@ -374,9 +374,8 @@ L1:
                 strtxnflag = "Y"
                 StrLclRet = objuna.FnApprove(struniqueid, strMenuID, strScrMnVal, stroprbrid, strCrtdBy, strCrtdDt)
 
-                ' FnApprove results: "1" returns the pending record to apply here. "2" and "5" are
-                ' committed without applying anything here. "3" and "4" are rolled back. Messages
-                ' P003, P008, P007 and Prc008 follow this mapping.
+                ' FnApprove results: "1" returns the pending record to apply here. "2" to "5" are
+                ' refusals, answered "0" and rolled back with P014, P007, Prc008 and P008.
                 If StrLclRet(0) = "1" Then
                     Dim dsunaut As New DataSet
                     Dim dsunaut_rec As New DataSet
@@ -418,18 +417,20 @@ L1:
                     End If
 
                 ElseIf StrLclRet(0) = "2" Then
-                    strMsgID = "P003"
-                    StrLclRet(0) = "-1"
+                    strMsgID = "P014"
+                    StrLclRet(0) = "0"
 
                 ElseIf StrLclRet(0) = "3" Then
                     strMsgID = "P007"
+                    StrLclRet(0) = "0"
 
                 ElseIf StrLclRet(0) = "4" Then
                     strMsgID = "Prc008"
+                    StrLclRet(0) = "0"
 
                 ElseIf StrLclRet(0) = "5" Then
                     strMsgID = "P008"
-                    StrLclRet(0) = "-1"
+                    StrLclRet(0) = "0"
 
                 End If
                 strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, strLang, "MSG"), "")

@@ -127,6 +127,17 @@ Public Class CertCancelTests
     End Sub
 
     <Fact>
+    Public Sub Approve_OwnEntryP007_RejectedPrc008_NothingPendingP014_RefusedWithZero()
+        Dim Rcpt As String = NewCertRcpt()
+        Om.FnSetToDB(C("NC", "CRC02", Rcpt), False)
+        Assert.Equal("0 P007", StatMsgs(Om.FnSetToDB(C("A", "CRC02", Rcpt), False)))
+        Om.FnSetToDB(C("R", "CRC02", Rcpt, "CHECKER"), False)
+        Assert.Equal("0 Prc008", StatMsgs(Om.FnSetToDB(C("A", "CRC02", Rcpt, "CHECKER"), False)))
+        Assert.Equal("0 P014", StatMsgs(Om.FnSetToDB(C("A", "CRC02", NewCertRcpt(), "CHECKER"), False)))
+        Assert.Equal("N|Y|N", Canc(Rcpt, "c.Approve, c.Reject, r.Cancelled"))
+    End Sub
+
+    <Fact>
     Public Sub Delete_RemovesCancellationAndQueueEntry_ReceiptValidAgain()
         Dim Rcpt As String = NewCertRcpt()
         Om.FnSetToDB(C("NC", "CRC01", Rcpt), False)
@@ -245,6 +256,17 @@ Public Class CertStatusTests
         ID = NewDup(Scr, "02", Rcpt)
         Assert.Equal("-1 P004", StatMsgs(Om(Scr).FnSetToDB(D("R", Mnu, ID, Rcpt, Usr:="CHECKER"), False)))
         Assert.Equal("N|Y|N", Cert(Scr, ID, "Approve, Reject, SendToEdit"))
+    End Sub
+
+    <Theory, InlineData("DUP"), InlineData("PMC")>
+    Public Sub Approve_OwnEntryP007_RejectedPrc008_NothingPendingP014_RefusedWithZero(ByVal Scr As String)
+        Dim Rcpt As String = NewCertRcpt(), Mnu As String = Scr & "02"
+        Dim ID As String = NewDup(Scr, "02", Rcpt)
+        Assert.Equal("0 P007", StatMsgs(Om(Scr).FnSetToDB(D("A", Mnu, ID), False)))
+        Om(Scr).FnSetToDB(D("R", Mnu, ID, Rcpt, Usr:="CHECKER"), False)
+        Assert.Equal("0 Prc008", StatMsgs(Om(Scr).FnSetToDB(D("A", Mnu, ID, Usr:="CHECKER"), False)))
+        Assert.Equal("0 P014", StatMsgs(Om(Scr).FnSetToDB(D("A", Mnu, "X", Usr:="CHECKER"), False)))
+        Assert.Equal("N|Y", Cert(Scr, ID, "Approve, Reject"))
     End Sub
 
     <Theory, InlineData("DUP"), InlineData("PMC")>
