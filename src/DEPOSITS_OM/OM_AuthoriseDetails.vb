@@ -711,17 +711,20 @@ Fnend:
                     End If
 
                 ElseIf StrLclRet(0) = "2" Then
-                    strMsgID = "P003"
-                    StrLclRet(0) = "-1"
+                    strMsgID = "P014"
+                    StrLclRet(0) = "0"
 
                 ElseIf StrLclRet(0) = "3" Then
 
                     strMsgID = "P007"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "4" Then
                     strMsgID = "V040"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "5" Then
 
                     strMsgID = "P008"
+                    StrLclRet(0) = "0"
                 End If
                 strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, "en-US", "MSG"), "")
 

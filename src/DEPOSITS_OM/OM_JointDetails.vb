@@ -473,9 +473,8 @@ Public Class OM_JointDetails
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.UtlTxnRepeatableRead)
                 strtxnflag = "Y"
 
-                ' Result codes: "1" approved with the queued data in slot 1; "2" gives P014 and is
-                ' committed as success; "3" gives P007, "4" V040 and "5" P008, and all three roll
-                ' back.
+                ' Result codes: "1" approved with the queued data in slot 1; the refusals "2" P014,
+                ' "3" P007, "4" V040 and "5" P008 answer "0" and roll back.
                 StrLclRet = objuna.FnApprove(struniqueid, strMenuID, strScrMnVal, stroprbrid, strCrtdBy, strDatetime)
 
                 If StrLclRet(0) = "1" Then
@@ -547,14 +546,16 @@ Public Class OM_JointDetails
                     End If
                 ElseIf StrLclRet(0) = "2" Then
                     strMsgID = "P014"
-                    ' Converted to "-1" so the commit below runs for this code.
-                    StrLclRet(0) = "-1"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "3" Then
                     strMsgID = "P007"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "4" Then
                     strMsgID = "V040"
+                    StrLclRet(0) = "0"
                 ElseIf StrLclRet(0) = "5" Then
                     strMsgID = "P008"
+                    StrLclRet(0) = "0"
                 End If
                 ' Appended for every approve result. strMsgID is an instance field, so a code not
                 ' listed above reuses whatever ID it already holds.

@@ -1753,20 +1753,20 @@ Public Class OM_RenewalDetails
                         strConterr = "E001"
                     End If
 
-                ElseIf StrApp(0) = "2 " Then
-                    ' Other result codes from the queue are reported with their own messages and
-                    ' count as success, with nothing written.
-                    strConterr = "P003"
-                    StrApp(0) = "-1"
+                ElseIf StrApp(0) = "2" Then
+                    ' Other result codes from the queue are refusals, reported with their own
+                    ' messages; they answer "0" and roll back, with nothing written.
+                    strConterr = "P014"
+                    StrApp(0) = "0"
                 ElseIf StrApp(0) = "3" Then
                     strConterr = "P007"
-                    StrApp(0) = "-1"
+                    StrApp(0) = "0"
                 ElseIf StrApp(0) = "4" Then
                     strConterr = "Prc010"
-                    StrApp(0) = "-1"
+                    StrApp(0) = "0"
                 ElseIf StrApp(0) = "5" Then
                     strConterr = "P008"
-                    StrApp(0) = "-1"
+                    StrApp(0) = "0"
                 End If
             End With
 

@@ -624,8 +624,8 @@ Public Class OM_SlabInfo
 
     ''' <summary>
     ''' Approves the pending copy and writes it to the main table. objUnAuth.FnApprove codes: "1"
-    ''' approved, "2" P014 and still committed, "3" P007, "4" V040, "5" P008. Only a final "-1"
-    ''' commits.
+    ''' approved; the refusals "2" P014, "3" P007, "4" V040, "5" P008 answer "0". Only a final
+    ''' "-1" commits.
     ''' </summary>
     Private Function FnApprove(ByVal strUnqID As String, ByVal Xmlstr As String, ByVal AllowOverride As Boolean) As String()
         Try
@@ -700,8 +700,7 @@ Public Class OM_SlabInfo
 
                 ElseIf UnAuthAry(0) = "2" Then
                     ErrMsg = "P014"
-                    ' P014 still counts as success, so the transaction commits.
-                    UnAuthAry(0) = "-1"
+                    UnAuthAry(0) = "0"
                 ElseIf UnAuthAry(0) = "3" Then
 
                     ErrMsg = "P007"

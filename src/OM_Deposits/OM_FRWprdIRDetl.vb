@@ -812,8 +812,8 @@ Namespace OM_DEPOSITS
 
                         objDATxn.FuncBeginTransaction(strunqid, 4096)
                         TxnFlag = True
-                        ' FnApprove returns code 1 with the pending record. Codes 2 to 5 only
-                        ' select a message, and code 2 is also treated as success and commits.
+                        ' FnApprove returns code 1 with the pending record. Codes 2 to 5 are
+                        ' refusals: they select a message, answer "0" and roll back.
                         selstr = objuna.FnApprove(strunqid, strMnuID, strScrMVal, stropbrid, strUsrID, strDtTime)
                         strIsRev = "Y"
                         If selstr(0) = "1" Then
@@ -847,13 +847,16 @@ Namespace OM_DEPOSITS
 
                         ElseIf selstr(0) = "2" Then
                             strAprvMsg = "P014"
-                            StrLclRet(0) = "-1"
+                            StrLclRet(0) = "0"
                         ElseIf selstr(0) = "3" Then
                             strAprvMsg = "P007"
+                            StrLclRet(0) = "0"
                         ElseIf selstr(0) = "4" Then
                             strAprvMsg = "V040"
+                            StrLclRet(0) = "0"
                         ElseIf selstr(0) = "5" Then
                             strAprvMsg = "P008"
+                            StrLclRet(0) = "0"
                         End If
 
                         If StrLclRet(0) = "-1" Then

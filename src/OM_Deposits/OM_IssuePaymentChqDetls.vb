@@ -848,11 +848,9 @@ Namespace OM_Deposits
                             End If
                         End If
                     ElseIf strTmp(0) = "2" Then
-                        ' Status "2" is turned into success, so the transaction is committed with
-                        ' message P014. Statuses 3, 4 and 5 keep a non-success flag and are rolled
+                        ' Statuses 2 to 5 are refusals: they keep a non-success flag and are rolled
                         ' back with their own message codes.
                         strErrCd = "P014"
-                        strTmp(0) = "-1"
                     ElseIf strTmp(0) = "3" Then
                         strErrCd = "P007"
                     ElseIf strTmp(0) = "4" Then

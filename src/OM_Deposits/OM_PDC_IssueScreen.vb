@@ -663,13 +663,17 @@ Public Class OM_PDC_IssueScreen
                             tmperror = "E014"
                         End If
                     ElseIf StrLclApp(0) = "2" Then
-                        tmperror = "P003"
+                        tmperror = "P014"
+                        StrLclRet(0) = "0"
                     ElseIf StrLclApp(0) = "3" Then
-                        tmperror = "P009"
+                        tmperror = "P007"
+                        StrLclRet(0) = "0"
                     ElseIf StrLclApp(0) = "4" Then
                         tmperror = "P010"
+                        StrLclRet(0) = "0"
                     ElseIf StrLclApp(0) = "5" Then
-                        tmperror = "P007"
+                        tmperror = "P008"
+                        StrLclRet(0) = "0"
                     End If
                     If StrLclRet(0) = "-1" Then
                         StrLclRet(0) = "-1"
@@ -677,7 +681,7 @@ Public Class OM_PDC_IssueScreen
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Return StrLclRet
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, tmperror, "ERROR", objthedll.FNReadResource(tmperror, "en-US", "MSG"), "")
                         StrLclRet(0) = "0"
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Return StrLclRet

@@ -704,13 +704,16 @@ Public Class OM_PrdIRDetl
                         End If
                     ElseIf strAprove(0) = "2" Then
                         strerrno = "P014"
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = "0"
                     ElseIf strAprove(0) = "3" Then
                         strerrno = "P007"
+                        StrLclRet(0) = "0"
                     ElseIf strAprove(0) = "4" Then
                         strerrno = "V040"
+                        StrLclRet(0) = "0"
                     ElseIf strAprove(0) = "5" Then
                         strerrno = "P008"
+                        StrLclRet(0) = "0"
                     End If
 
                     If StrLclRet(0) = "-1" Then

@@ -683,16 +683,19 @@ Public Class OM_ProdCharges
 
                     ElseIf arrAuth(0) = "2" Then
                         StrAuthDef = "P014"
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = "0"
 
                     ElseIf arrAuth(0) = "3" Then
                         StrAuthDef = "P007"
+                        StrLclRet(0) = "0"
 
                     ElseIf arrAuth(0) = "4" Then
                         StrAuthDef = "V040"
+                        StrLclRet(0) = "0"
 
                     ElseIf arrAuth(0) = "5" Then
                         StrAuthDef = "P008"
+                        StrLclRet(0) = "0"
 
                     End If
                     If StrLclRet(0) = "-1" Then

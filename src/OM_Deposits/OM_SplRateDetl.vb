@@ -619,23 +619,26 @@ onlymast:
 
                     ElseIf StrApprRet(0) = "2" Then
                         strerrorcode = "P014"
-                        ' Result "2" forces StrLclRet(0) to "-1". The transaction therefore
-                        ' commits and P014 is reported, even though no master update ran.
-                        StrLclRet(0) = "-1"
+                        StrLclRet(0) = "0"
                     ElseIf StrApprRet(0) = "3" Then
                         strerrorcode = "P007"
+                        StrLclRet(0) = "0"
                     ElseIf StrApprRet(0) = "4" Then
                         strerrorcode = "V040"
+                        StrLclRet(0) = "0"
                     ElseIf StrApprRet(0) = "5" Then
                         strerrorcode = "P008"
+                        StrLclRet(0) = "0"
                     End If
 
                     ' The commit happens when the master update and the pending delete both
-                    ' returned "-1", or on approval result "2". Other results roll back.
+                    ' returned "-1". Other results, the refusals "2" to "5" among them, roll back
+                    ' and answer "0".
                     If StrLclRet(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
                     Else
+                        StrRet(0) = "0"
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If

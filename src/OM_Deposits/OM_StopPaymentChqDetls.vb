@@ -716,8 +716,8 @@ Public Class OM_StopPaymentChqDetls
                 StrPrcsStatus = .FnApprove(strUnqID, strMnuID, strScrMVal, objBSyGen.FnRtnEntColValue(ColnEntVar, "evBRID"), strUsrID, strLogDt)
 
                 ' Meaning of the approval status. "1" means a pending record was found and is
-                ' applied. "2" means there is nothing pending, which is treated as success with
-                ' message P014. "3", "4" and "5" are refusals, and the transaction rolls back.
+                ' applied. "2" (nothing pending, P014), "3", "4" and "5" are refusals, and the
+                ' transaction rolls back.
                 Select Case StrPrcsStatus(0)
                     Case "1" 'Unauthorized record found
                         dsVal = objTTDepr.FnXMLToDS(StrPrcsStatus(1))
@@ -766,7 +766,6 @@ Public Class OM_StopPaymentChqDetls
                         End If
                     Case "2" 'No new record
                         StrMsgCode = "P014"
-                        StrPrcsStatus(0) = "-1"
                     Case "3" 'Same user has Freezed/modified the record
                         StrMsgCode = "P007"
                     Case "4"
@@ -779,8 +778,7 @@ Public Class OM_StopPaymentChqDetls
             'Display Msg and Set the XML string to return
 
             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrMsgCode, "PROCESS", objTTDepr.FNReadResource(StrMsgCode, strLang, "MSG"))
-            ' Commit or rollback follows the last status. In case "2" that status was forced to
-            ' "-1".
+            ' Commit or rollback follows the last status.
             If StrPrcsStatus(0) = "-1" Then
                 StrRtnArr(0) = "-1"
                 Call objTxn.FuncCommitTransaction(strUnqID)

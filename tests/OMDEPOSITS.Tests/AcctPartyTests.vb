@@ -65,6 +65,20 @@ Public MustInherit Class AcctPartyTests
     Protected MustOverride Function Rows(ByVal IDs() As String) As String()
 
     ''' <summary>
+    ''' Refused approvals answer 0 and write nothing: nothing pending (P014), the maker's own entry
+    ''' (P007), a rejected one (V040).
+    ''' </summary>
+    <Fact>
+    Public Sub Approve_NothingPendingByMakerOrAfterReject_RefusedWithZero()
+        Assert.Equal("0 P014", StatMsgs(Run("A", "CHECKER")))
+        Run("NC", "MAKER", Rows(Nothing))
+        Assert.Equal("0 P007", StatMsgs(Run("A", "MAKER")))
+        Run("R", "CHECKER", Rows(Nothing))
+        Assert.Equal("0 V040", StatMsgs(Run("A", "CHECKER")))
+        Assert.Equal("N|R", CStr(Scalar("SELECT GROUP_CONCAT(DISTINCT Approve) FROM " & Checker(1) & " WHERE AcctID = @p0", Acct)) & "|" & CStr(Queue(Checker(0), "Status")))
+    End Sub
+
+    ''' <summary>
     ''' A change waits for the checker with the stored links as they were (only SendToEdit and
     ''' LstModBy change); its reject leaves them approved and unmarked, so they cannot be deleted
     ''' (V099); the approval of the change applies it and the deleted row stays deleted.

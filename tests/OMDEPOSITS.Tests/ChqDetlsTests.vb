@@ -146,6 +146,20 @@ Public Class IssuePaymentChqDetlsTests
         Assert.Null(ChqQueueID("IPC02", Acct, ID))
     End Sub
 
+    <Theory, InlineData("I", "IPC02"), InlineData("S", "SPC02")>
+    Public Sub Approve_ByMakerAfterRejectOrNothingPending_RefusedWithZero(ByVal Kind As String, ByVal Mnu As String)
+        Dim ID As String = Issue(Acct, "101", If(Kind = "I", Mnu, "IPC01"))
+        If Kind = "S" Then ID = Val(StopChqs(Acct, "101", Mnu)(1), "InstruId")
+        Dim Approve As Func(Of String, String, String()) = Function(Tag, Usr) If(Kind = "I",
+            New OM_IssuePaymentChqDetls().FnSetToDB(CXml(Tag, Mnu, Acct, ID, Usr:=Usr), False), New OM_StopPaymentChqDetls().FnSetToDB(CXml(Tag, Mnu, Acct, ID, Usr:=Usr), False))
+        Assert.Equal("0 P007", StatMsgs(Approve("A", "MAKER")))
+        Approve("R", "CHECKER")
+        Assert.Equal("0 V040", StatMsgs(Approve("A", "CHECKER")))
+        Assert.Equal("N|Y|R", Instr(Kind, ID, "Approve, Reject") & "|" & Scalar("SELECT Status FROM FRW_tUnAuth WHERE UnAuthID = @p0", ChqQueueID(Mnu, Acct, ID)))
+        ID = "999999"
+        Assert.Equal("0 P014", StatMsgs(Approve("A", "CHECKER")))
+    End Sub
+
     <Fact>
     Public Sub Reject_MarksInstructionAndEntryRejected()
         Dim ID As String = Issue(Acct, "101", "IPC02")

@@ -82,7 +82,7 @@ Public Class JointDetailsTests
         Dim Reply() As String = New OM_JointDetails().FnFetchFrmDB(JXml("U", "JNT02", Usr:="CHECKER", Hdu:=CStr(Queue("JNT02"))))
         Assert.Contains("C011", Val(Reply(1), "GrdJointDet_GrdXml"))
         Reply = New OM_JointDetails().FnSetToDB(JXml("A", "JNT02"), "False")
-        Assert.Equal({"3", "P007"}, {Reply(0), Msgs(Reply(1))})
+        Assert.Equal({"0", "P007"}, {Reply(0), Msgs(Reply(1))})
         Assert.Equal("P003", Msgs(New OM_JointDetails().FnSetToDB(JXml("A", "JNT02", Usr:="CHECKER"), "False")(1)))
         Assert.Equal("C011:Y", Holders())
         Assert.Null(Queue("JNT02"))

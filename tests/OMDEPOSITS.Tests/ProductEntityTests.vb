@@ -174,6 +174,16 @@ Public Class ProductEntityTests
     End Sub
 
     <Fact>
+    Public Sub Approve_ByMakerAfterRejectOrNothingPending_RefusedWithZero()
+        Dim ID As String = NewPrd("PRD02")
+        Assert.Equal("0 P007", StatMsgs(New OM_ProductEntity().FnSetToDB(PXml("A", "PRD02", "PrdID=" & ID), "False")))
+        Call New OM_ProductEntity().FnSetToDB(PXml("R", "PRD02", "PrdID=" & ID, Usr:="CHECKER"), "False")
+        Assert.Equal("0 V040", StatMsgs(New OM_ProductEntity().FnSetToDB(PXml("A", "PRD02", "PrdID=" & ID, Usr:="CHECKER"), "False")))
+        Assert.Equal("0 P014", StatMsgs(New OM_ProductEntity().FnSetToDB(PXml("A", "PRD02", "PrdID=" & NewID(), Usr:="CHECKER"), "False")))
+        Assert.Equal("Deposit|N|Y|Y|N|R", Status(ID) & "|" & Scalar("SELECT Status FROM FRW_tUnAuth WHERE UnAuthID = @p0", QueueID(ID)))
+    End Sub
+
+    <Fact>
     Public Sub Reject_MarksProductAndEntryRejected()
         Dim ID As String = NewPrd("PRD02")
         Dim Reply() As String = New OM_ProductEntity().FnSetToDB(PXml("R", "PRD02", "PrdID=" & ID, Usr:="CHECKER"), "False")

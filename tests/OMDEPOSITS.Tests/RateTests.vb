@@ -236,6 +236,16 @@ Public MustInherit Class GridScreenTests
     End Sub
 
     <Fact>
+    Public Sub Approve_NothingPendingByMakerOrAfterReject_RefusedWithZero()
+        Assert.Equal("0 P014", StatMsgs(Save(Req("A", "02", "CHECKER"))))
+        SaveNew("02")
+        Assert.Equal("0 P007", StatMsgs(Save(Req("A", "02", "MAKER"))))
+        Save(Req("R", "02", "CHECKER"))
+        Assert.Equal("0 V040", StatMsgs(Save(Req("A", "02", "CHECKER"))))
+        Assert.Equal("N|Y|R", HdrVal("Approve, Reject") & "|" & Scalar("SELECT Status FROM FRW_tUnAuth WHERE UnAuthID = @p0", QueueID(Mnu & "02", ID)))
+    End Sub
+
+    <Fact>
     Public Sub Reject_MarksRecordAndEntryRejected()
         SaveNew("02")
         Assert.Equal("P004", Msgs(Save(Req("R", "02", "CHECKER"))(1)))

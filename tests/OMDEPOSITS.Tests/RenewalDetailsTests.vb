@@ -141,6 +141,16 @@ Public Class RenewalDetailsTests
     End Sub
 
     <Fact>
+    Public Sub Approve_ByMakerAfterRejectOrNothingPending_RefusedWithZero()
+        Dim Saved As String = Renew("100954", "RNW02")(1)
+        Assert.Equal("0 P007", StatMsgs(New OM_RenewalDetails().FnSetToDB(Again(Saved, "A"), False)))
+        Call New OM_RenewalDetails().FnSetToDB(Again(Saved, "R", "CHECKER"), False)
+        Assert.Equal("0 Prc010", StatMsgs(New OM_RenewalDetails().FnSetToDB(Again(Saved, "A", "CHECKER"), False)))
+        Assert.Equal("0 P014", StatMsgs(New OM_RenewalDetails().FnSetToDB(Again(Renew("100951")(1), "A", "CHECKER"), False)))
+        Assert.Equal("N|Y|O|R", Acct("OldAcctID = '100954'", "Approve, Reject") & "|" & Acct("AcctID = '100954'", "AcctStatus") & "|" & CStr(Scalar("SELECT Status FROM FRW_tUnAuth WHERE UnAuthID = @p0", Queue("100954"))))
+    End Sub
+
+    <Fact>
     Public Sub DeleteApprovedRenewal_RefusedV099()
         Dim Reply() As String = New OM_RenewalDetails().FnDeleteFrmDB(Again(Renew("100951")(1), "D"))
         Assert.Equal({"0", "V099"}, {Reply(0), Msgs(Reply(1))})

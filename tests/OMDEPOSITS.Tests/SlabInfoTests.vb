@@ -131,12 +131,13 @@ Public Class SlabInfoTests
     End Sub
 
     <Fact>
-    Public Sub Approve_ByMakerOrAfterReject_Refused()
+    Public Sub Approve_ByMakerAfterRejectOrNothingPending_RefusedWithZero()
         Dim ID As String = NewSlab("SLB02")
-        Assert.Equal("P007", Msgs(New OM_SlabInfo().FnSetToDB(Xml("A", "SLB02", "MAKER", Slab, "SlabID=" & ID), False)(1)))
+        Assert.Equal("0 P007", StatMsgs(New OM_SlabInfo().FnSetToDB(Xml("A", "SLB02", "MAKER", Slab, "SlabID=" & ID), False)))
         Call New OM_SlabInfo().FnSetToDB(Xml("R", "SLB02", "CHECKER", Slab, Dur(ID, "0", "1")), False)
-        Assert.Equal("V040", Msgs(New OM_SlabInfo().FnSetToDB(Xml("A", "SLB02", "CHECKER", Slab, "SlabID=" & ID), False)(1)))
-        Assert.Equal("N", Scalar("SELECT Approve FROM SAM_tSlabInfo WHERE SlabID = @p0", ID))
+        Assert.Equal("0 V040", StatMsgs(New OM_SlabInfo().FnSetToDB(Xml("A", "SLB02", "CHECKER", Slab, "SlabID=" & ID), False)))
+        Assert.Equal("0 P014", StatMsgs(New OM_SlabInfo().FnSetToDB(Xml("A", "SLB02", "CHECKER", Slab, "SlabID=" & NewSlab("SLB01")), False)))
+        Assert.Equal("N|Y|R", Scalar("SELECT CONCAT_WS('|', Approve, Reject, Status) FROM SAM_tSlabInfo JOIN FRW_tUnAuth ON UnAuthID = @p1 WHERE SlabID = @p0", ID, QueueID(ID)))
     End Sub
 
     <Fact>

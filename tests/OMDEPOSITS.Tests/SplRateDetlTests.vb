@@ -138,6 +138,16 @@ Public Class SplRateDetlTests
     End Sub
 
     <Fact>
+    Public Sub Approve_NothingPendingByMakerOrAfterReject_RefusedWithZero()
+        Assert.Equal("0 P014", StatMsgs(Save(Req("A", "SPR02", "CHECKER"))))
+        Save(Req("NC", "SPR02"))
+        Assert.Equal("0 P007", StatMsgs(Save(Req("A", "SPR02", "MAKER"))))
+        Save(Req("R", "SPR02", "CHECKER"))
+        Assert.Equal("0 V040", StatMsgs(Save(Req("A", "SPR02", "CHECKER"))))
+        Assert.Equal("N|Y|R", RateVal("Approve, Reject") & "|" & Scalar("SELECT Status FROM FRW_tUnAuth WHERE UnAuthID = @p0", QueueID("SPR02", ID)))
+    End Sub
+
+    <Fact>
     Public Sub Reject_MarksRateAndEntryRejected()
         Save(Req("NC", "SPR02"))
         Assert.Equal("P004", Msgs(Save(Req("R", "SPR02", "CHECKER"))(1)))
