@@ -669,7 +669,7 @@ Public Class OM_PDC_IssueScreen
                         tmperror = "P007"
                         StrLclRet(0) = "0"
                     ElseIf StrLclApp(0) = "4" Then
-                        tmperror = "P010"
+                        tmperror = "V040"
                         StrLclRet(0) = "0"
                     ElseIf StrLclApp(0) = "5" Then
                         tmperror = "P008"

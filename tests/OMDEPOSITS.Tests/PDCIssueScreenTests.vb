@@ -141,7 +141,7 @@ Public Class PDCIssueScreenTests
         Dim Ref As String = NewRcpt("PDC02")
         Assert.Equal("0 P007", StatMsgs(New OM_PDC_IssueScreen().FnSetToDB(PXml("A", "PDC02", Ref), False)))
         Call New OM_PDC_IssueScreen().FnSetToDB(PXml("R", "PDC02", Ref, Usr:="CHECKER"), False)
-        Assert.Equal("0 P010", StatMsgs(New OM_PDC_IssueScreen().FnSetToDB(PXml("A", "PDC02", Ref, Usr:="CHECKER"), False)))
+        Assert.Equal("0 V040", StatMsgs(New OM_PDC_IssueScreen().FnSetToDB(PXml("A", "PDC02", Ref, Usr:="CHECKER"), False)))
         Assert.Equal("0 P014", StatMsgs(New OM_PDC_IssueScreen().FnSetToDB(PXml("A", "PDC02", NewRcpt("PDC01"), Usr:="CHECKER"), False)))
         Assert.Equal("Y|N|R", Rcpt(Ref, "Reject, Approve") & "|" & Scalar("SELECT Status FROM FRW_tUnAuth WHERE UnAuthID = @p0", QueueID(Ref)))
     End Sub
