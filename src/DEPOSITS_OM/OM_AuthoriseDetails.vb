@@ -281,21 +281,7 @@ Public Class OM_AuthoriseDetails
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp)
 
 
-                        ' Each row's address set (a person may have none) has its STATUS values
-                        ' re-marked "U". The table is renamed ITEMDET, the name the address XML
-                        ' carries everywhere else in this class.
-                        dsadd = objtll.FnXMLToDS(ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml"), "")
-                        For inti = 0 To dsadd.Tables(0).Rows.Count - 1
-                            strXmladd = dsadd.Tables(0).Rows(inti).Item("AuthAddress")
-                            If strXmladd = "" Then Continue For
-                            dsaddss = objtll.FnXMLToDS(strXmladd, "")
-                            dsaddss.Tables(0).TableName = "ITEMDET"
-                            For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
-                                dsaddss.Tables("ITEMDET").Rows(i)("STATUS") = "U"
-                            Next
-                            stradd = objtll.FnXMLInAttrFrmt(dsaddss)
-                            dsGrdTp.Tables(0).Rows(inti)("AuthAddress") = stradd
-                        Next
+                        FnMarkAddrsU(ds)
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnDSToXML(dsGrdTp)
 
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnXMLInAttrFrmt(dsGrdTp)
@@ -444,18 +430,7 @@ Public Class OM_AuthoriseDetails
                         FnAssignToDS(dsom, "SendToEdit", "Y")
                         FnAssignToDS(dsGrdDtls, "Approve", "N")
                         FnAssignToDS(dsGrdDtls, "SendToEdit", "Y")
-                        dsadd = objtll.FnXMLToDS(ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml"), "")
-                        For inti = 0 To dsadd.Tables(0).Rows.Count - 1
-                            strXmladd = dsadd.Tables(0).Rows(inti).Item("AuthAddress")
-                            If strXmladd = "" Then Continue For
-                            dsaddss = objtll.FnXMLToDS(strXmladd, "")
-                            dsaddss.Tables(0).TableName = "ITEMDET"
-                            For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
-                                dsaddss.Tables("ITEMDET").Rows(i)("STATUS") = "U"
-                            Next
-                            stradd = objtll.FnXMLInAttrFrmt(dsaddss)
-                            dsGrdTp.Tables(0).Rows(inti)("AuthAddress") = stradd
-                        Next
+                        FnMarkAddrsU(ds)
                         ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml") = objtll.FnDSToXML(dsGrdTp)
                         If MyDelRows <> "" Then
                             dsom.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_DelRows") = objtll.FnXMLInAttrFrmt(dsGrdDeletedRows)
@@ -1459,6 +1434,26 @@ A1:
             _ScrXmlSchema = value
         End Set
     End Property
+
+    ''' <summary>
+    ''' Re-marks "U" the STATUS of each grid row's address set (a person may have none) in dsGrdTp,
+    ''' from the grid XML of ds (read into dsadd). The table is renamed ITEMDET, the name the address
+    ''' XML carries everywhere else in this class.
+    ''' </summary>
+    Private Sub FnMarkAddrsU(ByVal ds As DataSet)
+        dsadd = objtll.FnXMLToDS(ds.Tables("TBLCONTROL").Rows(0).Item("GrdAuthDet_GrdXml"), "")
+        For inti = 0 To dsadd.Tables(0).Rows.Count - 1
+            strXmladd = dsadd.Tables(0).Rows(inti).Item("AuthAddress")
+            If strXmladd = "" Then Continue For
+            dsaddss = objtll.FnXMLToDS(strXmladd, "")
+            dsaddss.Tables(0).TableName = "ITEMDET"
+            For i = 0 To dsaddss.Tables("ITEMDET").Rows.Count - 1
+                dsaddss.Tables("ITEMDET").Rows(i)("STATUS") = "U"
+            Next
+            stradd = objtll.FnXMLInAttrFrmt(dsaddss)
+            dsGrdTp.Tables(0).Rows(inti)("AuthAddress") = stradd
+        Next
+    End Sub
 
     ''' <summary>
     ''' Fills dsAdds with one table: a copy of the address XML, stamped for operation Oprtn. For NC
