@@ -418,13 +418,15 @@ Public Class OM_DDCUpload
                                 FnAssignToDS(DsRtn, "LSTMODDT", strCrtdDtTime, "Dep_tDDCUpLoad")
                                 FnAssignToDS(DsRtn, "LSTMODBY", strCrtdBy, "Dep_tDDCUpLoad")
                                 strScrChangXML = objTDll.FnDSToXML(DsRtn)
+                                ' The stored file is marked pending also when a rejected change is
+                                ' taken in again.
+                                StrHist = "Y"
+                                StrHist = "N"
+                                strLclRet = objDAL.Fn_DEP_sInsDDCUpLoad(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), StrHist, AllowOverride, strOPRTN)
+                                If strLclRet(0) <> "-1" Then
+                                    lclRetVal = "0"
+                                End If
                                 If StrUnRet(0) = "0" Then
-                                    StrHist = "Y"
-                                    StrHist = "N"
-                                    strLclRet = objDAL.Fn_DEP_sInsDDCUpLoad(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg), StrHist, AllowOverride, strOPRTN)
-                                    If strLclRet(0) <> "-1" Then
-                                        lclRetVal = "0"
-                                    End If
                                     StrUnRet = objuna.FnInsertUnAuth(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, StrDispFld, strCrtdBy, strCrtdDtTime, strScrChangXML)
                                     If StrUnRet(0) <> "-1" Then
                                         lclRetVal = "0"
@@ -618,8 +620,37 @@ Public Class OM_DDCUpload
                         StrRet(0) = "0"
                     End If
                 Case "R"
+                    Dim strStatus As String
+                    Dim StrAppRet(2) As String
 
-                    StrRet(1) = "-1"
+                    tranmode2 = objTxn.FuncBeginTransaction(strUnqID, 4096)
+                    strtxnflag = "Y"
+                    ' A reject is refused as an approval is. Otherwise the queue entry is rejected and
+                    ' the stored file only marked rejected: its values, file name and collections stay
+                    ' as they were, so an approved file stays approved and a new one is never posted.
+                    StrAppRet = objuna.FnApprove(strUnqID, StrMnuId, strScrMnVal, StrOprBrId, strCrtdBy, strCrtdDtTime)
+                    If StrAppRet(0) = "1" Then
+                        StrAppRet = objuna.FnReject(strUnqID, StrMnuId, strScrMnVal, StrOprBrId)
+                        If StrAppRet(0) = "-1" Then StrAppRet = objDAL.Fn_DEP_sDDCUpLoad_REJ(strUnqID, StrBrID, StrDDCID, StrSLNo, strBusnsDt)
+                        strStatus = If(StrAppRet(0) = "-1", "P004", "E001")
+                    ElseIf StrAppRet(0) = "2" Then
+                        strStatus = "P014"
+                    ElseIf StrAppRet(0) = "3" Then
+                        strStatus = "P007"
+                    ElseIf StrAppRet(0) = "4" Then
+                        strStatus = "V040"
+                    Else
+                        strStatus = "P008"
+                    End If
+                    StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strStatus, "Process", objTDll.FNReadResource(strStatus, strlang, "MSG"), "")
+                    If strStatus = "P004" Then
+                        objTxn.FuncCommitTransaction(strUnqID)
+                        StrRet(0) = "-1"
+                    Else
+                        objTxn.FuncRollbackTransaction(strUnqID)
+                        StrRet(0) = "0"
+                    End If
+                    strtxnflag = "N"
 
             End Select
 

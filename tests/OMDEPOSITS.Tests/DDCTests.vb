@@ -288,6 +288,29 @@ Public Class DDCTests
     End Sub
 
     ''' <summary>
+    ''' The checker's reject on DDU02 only marks the file rejected: a new file stays unapproved and is not
+    ''' posted, a second reject is refused (V040); an approved file whose re-take was rejected keeps its file
+    ''' and collections, also while it is taken in again.
+    ''' </summary>
+    <Fact>
+    Public Sub Upload_WithChecker_Rejected_FileStaysAsItWas()
+        Dim SLNo As String = Val(NewUp("DDU02", "coll1.xml")(1), "SLNo")
+        Dim Reply() As String = Save02("DDU02", "R", "CHECKER", SLNo)
+        Assert.Equal({"-1", "P004", "R", "N|Y|N", "2|800.00"}, {Reply(0), Msgs(Reply(1)), CStr(Scalar("SELECT Status FROM FRW_tUnAuth WHERE MnuID = 'DDU02' AND ScrMVal = @p0", "001|DDC901|" & SLNo & "|15-12-2026")),
+                     CStr(Scalar("SELECT CONCAT_WS('|', Approve, Reject, SendToEdit) FROM " & Up & " WHERE DDCID = 'DDC901' AND BusnsDt = '2026-12-15' AND SLNo = @p0", SLNo)), Loaded(SLNo)})
+        Reply = Save02("DDU02", "R", "CHECKER", SLNo)
+        Assert.Equal({"0", "V040"}, {Reply(0), Msgs(Reply(1))})
+        Scalar("UPDATE " & Up & " SET Posted = 'Y' WHERE BrID = '001' AND NOT (DDCID = 'DDC901' AND BusnsDt = '2026-12-15' AND SLNo = @p0)", SLNo)
+        Assert.Equal("V199", Msgs(New OM_DDCPosting().FnSetToDB(PXml("15-12-2026"), "False")(1)))
+        Dim Appr As String = New02("DDU02")
+        Save02("DDU02", "MC", "MAKER", Appr)
+        Assert.Equal("P004", Msgs(Save02("DDU02", "R", "CHECKER", Appr)(1)))
+        Assert.Equal({"coll1.xml|Y|N", "2|800.00"}, {Stored02("DDU02", Appr), Loaded(Appr)})
+        Save02("DDU02", "MC", "MAKER", Appr)
+        Assert.Equal({"coll1.xml|Y|Y", "2|800.00"}, {Stored02("DDU02", Appr), Loaded(Appr)})
+    End Sub
+
+    ''' <summary>
     ''' An approved record made on the menu without a checker: a collector (its number), ledger group 901
     ''' of 200951 (""), a file of DDC901 (its SLNo).
     ''' </summary>

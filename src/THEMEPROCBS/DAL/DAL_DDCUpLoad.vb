@@ -141,6 +141,13 @@ Public Class DAL_DDCUpLoad
     End Function
 
     ''' <summary>
+    ''' Marks the file rejected (Reject 'Y', SendToEdit 'N'); its values and collections stay. "0" when there is no file.
+    ''' </summary>
+    Public Function Fn_DEP_sDDCUpLoad_REJ(ByVal UnqID As String, ByVal BrID As String, ByVal DDCID As String, ByVal SLNo As String, ByVal BusnsDt As String) As String()
+        Return {If(DAComCon.FnExecute(UnqID, "UPDATE Dep_tDDCUpLoad SET Reject = 'Y', SendToEdit = 'N' WHERE " & UpKey, FnPrms(BrID, DDCID, BusnsDt, SLNo)) > 0, "-1", "0"), "", ""}
+    End Function
+
+    ''' <summary>
     ''' Deletes the file and its collections; "0" with V992 when they are posted or there is no file.
     ''' </summary>
     Public Function Fn_DEP_sDDCUpLoad_DEL(ByVal UnqID As String, ByVal BrID As String, ByVal DDCID As String, ByVal SLNo As String, ByVal BusnsDt As String, ByVal Lang As String) As String()
