@@ -2,7 +2,8 @@
 -- 15-12-2026: FD01 renews within 30 days of maturity from the old maturity date. FD 100951 (100000, matured on
 -- 01-12-2026, MatAmt 107000) and FD 100952 (50000, matured on 15-10-2026, past the 30 days) of Asha Rao; FD 100953
 -- (not matured) and FD 100954 (matured) of Mohan Rao; FD 100974 (80000 at 7.5%, matured on 05-12-2026), to renew into
--- product FD03 (8%, account ids from 130001). Renewals made of them earlier are removed.
+-- product FD03 (8%, account ids from 130001; its OPENING operation 121 pays the deposit in to GL2101 as FD01's 101
+-- does). Renewals made of them earlier are removed.
 UPDATE SAM_tProductMst SET ODIntAllowPerd = 30 WHERE PrdID = 'FD01';
 DELETE FROM DEP_tDepAcctMst WHERE BrID = '001' AND OldAcctID IN ('100951', '100952', '100953', '100954', '100974');
 DELETE FROM FRW_tUnAuth WHERE MnuID IN ('RNW01', 'RNW02');
@@ -22,3 +23,6 @@ REPLACE INTO SAM_tPrdIRHdr (PrdID, CyID, IRType, EffDate, IRID, DurSlabType, App
 DELETE FROM SAM_tPrdIRDetl WHERE IRID = 'IRFD03';
 INSERT INTO SAM_tPrdIRDetl (IRID, DurSlab, ROI) VALUES ('IRFD03', 901, 8.00);
 INSERT IGNORE INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, PadLen) VALUES ('FD03', '001', 130000, 130001, 1, 139999, 0);
+REPLACE INTO SAM_tOprtnMst (OprtnID, OprtnName, OprtnType, PrdID, ShowApprop, RDPnlRate) VALUES ('121', 'FD03 opening deposit', 'OPENING', 'FD03', 'Y', 0);
+REPLACE INTO SAM_tOprtnMnu (MnuID, BrID, OprtnID) VALUES ('DM130', '*', '121'), ('DM160', '*', '121');
+REPLACE INTO SAM_tOprtnOptn (OprtnID, GLHeadName, OptnTypeID, OptnName, GLHeadID, MainHead, SeqNo) VALUES ('121', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1);

@@ -238,9 +238,9 @@ Public Class OM_RenewalDetails
                                 DEffDatetime = DDb.Tables("DEP_tDepAcctMst").Rows(0).Item("DepEffDt")
                                 DDatetime = DEffDatetime.ToString("dd-MM-yyyy")
                             Else
-                                ' DepEffDt on the form is the old maturity date in this branch
-                                ' too. Only the base used for the new maturity date changes.
-                                dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("DepEffDt") = MaturityDate
+                                ' Past the grace period the new deposit starts on the business
+                                ' date, the base of its new term.
+                                dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("DepEffDt") = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
                                 DEffDatetime = objBSyGen.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
                                 DDatetime = DEffDatetime.ToString("dd-MM-yyyy")
                             End If

@@ -74,7 +74,7 @@ Public Class RenewalDetailsTests
         Assert.Equal({"-1", Nxt, "01-12-2026", "01-12-2027", "107018.79", "18.79", "100000.00", "Main Branch"},
                      {Reply(0), Val(Reply(1), "AcctID"), Val(Reply(1), "DepEffDt"), Val(Reply(1), "MatDt"), Val(Reply(1), "DepAmt"), Val(Reply(1), "ODInterest"), Val(Reply(1), "OldDepAmt"), Val(Reply(1), "DBrID")})
         Reply = New OM_RenewalDetails().FnFetchFrmDB(RXml("N", "100952"))
-        Assert.Equal({"15-10-2026", "15-12-2027", "40.95"}, {Val(Reply(1), "DepEffDt"), Val(Reply(1), "MatDt"), Val(Reply(1), "ODInterest")})
+        Assert.Equal({"15-12-2026", "15-12-2027", "40.95"}, {Val(Reply(1), "DepEffDt"), Val(Reply(1), "MatDt"), Val(Reply(1), "ODInterest")})
     End Sub
 
     <Fact>
@@ -117,6 +117,10 @@ Public Class RenewalDetailsTests
         Assert.NotNull(Queue("100952"))
     End Sub
 
+    ''' <summary>
+    ''' 100952, renewed past the grace period, approved by the checker: the new deposit starts on the
+    ''' business date, its rate frozen from then, and earns interest from then (16 days to 31-12-2026).
+    ''' </summary>
     <Fact>
     Public Sub PendingLoaded_ApprovedByChecker_RateFrozen_OldClosed()
         Renew("100952", "RNW02")
@@ -124,9 +128,13 @@ Public Class RenewalDetailsTests
         Assert.Equal({"-1", "100952"}, {Loaded(0), Val(Loaded(1), "OldAcctID")})
         Dim Reply() As String = New OM_RenewalDetails().FnSetToDB(Again(Loaded(1), "A", "CHECKER"), False)
         Assert.Equal({"-1", "P003"}, {Reply(0), Msgs(Reply(1))})
-        Assert.Equal("Y|53540.95|7.000", Acct("OldAcctID = '100952'", "Approve, PrinBaln, (SELECT NETROI FROM DEP_tPrdIntRateDetl r WHERE r.AcctID = DEP_tDepAcctMst.AcctID AND r.PrdID = 'FD01')"))
+        Assert.Equal("Y|53540.95|7.000|2026-12-15|2026-12-15|2027-12-15|57288.82", Acct("OldAcctID = '100952'", "Approve, PrinBaln, (SELECT CONCAT_WS('|', NETROI, EffDate) FROM DEP_tPrdIntRateDetl r " &
+                     "WHERE r.AcctID = DEP_tDepAcctMst.AcctID AND r.PrdID = 'FD01'), DepEffDt, MatDt, MatAmt"))
         Assert.Equal("C|3540.95", Acct("AcctID = '100952'", "AcctStatus, IntPaid"))
         Assert.Null(Queue("100952"))
+        Call New OM_DEPOSITS.OM_IntRoutine().FnSetToDB(Xml("E", "DIR01", "MAKER", "TBLCONTROL", "CalcType=Interest;BrID=001;PrdID=FD01;AcctID=" & Acct("OldAcctID = '100952'", "AcctID") &
+            ";CalcToDt=31-12-2026;ValueDt=15-12-2026;TxnID=N", Ctrl:=""), False)
+        Assert.Equal("16|164.29", CStr(Scalar("SELECT CONCAT_WS('|', Days, Amt) FROM DEP_tIntCalc c JOIN DEP_tDepAcctMst a ON a.AcctID = c.AcctID WHERE a.OldAcctID = '100952'")))
     End Sub
 
     <Fact>
