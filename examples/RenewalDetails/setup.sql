@@ -24,5 +24,4 @@ DELETE FROM SAM_tPrdIRDetl WHERE IRID = 'IRFD03';
 INSERT INTO SAM_tPrdIRDetl (IRID, DurSlab, ROI) VALUES ('IRFD03', 901, 8.00);
 INSERT IGNORE INTO FRW_tSequence (Purpose, BrID, CurrVal, StartVal, IncrBy, MaxVal, PadLen) VALUES ('FD03', '001', 130000, 130001, 1, 139999, 0);
 REPLACE INTO SAM_tOprtnMst (OprtnID, OprtnName, OprtnType, PrdID, ShowApprop, RDPnlRate) VALUES ('121', 'FD03 opening deposit', 'OPENING', 'FD03', 'Y', 0);
-REPLACE INTO SAM_tOprtnMnu (MnuID, BrID, OprtnID) VALUES ('DM130', '*', '121'), ('DM160', '*', '121');
 REPLACE INTO SAM_tOprtnOptn (OprtnID, GLHeadName, OptnTypeID, OptnName, GLHeadID, MainHead, SeqNo) VALUES ('121', 'PRIN', 1, 'Principal', 'GL2101', 'Y', 1);
