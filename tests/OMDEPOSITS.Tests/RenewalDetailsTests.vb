@@ -53,6 +53,14 @@ Public Class RenewalDetailsTests
         Return New OM_RenewalDetails().FnSetToDB(Again(New OM_RenewalDetails().FnFetchFrmDB(RXml("N", Old, Mnu))(1), "NC"), False)
     End Function
 
+    ''' <summary>
+    ''' OM_IntRoutine's interest of the FD01 account AcctID to 31-12-2026.
+    ''' </summary>
+    Private Function Interest(ByVal AcctID As String) As String()
+        Return New OM_DEPOSITS.OM_IntRoutine().FnSetToDB(Xml("E", "DIR01", "MAKER", "TBLCONTROL", "CalcType=Interest;BrID=001;PrdID=FD01;AcctID=" & AcctID &
+            ";CalcToDt=31-12-2026;ValueDt=15-12-2026;TxnID=N", Ctrl:=""), False)
+    End Function
+
     Private Function Acct(ByVal strWhere As String, ByVal strCols As String) As String
         Return CStr(Scalar("SELECT CONCAT_WS('|', " & strCols & ") FROM DEP_tDepAcctMst WHERE BrID = '001' AND " & strWhere))
     End Function
@@ -132,8 +140,7 @@ Public Class RenewalDetailsTests
                      "WHERE r.AcctID = DEP_tDepAcctMst.AcctID AND r.PrdID = 'FD01'), DepEffDt, MatDt, MatAmt"))
         Assert.Equal("C|3540.95", Acct("AcctID = '100952'", "AcctStatus, IntPaid"))
         Assert.Null(Queue("100952"))
-        Call New OM_DEPOSITS.OM_IntRoutine().FnSetToDB(Xml("E", "DIR01", "MAKER", "TBLCONTROL", "CalcType=Interest;BrID=001;PrdID=FD01;AcctID=" & Acct("OldAcctID = '100952'", "AcctID") &
-            ";CalcToDt=31-12-2026;ValueDt=15-12-2026;TxnID=N", Ctrl:=""), False)
+        Interest(Acct("OldAcctID = '100952'", "AcctID"))
         Assert.Equal("16|164.29", CStr(Scalar("SELECT CONCAT_WS('|', Days, Amt) FROM DEP_tIntCalc c JOIN DEP_tDepAcctMst a ON a.AcctID = c.AcctID WHERE a.OldAcctID = '100952'")))
     End Sub
 
@@ -226,8 +233,7 @@ Public Class RenewalDetailsTests
         Assert.Equal({"107018.79|107018.79|7.000", "7018.79|C"}, {Acct("AcctID = '" & NewID & "'", "DepAmt, PrinBaln, (SELECT NETROI FROM DEP_tPrdIntRateDetl r WHERE r.AcctID = DEP_tDepAcctMst.AcctID AND r.PrdID = 'FD01')"),
                      Acct("AcctID = '100951'", "IntPaid, AcctStatus")})
         Assert.Equal(0D, CDec(Scalar("SELECT SUM(IF(DrCr = 'D', Amt, -Amt)) FROM FAS_tDayBook WHERE GLHead = 'GL1101' AND JVNo = (SELECT TxnJVNo FROM DEP_tInstLdgr WHERE AcctID = @p0)", NewID)))
-        Dim Reply() As String = New OM_DEPOSITS.OM_IntRoutine().FnSetToDB(Xml("E", "DIR01", "MAKER", "TBLCONTROL", "CalcType=Interest;BrID=001;PrdID=FD01;AcctID=" & NewID &
-            ";CalcToDt=31-12-2026;ValueDt=15-12-2026;TxnID=N", Ctrl:=""), False)
+        Dim Reply() As String = Interest(NewID)
         Assert.Equal({"-1", "615.72"}, {Reply(0), CStr(Scalar("SELECT Amt FROM DEP_tIntCalc WHERE BrID = '001' AND AcctID = @p0", NewID))})
     End Sub
 
