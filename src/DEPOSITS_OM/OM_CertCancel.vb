@@ -193,7 +193,7 @@ Public Class OM_CertCancel
 
                     FnAssignToDS(dsobj, "CrtdDt", strCrtdDt)
                     FnAssignToDS(dsobj, "CrtdBy", strCrtdBy)
-                    StrLclRet = objdal.FnsDEPINSCertCancel(struniqueid, strbrid, strPrdID, strAcctID, objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg), appryn, allowoverride)
+                    StrLclRet = objdal.FnsDEPINSCertCancel(struniqueid, strbrid, strPrdID, strAcctID, objxml.FuncSetXMLString(colnEntVar, dsobj, strerrmsg), appryn, allowoverride)
                     strerrmsg = StrLclRet(1)
                 Else
                     Dim appryn As String = "N"
@@ -209,7 +209,9 @@ Public Class OM_CertCancel
                         ' This snapshot of ds, keyed by strScrMnVal, is what FnApprove later hands
                         ' back in approve mode.
                         strScrChangXML = objtll.FnDSToXML(ds)
-                        StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
+                        If StrLclRet(0) = "-1" Then
+                            StrLclRet = objuna.FnInsertUnAuth(struniqueid, strscreen, strScrMnVal, strbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
+                        End If
                     Else
                         strerrmsg = StrLclRet(1)
                     End If
@@ -231,11 +233,16 @@ Public Class OM_CertCancel
 
                 objtxn.FuncCloseConnection(struniqueid)
 
-                ' The caller gets P006 and "-1" whether the transaction was committed or rolled
-                ' back.
-                strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P006", "PROCESS", objtll.FNReadResource("P006", strLang, "MSG"), "")
-                StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                StrLclRet(0) = "-1"
+                ' The caller gets P006 and "-1" when the transaction was committed, and Err001
+                ' with the failing code when it was rolled back.
+                If StrLclRet(0) = "-1" Then
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P006", "PROCESS", objtll.FNReadResource("P006", strLang, "MSG"), "")
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                    StrLclRet(0) = "-1"
+                Else
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                End If
 
                 FnSetToDB = StrLclRet
                 Exit Function
@@ -245,13 +252,15 @@ Public Class OM_CertCancel
 
                 tranmode2 = objtxn.FuncBeginTransaction(struniqueid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.RepeatableRead)
                 strtxnflag = "Y"
-                ' Only FuncupdCertCancel's result reaches the commit check, because the value
-                ' FnReject returns is replaced by the next call.
+                ' FuncupdCertCancel runs only when FnReject succeeds, so a failure from either
+                ' call reaches the commit check.
                 StrLclRet = objuna.FnReject(struniqueid, strscreen, strScrMnVal, stropbrid)
                 Dim appryn As String = "R"
                 Dim rejyn As String = "Y"
 
-                StrLclRet = objdal.FuncupdCertCancel(struniqueid, objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg), allowoverride, appryn, rejyn)
+                If StrLclRet(0) = "-1" Then
+                    StrLclRet = objdal.FuncupdCertCancel(struniqueid, objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg), allowoverride, appryn, rejyn)
+                End If
 
                 If StrLclRet(0) = "-1" Then
 
@@ -418,7 +427,7 @@ Public Class OM_CertCancel
                     For I = 1 To dssupd.Tables(0).Columns.Count() - 1
                         FnAssignToDS(dsnew, dssupd.Tables(0).Columns(I).ToString, dssupd.Tables(0).Rows(0)(I))
                     Next
-                    dsnew.Tables.Add(dt1)
+                    dsnew.Tables.Add(dt1.Copy)
                     ' The queued cancel cheque number (TBLCONTROL.ChqNo) goes with it.
                     dsnew.Tables.Add(ds.Tables("TBLCONTROL").Copy)
 
@@ -616,6 +625,10 @@ Public Class OM_CertCancel
                     objtxn.FuncCloseConnection(struniqueid)
                     FnFetchFrmDB = StrLclRet
                     Exit Function
+                Else
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                    FnFetchFrmDB = StrLclRet
+                    Exit Function
                 End If
 
             ElseIf strmode = "U" Then
@@ -662,7 +675,10 @@ Public Class OM_CertCancel
                     dssel.Tables.Add(dt)
                     dssel.Tables.Add(dt1)
                 Else
-                    StrLclRet(0) = "-1"
+                    strerrmsg = StrLclRet(1)
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                    FnFetchFrmDB = StrLclRet
+                    Exit Function
                 End If
                 objsys.FnReturnRecStatusEnt(struniqueid, strLang, strscreen, strScrMnVal, colnEntVar, strmode, stropbrid, "Y", "N")
 
