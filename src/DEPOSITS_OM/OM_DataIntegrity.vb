@@ -290,17 +290,18 @@ Public Class OM_DataIntegrity
                         dsOM.Tables("TBLCONTROL").Rows(0)("DGrdDID") = arrListSndMsg(1)
                         objBnkSysGen.FnChngEntColValues(ColnEntVar, "evTaskName", "ShowGrid")
                         arrMsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                        arrMsg(0) = "-1"
 
                     Else
                         ' Otherwise the request XML goes back as it came, and evTaskName keeps its
                         ' incoming value.
                         arrMsg(1) = XMLstr
+                        arrMsg(0) = arrListSndMsg(0)
                     End If
             End Select
 
-            ' The status is -1 on both branches, so the caller cannot tell from slot 0 whether the
+            ' The status in slot 0 is the data layer's status, so the caller can tell whether the
             ' grid was filled.
-            arrMsg(0) = "-1"
             Return arrMsg
         Catch ex As Exception
             Throw
@@ -313,8 +314,14 @@ Public Class OM_DataIntegrity
             Dim arrSendMsg(2) As String
 
 
-            ' XMLStr is not parsed here. The reply is built from ColnEntVar and dsOM left by an
-            ' earlier call on this instance, and Finally uses that call's strUnqID.
+            ' XMLStr is parsed here. The reply is built from ColnEntVar and dsOM of this call,
+            ' and Finally uses this call's strUnqID.
+            dsOM = New DataSet
+            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsOM, StrErrMsg, XMLSchema)
+            strUsrID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evUsrId")
+            strMnuID = objBSyGen.FnRtnEntColValue(ColnEntVar, "evMnuId")
+            strLogDt = objBSyGen.FnRtnEntColValue(ColnEntVar, "evDateTime")
+            strUnqID = strUsrID & strMnuID & strLogDt
             arrSendMsg(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
             Return arrSendMsg
 
