@@ -177,7 +177,7 @@ Partial Public Class OM_DepAcctCreation
             For IntCnt = 0 To Ds.Tables.Count - 1
                 If Ds.Tables(IntCnt).TableName = TableName Then
                     StrActValue = Ds.Tables(IntCnt).Rows(0)(FieldName)
-                    If Len(Trim(StrActValue)) = 0 Then
+                    If IsDBNull(StrActValue) OrElse Len(Trim(StrActValue)) = 0 Then
                         StrActValue = "Null"
                     End If
                     Return StrActValue
