@@ -107,7 +107,7 @@ Partial Public Class OM_DepAcctCreation
                                 dsOM.Tables("TBLCONTROL").Rows(0)("MatReq") = dsmatureq.Tables(0).Rows(0)("IsMaturityReq")
                             End If
 
-                            If strgroupID = "NOSB" Then
+                            If strgroupID <> "NOSB" Then
                                 If strgroupID = "SB" Then
                                     dsOM.Tables("TBLCONTROL").Rows(0)("HdnSettlemt") = "N"
                                 Else
