@@ -319,8 +319,6 @@ Namespace DEPOSITS_OM
                         retval(0) = "0"
                         retval(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                     End If
-                    StrErrMsg = retval(1)
-                    retval(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
                 End If
 
 
