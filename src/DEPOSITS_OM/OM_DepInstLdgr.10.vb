@@ -357,9 +357,9 @@ Partial Public Class OM_DepInstLdgr
                                         End If
                                     End If
 
-                                    ' A return of "0" from FnGetTxnDetForEdit means the record was
-                                    ' not found, so the fetch is reported as failed.
-                                    If strAllBrchs <> "0" Then
+                                    ' A failed key-record lookup, or a return of "0", "2" or "3" from
+                                    ' FnGetTxnDetForEdit, means no detail XML, so the fetch is reported as failed.
+                                    If RtnArr(0) = "-1" AndAlso strAllBrchs <> "0" AndAlso strAllBrchs <> "2" AndAlso strAllBrchs <> "3" Then
                                         dsDep.Tables("TBLCONTROL").Rows(0)("BOXML") = strAllBrchs
                                         RtnArr(0) = "-1"
                                     Else
