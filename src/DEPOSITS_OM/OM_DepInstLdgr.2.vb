@@ -108,6 +108,7 @@ Partial Public Class OM_DepInstLdgr
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", "Same Branch ID does not allow for ABB", "")
                         strAppr(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsDep, StrErrMsg)
                         strAppr(0) = "0"
+                        objTxn.FuncCloseConnection(strUniqueID)
                         Return strAppr
                     End If
                 End If
