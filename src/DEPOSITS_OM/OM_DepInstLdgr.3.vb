@@ -15,6 +15,7 @@ Partial Public Class OM_DepInstLdgr
 #Region "Cash Instr Reversal"
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
+        Dim blnConnOpen As Boolean = False
         Try
             Dim arrstr(2), arrCols(3), CbRTParams(2) As String
             Dim strAppPath As String
@@ -35,6 +36,7 @@ Partial Public Class OM_DepInstLdgr
                 BOXml = objTdll.FnXMLInEltFrmt(dsdepbdy)
                 strConn = objBConfg.GetCnStr
                 objTxn.FuncCreateConnection(strUniqueID, strConn)
+                blnConnOpen = True
 
                 Dim dsDepAutoclose As New DataSet
                 Dim autosb As String
@@ -46,7 +48,7 @@ Partial Public Class OM_DepInstLdgr
                 ' autosb carries the SB amount only for an auto-credit on operation 320 with
                 ' purpose Auto. Otherwise it is "0", and that value is still written into OSAmt
                 ' further down.
-                If dsDepAutoclose.Tables(0).Rows(0)("AutoCr") = "Y" And dsDepAutoclose.Tables(0).Rows(0)("AOprtnID") = "320" And dsDepAutoclose.Tables(0).Rows(0)("Purpose") = "Auto" Then
+                If dsDepAutoclose.Tables.Count > 0 AndAlso (dsDepAutoclose.Tables(0).Rows(0)("AutoCr") = "Y" And dsDepAutoclose.Tables(0).Rows(0)("AOprtnID") = "320" And dsDepAutoclose.Tables(0).Rows(0)("Purpose") = "Auto") Then
                     autosb = dsDepAutoclose.Tables(0).Rows(0)("SB")
                 Else
                     autosb = 0
@@ -191,6 +193,7 @@ Partial Public Class OM_DepInstLdgr
                                 ' The connection opened above is closed before the report viewer
                                 ' runs.
                                 objTxn.FuncCloseConnection(strUniqueID)
+                                blnConnOpen = False
                                 'CHN20170406 - Start TT#1131 - Credits mis description
                                 strAppPath = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, strParams, Nothing, Nothing)
                                 'CHN20170406 - End TT#1131 - Credits mis description
@@ -236,6 +239,7 @@ Partial Public Class OM_DepInstLdgr
                             Next
 
                             objTxn.FuncCloseConnection(strUniqueID)
+                            blnConnOpen = False
                             'CHN20170406 - Start TT#1131 - Credits mis description
                             strAppPath = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, strParams, Nothing, Nothing)
                             'CHN20170406 - End TT#1131 - Credits mis description
@@ -274,6 +278,8 @@ Partial Public Class OM_DepInstLdgr
 
         Catch ex As Exception
             Throw
+        Finally
+            If blnConnOpen Then objTxn.FuncCloseConnection(strUniqueID)
         End Try
     End Function
 
