@@ -65,10 +65,10 @@ Partial Public Class OM_DepInstLdgr
                         End If
                         DsApp.Tables(0).Rows(irows1)("OptnAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(irows1)("OptnAmt")) + TotPnlAmt, 2)
                         DsApp.Tables(0).Rows(irows1)("PendAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(irows1)("PendAmt")) - TotPnlAmt, 2)
-                        If CDbl(DsApp.Tables(0).Rows(irows1)("CurrPendingAmt")) > TotPnlAmt Then
+                        If CDbl(DsApp.Tables(0).Rows(irows1)("CurrPendingAmt")) > TotPnlAmt - CDbl(DsApp.Tables(0).Rows(irows1)("PrevPendingAmt")) Then
                             ' Previous pending is treated as covered first. For example, current
                             ' 80, previous 30 and penalty 50 leave current at 80 - (50 - 30) = 60.
-                            DsApp.Tables(0).Rows(irows1)("CurrPendingAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(irows1)("CurrPendingAmt")) - (TotPnlAmt - CDbl(DsApp.Tables(0).Rows(irows1)("PrevPendingAmt"))), 2)
+                            DsApp.Tables(0).Rows(irows1)("CurrPendingAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(irows1)("CurrPendingAmt")) - Math.Max(0.0, TotPnlAmt - CDbl(DsApp.Tables(0).Rows(irows1)("PrevPendingAmt"))), 2)
                         Else
                             DsApp.Tables(0).Rows(irows1)("CurrPendingAmt") = 0
                         End If
