@@ -31,6 +31,7 @@ Partial Public Class OM_DepInstLdgr
                 If dsClause.Tables.Count > 0 Then
                     intj = dsClause.Tables(0).Rows.Count - 1
                     For i = 0 To intj
+                        If i > intj Then Exit For
                         ' A cross-account "Auto" row in this branch is dropped unless the next row
                         ' belongs to the same account. In a run of such rows for one account,
                         ' every row but the last is kept. When the final row matches, it is always
@@ -135,8 +136,9 @@ Partial Public Class OM_DepInstLdgr
                         If objDal.Fn_DEP_sChkRDOprtn(strUniqueID, stroprID) = "Y" Then
                             strPenAmt = objDal.FnDEP_sGetPenalAmt(strUniqueID, strBrID, strPrdID, strAcctID, strBusnDt)
                             If strPenAmt(0) = "-1" Then
-                                Call Fn_DEP_sCalcPenalty(strUniqueID, dsDep, strPenAmt(1), dsAppTemp)
-                                strActualApp = objTdll.FnDSToXML(dsAppTemp)
+                                DsActAppropTemp = objTdll.FnXMLToDS(strActualApp, "")
+                                Call Fn_DEP_sCalcPenalty(strUniqueID, dsDep, strPenAmt(1), DsActAppropTemp)
+                                strActualApp = objTdll.FnDSToXML(DsActAppropTemp)
                             End If
                         End If
                         dsDep.Tables("TBLCONTROL").Rows(0).Item("PendingApp") = strPendingApp
