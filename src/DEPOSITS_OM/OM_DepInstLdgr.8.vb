@@ -217,6 +217,8 @@ Partial Public Class OM_DepInstLdgr
                             End If
 
                             If strIDHFetch = "Y" And _RetFldLst(0) = "-1" Then _RetFldLst = objApprval.FnInsertUnauthTxn(strUniqueID, FnRtnXMLForApprvl())
+                        Else
+                            _RetFldLst(0) = "0"
                         End If
                     ElseIf _InsGlRes(0) = "0" And _InsGlRes(1) = "0" Then
                         _RetFldLst(0) = "0"
