@@ -284,6 +284,10 @@ Partial Public Class OM_DepInstLdgr
                         strTemp = "3"
                         strApprove = "Y"
                         strReject = "N"
+                    Else
+                        strTemp = "0"
+                        strApprove = "N"
+                        strReject = "N"
                     End If
                 End If
             Else
@@ -303,8 +307,8 @@ Partial Public Class OM_DepInstLdgr
 
     ''' <summary>
     ''' Fetches the charges for the first row's settlement head, branch, product and account and
-    ''' applies each one to DsAppr. Errors are swallowed, so ActualApp keeps whatever the last
-    ''' completed pass wrote.
+    ''' applies each one to DsAppr. Errors are passed on to the caller, and ActualApp keeps
+    ''' whatever the last completed pass wrote.
     ''' </summary>
     Private Function Fn_SAM_sFrameChrgs(ByVal StrUnqID As String, ByVal Dview As DataView, ByRef DsAppr As DataSet) As String
 
@@ -333,6 +337,7 @@ Partial Public Class OM_DepInstLdgr
                 End If
             End If
         Catch ex As Exception
+            Throw
         End Try
         Return strTemp
     End Function
@@ -343,7 +348,7 @@ Partial Public Class OM_DepInstLdgr
 
     ''' <summary>
     ''' Adds the charge at position intChrg of DsChrg to the matching appropriation rows of DsAppr
-    ''' and returns that same dataset. On any exception it returns Nothing.
+    ''' and returns that same dataset. Any exception is passed on to the caller.
     ''' </summary>
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef DsAppr As DataSet) As DataSet
 
@@ -393,6 +398,7 @@ Partial Public Class OM_DepInstLdgr
             Next
             Return DsData
         Catch ex As Exception
+            Throw
         End Try
 
     End Function
