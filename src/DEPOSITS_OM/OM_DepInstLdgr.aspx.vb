@@ -69,6 +69,7 @@ Partial Public Class OM_DepInstLdgr
                             End If
                         End If
                     End If
+                    If ApprovalDs.Tables.Contains("ApprRec") AndAlso ApprovalDs.Tables(0).Columns.Count <> 1 Then
                     For intRowCount = 0 To ApprovalDs.Tables("ApprRec").Rows.Count - 1
                         ' Negative overdue amounts are clamped to zero. The check reads Tables(0)
                         ' while the write goes to ApprRec, so ApprRec is expected to be the first
@@ -107,6 +108,7 @@ Partial Public Class OM_DepInstLdgr
                                     ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt") = Math.Round(CDbl(ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt")), 2) - dblTxnAmt
                                     dblTxnAmt = 0
                                 Else
+                                    dblTxnAmt = dblTxnAmt - Math.Round(CDbl(ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt")), 2)
                                     ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt") = 0
                                 End If
                                 If dblTxnAmt <= ApprovalDs.Tables("ApprRec").Rows(intRowCount)("CurrPendingAmt") Then
@@ -150,6 +152,7 @@ Partial Public Class OM_DepInstLdgr
                         dsDep.Tables("TBLCONTROL").Rows(0).Item("PendingApp") = strPendingApp
                         dsDep.Tables("TBLCONTROL").Rows(0).Item("ActualApp") = strActualApp
                     End If
+                    End If
                 End If
             Else
                 If strOperation = "V" Or strOperation = "H" Then
@@ -158,6 +161,7 @@ Partial Public Class OM_DepInstLdgr
                     ApprovalDs = objTdll.FnXMLToDS(ObjApprptn.FnGetODAmt(strUniqueID, DView.Table.DefaultView(0)("AcctID"), DView.Table.DefaultView(0)("PrdID"), DView.Table.DefaultView(0)("BrID"), dsDep.Tables("DEP_tInstLdgrHdr").Rows(0)("OprID"), strBusnDt, DView.Table.DefaultView(0)("ValueDt"), strOprtnType), "")
                 End If
 
+                If ApprovalDs.Tables.Contains("ApprRec") AndAlso ApprovalDs.Tables(0).Columns.Count <> 1 Then
                 For intRowCount = 0 To ApprovalDs.Tables("ApprRec").Rows.Count - 1
                     If ApprovalDs.Tables(0).Rows(intRowCount)("OverDueAmt") < 0 Then
                         ApprovalDs.Tables("ApprRec").Rows(intRowCount)("OverDueAmt") = 0
@@ -182,6 +186,7 @@ Partial Public Class OM_DepInstLdgr
                                 ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt") = Math.Round(CDbl(ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt")), 2) - dblTxnAmt
                                 dblTxnAmt = 0
                             Else
+                                dblTxnAmt = dblTxnAmt - Math.Round(CDbl(ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt")), 2)
                                 ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt") = 0
                             End If
                             If dblTxnAmt <= ApprovalDs.Tables("ApprRec").Rows(intRowCount)("CurrPendingAmt") Then
@@ -210,6 +215,7 @@ Partial Public Class OM_DepInstLdgr
                     Next
                     ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PendAmt") = Math.Round(CDbl(ApprovalDs.Tables("ApprRec").Rows(intRowCount)("CurrPendingAmt")), 2) + Math.Round(CDbl(ApprovalDs.Tables("ApprRec").Rows(intRowCount)("PrevPendingAmt")), 2)
                 Next
+                End If
 
                 If ApprovalDs.Tables.Count <> 0 Then
                     If ApprovalDs.Tables(0).Rows.Count <> 0 Then
