@@ -178,12 +178,14 @@ Namespace DEPOSITS_OM
                         If strResult(0) = "-1" Then
                             strResult = objDal.Fn_SAM_sSelOprtnPrdID(strUniqueID, dsDep.Tables("DEP_tInstLdgrHdr").Rows(0).Item("OprID"), strMnuId)
                             If strResult(0) = "-1" Then
-                                ' dsDum is refreshed only when this lookup returns -1. The PrdID
-                                ' read for the DDC check and the product defaults set below come
-                                ' from it.
+                                ' dsDum holds this lookup's result, and is empty when the lookup
+                                ' does not return -1. The PrdID read for the DDC check and the
+                                ' product defaults set below come from it.
                                 dsDum = objTdll.FnXMLToDS(strResult(1), "")
+                            Else
+                                dsDum = New DataSet
                             End If
-                            If dsDep.Tables("DEP_tInstLdgrHdr").Columns.Contains("DDCID") Then
+                            If dsDep.Tables("DEP_tInstLdgrHdr").Columns.Contains("DDCID") AndAlso dsDum.Tables.Count <> 0 Then
                                 Dim strDDCRes(2) As String
                                 Dim dsDDC As New DataSet
                                 strDDCRes = objDal.Fn_SAM_sSelIsDDCReq(strUniqueID, dsDum.Tables(0).Rows(0).Item("PrdID"))
