@@ -217,6 +217,7 @@ Public Class OM_DupCertissue
 
                     StrLclRet = objdal.FnsDEPInscertStatus(struniqueid, objxml.FuncSetXMLString((colnEntVar), dsom, strerrmsg), allowoverride, "N", "N")
                     strerrmsg = StrLclRet(1)
+                    If StrLclRet(0) = "-1" Then
 
                     'TO Insert record in Un_auth DB
                     strScrChangXML = objtll.FnDSToXML(ds)
@@ -242,6 +243,7 @@ Public Class OM_DupCertissue
                         StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
                         If StrLclRet(0) = "-1" Then
                         End If
+                    End If
                     End If
 
                 End If
@@ -301,6 +303,7 @@ Public Class OM_DupCertissue
                     StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
                     If StrRet(0) = "0" Then
                         StrLclRet = objdal.FnsDEPupdcertStatus(struniqueid, objxml.FuncSetXMLString((colnEntVar), dsom, strerrmsg), allowoverride, "Y", "N")
+                        If StrLclRet(0) = "-1" Then
                         If _ParentMnuId <> "" Then
                             StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid)
                             If StrLclRet(0) = "0" Then
@@ -320,6 +323,7 @@ Public Class OM_DupCertissue
                             If StrLclRet(0) = "-1" Then
                             End If
                         End If
+                        End If
                     Else
                         '------------------------------------------------------------------------------
                         'Update record in Unauthorised Table
@@ -337,7 +341,7 @@ Public Class OM_DupCertissue
                         StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                         StrLclRet(0) = "-1"
                     Else
-                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", "en-US", "MSG"), "")
+                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     End If
@@ -346,14 +350,11 @@ Public Class OM_DupCertissue
 
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)
-
+                    StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
+                    StrLclRet(0) = "-1"
                 Else
                     objtxn.FuncRollbackTransaction(struniqueid)
                 End If
-
-
-                StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
-                StrLclRet(0) = "-1"
 
                 FnSetToDB = StrLclRet
                 Exit Function
@@ -933,8 +934,6 @@ Fetchdone:
                 strerrmsg = strRet(1)
                 strRet(1) = objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg)
             End If
-            strerrmsg = strRet(1)
-            strRet(1) = objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg)
             ' Returns "-1" when the delete is committed and "0" when it is rolled back.
             If strRet(0) = "-1" Then
                 objtxn.FuncCommitTransaction(struniqueid)
