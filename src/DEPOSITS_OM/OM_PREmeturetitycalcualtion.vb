@@ -169,6 +169,9 @@ Public Class OM_PREmeturetitycalcualtion
                     FnAssignToDS(dsom, "CrtdDt", strCrtdDt)
                     StrLclRet = objdal.FnsDEPinscertStatus(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), allowoverride, "N", "N")
                     strerrmsg = StrLclRet(1)
+                    If StrLclRet(0) <> "-1" Then
+                        GoTo L0
+                    End If
 
 
                     strScrChangXML = objtll.FnDSToXML(ds)
@@ -240,6 +243,9 @@ L0:
                     StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
                     If StrRet(0) = "0" Then
                         StrLclRet = objdal.FnsDEPupdcertStatus(struniqueid, objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg), allowoverride, "Y", "N")
+                        If StrLclRet(0) <> "-1" Then
+                            GoTo L1
+                        End If
 
                         If _ParentMnuId <> "" Then
                             StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid)
@@ -278,7 +284,7 @@ L1:
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                         StrLclRet(0) = "-1"
                     Else
-                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", "en-US", "MSG"), "")
+                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
                         StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     End If
@@ -289,10 +295,8 @@ L1:
                 Else
                     objtxn.FuncRollbackTransaction(struniqueid)
                 End If
-                ' Whether the work was committed or rolled back, MC returns "-1". A failed modify
-                ' shows only through the Err001 message in the XML.
-                StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
-                StrLclRet(0) = "-1"
+                ' MC returns "-1" when the work was committed, and the failing code with the
+                ' Err001 message when it was rolled back.
                 Return StrLclRet
 
                 ''****Code for Save Happens Here
@@ -405,7 +409,7 @@ L1:
                     ' The queue entry is removed only after the status update succeeds, inside the
                     ' same transaction.
                     If StrLclRet(0) = "-1" Then
-                        objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
+                        StrLclRet = objuna.FnDeleteUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
                     End If
 
                     If StrLclRet(0) = "-1" Then
@@ -580,8 +584,8 @@ L1:
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
                 Else
-                    ' When no draft is found, control jumps to l1 and the function returns
-                    ' Nothing.
+                    ' When no draft is found, control jumps to l1 and the posted screen XML is
+                    ' returned.
                     GoTo l1
                 End If
 
@@ -703,6 +707,8 @@ L1:
 
             End If
 l1:
+            StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+            Return StrLclRet
         Catch ex As Exception
             objtxn.FuncCloseConnection(struniqueid)
             Throw
@@ -844,7 +850,7 @@ l1:
             ' TBLOMTASK is dropped so the delete receives only the data and control tables.
             dsse.Tables.Remove("TBLOMTASK")
             strxml = objtll.FnDSToXML(dsse)
-            strTblArr = objdal.FnDelCertstatus(strunqid, strMenuID, strxml, strmode, Brid, prid, accid, certid, strScrMnVal, strLang)
+            strTblArr = objdal.FnDelCertstatus(struniqueid, strMenuID, strxml, strmode, Brid, prid, accid, certid, strScrMnVal, strLang)
 
             If strTblArr(0) = "-1" Then ' Succesful deletion
 
@@ -856,14 +862,12 @@ l1:
                 strTblArr(1) = objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg)
             End If
 
-            strerrmsg = strTblArr(1)
-            strTblArr(1) = objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg)
             If strTblArr(0) = "-1" Then
-                objtxn.FuncCommitTransaction(strunqid)
+                objtxn.FuncCommitTransaction(struniqueid)
                 blnTxnOpen = False
                 StrLclRet(0) = "-1"
             Else
-                objtxn.FuncRollbackTransaction(strunqid)
+                objtxn.FuncRollbackTransaction(struniqueid)
                 blnTxnOpen = False
                 StrLclRet(0) = "0"
             End If
@@ -875,9 +879,9 @@ l1:
 
         Finally
             If blnTxnOpen Then
-                objtxn.FuncRollbackTransaction(strunqid)
+                objtxn.FuncRollbackTransaction(struniqueid)
             End If
-            objtxn.FuncCloseConnection(strunqid)
+            objtxn.FuncCloseConnection(struniqueid)
         End Try
 
     End Function
