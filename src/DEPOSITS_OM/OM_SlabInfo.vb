@@ -556,7 +556,7 @@ Public Class OM_SlabInfo
                 If UnAuthAry(0) = "0" Then
 
                     FnAssignToDS(dsTemp, "APPROVE", "Y")
-                    FnAssignToDS(dsTemp, "SENDTOEDIT", "Y")
+                    FnAssignToDS(dsTemp, "SENDTOEDIT", "N")
                     FnAssignToDS(dsTemp, "REJECT", "N")
                     FnAssignToDS(dsTemp, "LSTMODDT", strLogDt)
                     FnAssignToDS(dsTemp, "LSTMODBY", strUsrID)
@@ -696,6 +696,8 @@ Public Class OM_SlabInfo
                         Else
                             ErrMsg = "Err014"
                         End If
+                    Else
+                        ErrMsg = "Err014"
                     End If
 
                 ElseIf UnAuthAry(0) = "2" Then
