@@ -177,17 +177,22 @@ Public Class OM_DDCTxtFleGen
                         ' When impersonation applies, the write runs between Logon and Logoff.
                         If ObjSamSecurity.IsImpersonation(WindowsIdentity.GetCurrent.Name) Then
                             ObjSamSecurity.Logon(Global_asax.MachineName)
-                            ' False overwrites any existing file with the same name.
-                            sw = New StreamWriter(StrFileName, False)
-                            sw.Write(ds.GetXml())
-                            ObjSamSecurity.Logoff()
+                            Try
+                                ' False overwrites any existing file with the same name.
+                                sw = New StreamWriter(StrFileName, False)
+                                sw.Write(ds.GetXml())
+                            Finally
+                                If sw IsNot Nothing Then sw.Close()
+                                ObjSamSecurity.Logoff()
+                            End Try
                         Else
-                            sw = New StreamWriter(StrFileName, False)
-                            sw.Write(ds.GetXml())
+                            Try
+                                sw = New StreamWriter(StrFileName, False)
+                                sw.Write(ds.GetXml())
+                            Finally
+                                If sw IsNot Nothing Then sw.Close()
+                            End Try
                         End If
-
-
-                        sw.Close()
 
                         StrMsg = objTDll.FNReadResource("V139", strLang, "MSG")
                         StrMsg = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrDDCNo, StrMsg)
