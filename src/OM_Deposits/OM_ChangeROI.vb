@@ -542,6 +542,7 @@ Public Class OM_ChangeROI
                     Dim strdelete As String
                     objDATxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.xReadCommitted)
                     txnScope = True
+                    StrLclRet = New String() {"0", "", ""}
 
                     ' FnApprove returns a code. Only "1" carries the pending entry; the other
                     ' codes pick a message key and leave the account unchanged.
