@@ -326,9 +326,9 @@ Namespace DEPOSITS_OM
                                 FntaskgroupPB(dsOM)
 
 
-                                ' HdnSettlemt is written only for the NOSB group, and then always
-                                ' as Y. Other groups keep the value from the message.
-                                If strgroupID = "NOSB" Then
+                                ' HdnSettlemt is N for the SB group and Y for FD and RD. The NOSB
+                                ' group keeps the value from the message.
+                                If strgroupID <> "NOSB" Then
                                     If strgroupID = "SB" Then
                                         dsOM.Tables("TBLCONTROL").Rows(0).Item("HdnSettlemt") = "N"
 

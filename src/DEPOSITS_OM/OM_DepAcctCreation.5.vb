@@ -285,7 +285,7 @@ Partial Public Class OM_DepAcctCreation
 
                         ''Condition to Enable/Disable Settlement Details
                         If strOPRTN <> "V" Then
-                            If strgroupID = "NOSB" Then
+                            If strgroupID <> "NOSB" Then
                                 If strgroupID = "SB" Then
                                     dsOM.Tables("TBLCONTROL").Rows(0)("HdnSettlemt") = "N"
                                 Else
@@ -559,7 +559,7 @@ Partial Public Class OM_DepAcctCreation
 
                             ''Condition to Enable/Disable Settlement Details
                             If strOPRTN <> "V" Then
-                                If strgroupID = "NOSB" Then
+                                If strgroupID <> "NOSB" Then
                                     If strgroupID = "SB" Then
                                         dsOM.Tables("TBLCONTROL").Rows(0)("HdnSettlemt") = "N"
                                     Else
