@@ -699,9 +699,9 @@ Public Class OM_PDC_IssueScreen
                     strxml = Replace(strxml, "&gt;", ">")
                     strxml = Replace(strxml, "&lt;", "<")
                     StrLclRet = objdal.FnInsertPDC1(strunqid, strBrID, strxml, strmode)
+                    If StrLclRet(0) = "-1" Then StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMnVal, StrOprBrID)
                     If StrLclRet(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
-                        StrRet = objuna.FnReject(strunqid, strMnuID, strScrMnVal, StrOprBrID)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", "en-US", "MSG"), "")
                         StrRet(0) = "-1"
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
