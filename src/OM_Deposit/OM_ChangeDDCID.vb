@@ -121,6 +121,8 @@ Public Class OM_ChangeDDCID
 
     Public Function FnCallFrmUIEvent(ByVal XMLStr As String, ByVal Ctrl As String, ByVal EventName As String, Optional ByVal blnAllowOverride As String = "false") As String()
         Try
+            dsobj = New DataSet
+            objXMLMsg.FuncGetXMLString(XMLStr, ColnEntVar, dsobj, StrErrMsg, XMLSchema)
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
             Return StrLclRet
         Catch
