@@ -494,7 +494,7 @@ Fnend:
                     End If
                     If strmode = "MC" Then
                         If StrLclRet(0) = "-1" Then
-                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objtll.FNReadResource("P001", "en-US", "MSG"), "")
+                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objtll.FNReadResource("P001", strLang, "MSG"), "")
                             StrLclRet(1) = strerrmsg
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                             StrLclRet(0) = "-1"
@@ -701,7 +701,7 @@ Fnend:
                     strMsgID = "P008"
                     StrLclRet(0) = "0"
                 End If
-                strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, strLang, "MSG"), "")
 
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)

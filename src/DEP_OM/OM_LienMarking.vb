@@ -706,13 +706,13 @@ Public Class OM_LienMarking
 
                     StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strlang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
 
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strlang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
@@ -988,7 +988,7 @@ Public Class OM_LienMarking
                         Dim strres As String
                         Dim strerrres As String
                         strlbl = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tLienRefDet", "AcctID")
-                        strres = objthedll.FNReadResource("V002", "en-US", "MSG")
+                        strres = objthedll.FNReadResource("V002", strlang, "MSG")
                         strerrres = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strlbl, strres)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strerrres, "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -1012,7 +1012,7 @@ Public Class OM_LienMarking
                         Dim strres As String
                         Dim strerrres As String
                         strlbl = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tLienRefDet", "LienAcctID")
-                        strres = objthedll.FNReadResource("V002", "en-US", "MSG")
+                        strres = objthedll.FNReadResource("V002", strlang, "MSG")
                         strerrres = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strlbl, strres)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strerrres, "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -1034,7 +1034,7 @@ Public Class OM_LienMarking
                         Dim strres As String
                         Dim strerrres As String
                         strlbl = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tLienRefDet", "AcctID")
-                        strres = objthedll.FNReadResource("V002", "en-US", "MSG")
+                        strres = objthedll.FNReadResource("V002", strlang, "MSG")
                         strerrres = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strlbl, strres)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strerrres, "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -1051,7 +1051,7 @@ Public Class OM_LienMarking
                         StrRet = objdal.FnFetchLienDepAmt(strunqid, lienbr, lienpr, lienac, strgroupid)
                         If StrRet(0) = "-1" Then
                             Dim strres As String
-                            strres = objthedll.FNReadResource("V002", "en-US", "MSG")
+                            strres = objthedll.FNReadResource("V002", strlang, "MSG")
 
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strres, "")
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

@@ -135,7 +135,7 @@ Public Class OM_ChgAcctStat
                     StrRet = objuna.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid)
                     ' "6" from the queue lookup adds message P009 to the reply.
                     If StrRet(0) = "6" Then
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objTheDll.FNReadResource("P009", "en-US", "MSG"), "")
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objTheDll.FNReadResource("P009", strLang, "MSG"), "")
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsScreen, StrErrMsg)
                     ElseIf StrRet(0) <> "0" Then
                         UnAuthDs = objTheDll.FnXMLToDS(StrRet(1), "")
@@ -189,7 +189,7 @@ Public Class OM_ChgAcctStat
                             ' The account was not found in the master table. V017 is returned with
                             ' the screen as sent.
                             StrRet(0) = "0"
-                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", "en-US", "MSG"), "")
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objTheDll.FNReadResource("V017", strLang, "MSG"), "")
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsScreen, StrErrMsg)
                             Return StrRet
                         End If
@@ -257,7 +257,7 @@ Public Class OM_ChgAcctStat
                         Return StrRet
                     Else
                         StrRet(0) = "0"
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objTheDll.FNReadResource("P019", "en-US", "MSG"), "")
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objTheDll.FNReadResource("P019", strLang, "MSG"), "")
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, Me.ds, StrErrMsg)
                         Return StrRet
                     End If
@@ -296,7 +296,7 @@ Public Class OM_ChgAcctStat
                         Return StrRet
                     Else
                         StrRet(0) = "0"
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objTheDll.FNReadResource("P019", "en-US", "MSG"), "")
+                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objTheDll.FNReadResource("P019", strLang, "MSG"), "")
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, Me.ds, StrErrMsg)
                         Return StrRet
                     End If
@@ -415,7 +415,7 @@ Public Class OM_ChgAcctStat
                             TxnFlag = False
 
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", _
-                                                objTheDll.FNReadResource("P001", "en-US", "MSG"), "")
+                                                objTheDll.FNReadResource("P001", strLang, "MSG"), "")
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqID)
                             TxnFlag = False
@@ -479,7 +479,7 @@ Public Class OM_ChgAcctStat
                     End If
                     If strNodeText = "P014" Or strNodeText = "P007" Or strNodeText = "V040" Or strNodeText = "P008" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strNodeText, "PROCESS", _
-                                   objTheDll.FNReadResource(strNodeText, "en-US", "MSG"), "")
+                                   objTheDll.FNReadResource(strNodeText, strLang, "MSG"), "")
                         strErr = True
                     End If
                     ' Commit requires the master update, the queue delete and the approval code to
@@ -488,7 +488,7 @@ Public Class OM_ChgAcctStat
                         objDATxn.FuncCommitTransaction(strUnqID)
                         TxnFlag = False
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strNodeText, "PROCESS", _
-                                                   objTheDll.FNReadResource(strNodeText, "en-US", "MSG"), "")
+                                                   objTheDll.FNReadResource(strNodeText, strLang, "MSG"), "")
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
                         TxnFlag = False
@@ -516,7 +516,7 @@ Public Class OM_ChgAcctStat
                     ' back.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", _
-                                    objTheDll.FNReadResource("P004", "en-US", "MSG"), "")
+                                    objTheDll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         If StrLclRet(0) = "-1" Then

@@ -195,7 +195,7 @@ Namespace OM_DEPOSITS
                             ' either version.
                             StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
                             If StrRet(0) = "6" Then
-                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009", "en-US", "MSG"))
+                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009", strLang, "MSG"))
                                 StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                                 Exit Select
                             End If
@@ -406,7 +406,7 @@ Namespace OM_DEPOSITS
                         End If
                         ' Reached only when FnFetchIntDetl does not return 1. P019 is sent with
                         ' status 1.
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", "en-US", "MSG"))
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", strLang, "MSG"))
                         XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "1"
                         StrRet(1) = XMLStr
@@ -581,7 +581,7 @@ Namespace OM_DEPOSITS
                             If selstr(0) = "0" Then
                                 strcheck = "Y"
                                 StrLclRet = objdal.FnInsert(strunqid, strMnuID, strxml, strcheck, strmode, strLang)
-                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"))
+                                StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"))
                             Else
                                 StrLclRet = objdal.FnInsert(strunqid, strMnuID, strxml, strIsSameDB, strmode, strLang)
                                 If StrLclRet(0) = "-1" Then
@@ -665,9 +665,9 @@ Namespace OM_DEPOSITS
                         ' NC and GC report P006 (when pending), and MC reports P001. The message is appended even
                         ' when the save later rolls back.
                         If strmode = "NC" Or strmode = "GC" Then ' Means 'if NC then insert message.
-                            If strcheck <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"))
+                            If strcheck <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", strLang, "MSG"))
                         Else
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"))
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"))
                         End If
 
                         If StrLclRet(0) <> "-1" Then
@@ -758,12 +758,12 @@ Namespace OM_DEPOSITS
                         StrRet = objdraft.FnInsertDraft(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
 
                         If StrRet(0) = "-1" Then
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"))
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"))
                             StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                             StrRet(0) = "-1"
                         Else
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", "en-US", "MSG"))
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"))
                             StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         End If
@@ -788,12 +788,12 @@ Namespace OM_DEPOSITS
                         StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
 
                         If StrRet(0) = "-1" Then
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"))
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"))
                             StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsDraftRec, StrErrMsg)
                             StrRet(0) = "-1"
                         Else
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", "en-US", "MSG"))
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"))
                             StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsDraftRec, StrErrMsg)
                         End If
@@ -866,7 +866,7 @@ Namespace OM_DEPOSITS
                             objDATxn.FuncRollbackTransaction(strunqid)
                             TxnFlag = False
                         End If
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strAprvMsg, "PROCESS", objthedll.FNReadResource(strAprvMsg, "en-US", "MSG"))
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strAprvMsg, "PROCESS", objthedll.FNReadResource(strAprvMsg, strLang, "MSG"))
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
 
                         Return StrLclRet
@@ -891,7 +891,7 @@ Namespace OM_DEPOSITS
                         End If
 
                         If StrLclRet(0) = "-1" Then
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", "en-US", "MSG"))
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"))
                             StrLclRet(1) = StrErrMsg
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Else

@@ -135,7 +135,7 @@ Public Class OM_PDC_IssueScreen
                     StrLclRet = objdal.Fn_checkValidacct(strunqid, strAcctID)
                     If StrLclRet(0) = "0" Then
                         objDATxn.FuncCommitTransaction(strunqid)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V601", "PROCESS", objthedll.FNReadResource("V601", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V601", "PROCESS", objthedll.FNReadResource("V601", strLang, "MSG"), "")
                         StrRet(0) = "0"
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsmerge, StrErrMsg)
                         Return StrRet
@@ -329,7 +329,7 @@ Public Class OM_PDC_IssueScreen
                             Return StrRet
                         End If
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V038", "VALIDATION", objthedll.FNReadResource("V038", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V038", "VALIDATION", objthedll.FNReadResource("V038", strLang, "MSG"), "")
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsmerge, StrErrMsg)
                         StrRet(0) = "0"
                         Return StrRet
@@ -449,7 +449,7 @@ Public Class OM_PDC_IssueScreen
                         End If
 
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "VALIDATION", objthedll.FNReadResource("P019", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "VALIDATION", objthedll.FNReadResource("P019", strLang, "MSG"), "")
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsmerge, StrErrMsg)
                         StrRet(0) = "0"
                         Return StrRet
@@ -620,12 +620,12 @@ Public Class OM_PDC_IssueScreen
                     If StrLclRet(0) = "-1" Then
                         StrLclRet = objuna.FnUpdateUnAuth(strunqid, strScreen, strScrMnVal, StrOprBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
                         objDATxn.FuncCommitTransaction(strunqid)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         StrRet(0) = "-1"
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Return StrRet
                     End If
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", "en-US", "MSG"), "")
+                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
                     StrRet(0) = "0"
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     Return StrRet
@@ -681,7 +681,7 @@ Public Class OM_PDC_IssueScreen
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Return StrLclRet
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, tmperror, "ERROR", objthedll.FNReadResource(tmperror, "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, tmperror, "ERROR", objthedll.FNReadResource(tmperror, strLang, "MSG"), "")
                         StrLclRet(0) = "0"
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Return StrLclRet
@@ -702,12 +702,12 @@ Public Class OM_PDC_IssueScreen
                     If StrLclRet(0) = "-1" Then StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMnVal, StrOprBrID)
                     If StrLclRet(0) = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                         StrRet(0) = "-1"
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                         Return StrRet
                     End If
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", "en-US", "MSG"), "")
+                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
                     StrRet(0) = "0"
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     Return StrRet

@@ -113,7 +113,7 @@ Public Class OM_PrdIRDetl
 
                         'For Modify Mode and record is not available
                         If StrRet(0) = "6" Then
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009", "en-US", "MSG"), "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009", strLang, "MSG"), "")
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
 
                             'For Not Modify Mode and record is not available
@@ -282,7 +282,7 @@ Public Class OM_PrdIRDetl
                     End If
 
 
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", "en-US", "MSG"), "")
+                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", strLang, "MSG"), "")
                     XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     StrRet(0) = "1"
                     StrRet(1) = XMLStr
@@ -424,7 +424,7 @@ Public Class OM_PrdIRDetl
                         If strprevxml(0) = "0" Then
                             strtsk = "Y"
                             StrLclRet = objdal.FnInsert(strunqid, strMnuID, strobjxml, strtsk, strmode, strLang)
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"), "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"), "")
                         Else
                             StrLclRet = objdal.FnInsert(strunqid, strMnuID, strobjxml, strtsk, strmode, strLang)
                             If StrLclRet(0) = "-1" Then
@@ -512,9 +512,9 @@ Public Class OM_PrdIRDetl
                     End If
 
                     If strmode = "NC" Or strmode = "GC" Then
-                        If strtsk <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
+                        If strtsk <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", strLang, "MSG"), "")
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                     End If
 
 
@@ -619,12 +619,12 @@ Public Class OM_PrdIRDetl
                     StrRet = objdraft.FnInsertDraft(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
 
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
@@ -648,13 +648,13 @@ Public Class OM_PrdIRDetl
                     TxnFlag = True
                     StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, scrdraft, StrErrMsg)
                         StrRet(0) = "-1"
                     Else
 
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, scrdraft, StrErrMsg)
                     End If
@@ -723,7 +723,7 @@ Public Class OM_PrdIRDetl
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
                     End If
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strerrno, "PROCESS", objthedll.FNReadResource(strerrno, "en-US", "MSG"), "")
+                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strerrno, "PROCESS", objthedll.FNReadResource(strerrno, strLang, "MSG"), "")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
 
@@ -741,7 +741,7 @@ Public Class OM_PrdIRDetl
                         StrLclRet = objdal.FnUpdate(strunqid, strMnuID, strxml, strmode, strRjtTsk, strLang, strRev)
                     End If
                     If StrLclRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Else

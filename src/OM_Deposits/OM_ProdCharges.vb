@@ -133,7 +133,7 @@ Public Class OM_ProdCharges
                     If StrLclRet(0) = "1" Then
                         StrRtn = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, stropbrid)
                         If StrRtn(0) = "6" Then
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009", "en-US", "MSG"), "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objthedll.FNReadResource("P009", strLang, "MSG"), "")
                             StrRtn(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                             FnFetchFrmDB = StrRtn
                             Exit Try
@@ -316,7 +316,7 @@ Public Class OM_ProdCharges
                         Else
                             'Validation Record notfound
 
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", "en-US", "MSG"), "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P019", "PROCESS", objthedll.FNReadResource("P019", strLang, "MSG"), "")
                             XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                             StrRtn(0) = "1"
                             StrRtn(1) = XMLStr
@@ -454,7 +454,7 @@ Public Class OM_ProdCharges
                         If arrychkuna(0) = "0" Then
                             intClone = "Y"
                             StrLclRet = objdal.FnInsert(strunqid, strMnuID, strsavexml, intClone, strmode, strLang)
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", "en-US", "MSG"), "")
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objthedll.FNReadResource("P020", strLang, "MSG"), "")
                         Else
                             StrLclRet = objdal.FnInsert(strunqid, strMnuID, strsavexml, intClone, strmode, strLang)
                             If StrLclRet(0) = "-1" Then
@@ -519,9 +519,9 @@ Public Class OM_ProdCharges
                     End If
 
                     If strmode = "NC" Or strmode = "GC" Then
-                        If intClone <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
+                        If intClone <> "Y" Then StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "Process", objthedll.FNReadResource("P006", strLang, "MSG"), "")
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                     End If
                     If StrLclRet(0) <> "-1" Then
                         String_save = "0"
@@ -600,12 +600,12 @@ Public Class OM_ProdCharges
                     TxnFlag = True
                     StrRet = objdraft.FnInsertDraft(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
@@ -628,12 +628,12 @@ Public Class OM_ProdCharges
                     TxnFlag = True
                     StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds_dr, StrErrMsg)
                         StrRet(0) = "-1"
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "validation", objthedll.FNReadResource("E001", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "validation", objthedll.FNReadResource("E001", strLang, "MSG"), "")
                         StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds_dr, StrErrMsg)
                     End If
@@ -707,7 +707,7 @@ Public Class OM_ProdCharges
                         TxnFlag = False
                     End If
 
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, StrAuthDef, "PROCESS", objthedll.FNReadResource(StrAuthDef, "en-US", "MSG"), "")
+                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, StrAuthDef, "PROCESS", objthedll.FNReadResource(StrAuthDef, strLang, "MSG"), "")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     FnSetToDB = StrLclRet
                     Exit Try
@@ -725,7 +725,7 @@ Public Class OM_ProdCharges
                         StrLclRet = objdal.FnUpdate(strunqid, strMnuID, strxml, strmode, StrAppr, strLang)
                     End If
                     If StrLclRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", "en-US", "MSG"), "")
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
                         StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Else
