@@ -915,7 +915,7 @@ Fnend:
                 ' The draft is read by HDU_PK_ID, and its first cell holds the saved screen XML.
                 ' The key is written back into the loaded copy so that a later NF or GF save
                 ' updates this draft instead of inserting a new one. When no draft row is found,
-                ' the function returns Nothing.
+                ' the request's screen XML is returned.
                 StrLclRet = objdraft.FnGetDraft(struniqueid, strPKID)
                 dsdraft = objtll.FnXMLToDS(StrLclRet(1), "")
                 If dsdraft.Tables(0).Rows.Count > 0 Then
@@ -924,6 +924,9 @@ Fnend:
                     ds = dsdraft.Copy()
                     ds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strPKID
                     ds.Tables("TBLCONTROL").Rows(0).Item("oprtnbr") = stroprbrid
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                    Return StrLclRet
+                Else
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
                 End If

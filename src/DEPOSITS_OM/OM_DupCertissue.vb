@@ -641,7 +641,7 @@ Fetchdone:
             ElseIf strmode = "G" Then
 
                 ' The draft row holds the saved screen XML in column 0. If no draft row is found,
-                ' the function ends with the FnGetDraft result.
+                ' the request's screen XML is returned.
                 StrLclRet = objdraft.FnGetDraft(struniqueid, strPKID)
                 dsdraft = objtll.FnXMLToDS(StrLclRet(1), "")
 
@@ -651,6 +651,10 @@ Fetchdone:
                     ' The draft XML does not carry the draft ID, so it is put back. A later NF/GF
                     ' save then updates this draft.
                     ds.Tables("TBLCONTROLDEF").Rows(0)("HDU_PK_ID") = strPKID
+                    StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
+                    FnFetchFrmDB = StrLclRet
+                    Exit Function
+                Else
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     FnFetchFrmDB = StrLclRet
                     Exit Function

@@ -804,6 +804,9 @@ Public Class OM_JointDetails
                     ds.Tables("TBLCONTROL").Rows(0).Item("OprtnBranch") = stroprbrid
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
+                Else
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                    Return StrLclRet
                 End If
 
             ElseIf strmode = "U" Then
