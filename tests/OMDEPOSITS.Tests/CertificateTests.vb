@@ -127,7 +127,7 @@ Public Class CertCancelTests
     End Sub
 
     <Fact>
-    Public Sub Approve_OwnEntryP007_RejectedPrc008_NothingPendingP014_RefusedWithZero()
+    Public Sub Approve_OwnEntryP007_RejectedPrc008_NothingPendingP014_RejectNothingPending_RefusedWithZero()
         Dim Rcpt As String = NewCertRcpt()
         Om.FnSetToDB(C("NC", "CRC02", Rcpt), False)
         Assert.Equal("0 P007", StatMsgs(Om.FnSetToDB(C("A", "CRC02", Rcpt), False)))
@@ -135,6 +135,10 @@ Public Class CertCancelTests
         Assert.Equal("0 Prc008", StatMsgs(Om.FnSetToDB(C("A", "CRC02", Rcpt, "CHECKER"), False)))
         Assert.Equal("0 P014", StatMsgs(Om.FnSetToDB(C("A", "CRC02", NewCertRcpt(), "CHECKER"), False)))
         Assert.Equal("N|Y|N", Canc(Rcpt, "c.Approve, c.Reject, r.Cancelled"))
+        Rcpt = NewCertRcpt()
+        Om.FnSetToDB(C("NC", "CRC01", Rcpt), False)
+        Assert.Equal("0 Err001", StatMsgs(Om.FnSetToDB(C("R", "CRC02", Rcpt, "CHECKER"), False)))
+        Assert.Equal("Y|N|Y", Canc(Rcpt, "c.Approve, c.Reject, r.Cancelled"))
     End Sub
 
     <Fact>
@@ -259,7 +263,7 @@ Public Class CertStatusTests
     End Sub
 
     <Theory, InlineData("DUP"), InlineData("PMC")>
-    Public Sub Approve_OwnEntryP007_RejectedPrc008_NothingPendingP014_RefusedWithZero(ByVal Scr As String)
+    Public Sub Approve_OwnEntryP007_RejectedPrc008_NothingPendingP014_ModifyOfNoCertificate_RefusedWithZero(ByVal Scr As String)
         Dim Rcpt As String = NewCertRcpt(), Mnu As String = Scr & "02"
         Dim ID As String = NewDup(Scr, "02", Rcpt)
         Assert.Equal("0 P007", StatMsgs(Om(Scr).FnSetToDB(D("A", Mnu, ID), False)))
@@ -267,6 +271,7 @@ Public Class CertStatusTests
         Assert.Equal("0 Prc008", StatMsgs(Om(Scr).FnSetToDB(D("A", Mnu, ID, Usr:="CHECKER"), False)))
         Assert.Equal("0 P014", StatMsgs(Om(Scr).FnSetToDB(D("A", Mnu, "X", Usr:="CHECKER"), False)))
         Assert.Equal("N|Y", Cert(Scr, ID, "Approve, Reject"))
+        Assert.Equal("0 Err001", StatMsgs(Om(Scr).FnSetToDB(D("MC", Scr & "01", "X", Rcpt), False)))
     End Sub
 
     <Theory, InlineData("DUP"), InlineData("PMC")>
