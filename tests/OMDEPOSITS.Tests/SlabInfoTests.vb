@@ -87,7 +87,7 @@ Public Class SlabInfoTests
     Public Sub SaveModify_UpdatesAndKeepsEarlierVersionInHistory()
         Dim ID As String = NewSlab("SLB01")
         Assert.Equal("-1", New OM_SlabInfo().FnSetToDB(Xml("MC", "SLB01", "MAKER", Slab, Dur(ID, "0", "5")), False)(0))
-        Assert.Equal("0-5 Years|MAKER", Scalar("SELECT CONCAT_WS('|', SlabDetail, LstModBy) FROM SAM_tSlabInfo WHERE SlabID = @p0", ID))
+        Assert.Equal("0-5 Years|MAKER|N", Scalar("SELECT CONCAT_WS('|', SlabDetail, LstModBy, SendToEdit) FROM SAM_tSlabInfo WHERE SlabID = @p0", ID))
         Assert.Equal("0-1 Years", Scalar("SELECT SlabDetail FROM SAM_tSlabInfo_H WHERE SlabID = @p0", ID))
     End Sub
 
