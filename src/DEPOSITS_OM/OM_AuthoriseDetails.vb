@@ -495,12 +495,10 @@ Fnend:
                     If strmode = "MC" Then
                         If StrLclRet(0) = "-1" Then
                             strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objtll.FNReadResource("P001", strLang, "MSG"), "")
-                            StrLclRet(1) = strerrmsg
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                             StrLclRet(0) = "-1"
                         Else
                             strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
-                            StrLclRet(1) = strerrmsg
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
 
                         End If
@@ -544,12 +542,10 @@ Fnend:
                     ' P005 is reported on success and P026 on failure, and the draft transaction
                     ' follows the same status.
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "PROCESS", objtll.FNReadResource("P005", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     StrLclRet(0) = "-1"
                 Else
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P026", "PROCESS", objtll.FNReadResource("P026", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 End If
                 If StrLclRet(0) = "-1" Then
@@ -583,11 +579,9 @@ Fnend:
                 End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "Process", objtll.FNReadResource("P004", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 Else
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 End If
                 If StrLclRet(0) = "-1" Then
@@ -866,7 +860,6 @@ Fnend:
                     ElseIf StrLclRet(0) = "6" Then
 
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P009", "Process", objtll.FNReadResource("P009", strLang, "MSG"), "")
-                        StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                         Return StrLclRet
 
@@ -935,7 +928,6 @@ Fnend:
                 If strPKID = "-1" Then
                     StrLclRet(0) = "0"
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V017", "PROCESS", objtll.FNReadResource("V017", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
                 End If

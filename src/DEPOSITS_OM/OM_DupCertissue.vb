@@ -337,12 +337,10 @@ Public Class OM_DupCertissue
                 If strmode = "MC" Then
                     If StrLclRet(0) = "-1" Then
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objtll.FNReadResource("P001", strLang, "MSG"), "")
-                        StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                         StrLclRet(0) = "-1"
                     Else
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
-                        StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     End If
 
@@ -383,12 +381,10 @@ Public Class OM_DupCertissue
                 End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "Process", objtll.FNReadResource("P005", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     StrLclRet(0) = "-1"
                 Else
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                 End If
 
@@ -423,11 +419,9 @@ Public Class OM_DupCertissue
                 'trcert certificate status update
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "Process", objtll.FNReadResource("P004", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                 Else
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                 End If
 
@@ -618,7 +612,6 @@ Public Class OM_DupCertissue
                 ElseIf StrLclRet(0) = "6" Then
                     ' Code "6" returns message P009 with the request data; no record is loaded.
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P009", "Process", objtll.FNReadResource("P009", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     FnFetchFrmDB = StrLclRet
                 ElseIf StrLclRet(0) <> "0" Then
@@ -665,7 +658,6 @@ Fetchdone:
                 If strPKID = "-1" Then
                     StrLclRet(0) = "0"
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V017", "PROCESS", objtll.FNReadResource("V017", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     FnFetchFrmDB = StrLclRet
                     Exit Function

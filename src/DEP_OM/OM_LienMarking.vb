@@ -191,7 +191,6 @@ Public Class OM_LienMarking
                     If strPKID = "-1" Then
                         StrRet(0) = "0"
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "PROCESS", objthedll.FNReadResource("V017", strlang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrRet
                     End If
@@ -680,13 +679,11 @@ Public Class OM_LienMarking
                     StrRet = objdraft.FnInsertDraft(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strlang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
 
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strlang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
                     If StrRet(0) = "-1" Then
@@ -707,13 +704,11 @@ Public Class OM_LienMarking
                     StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strlang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
 
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strlang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
                     If StrRet(0) = "-1" Then
@@ -806,12 +801,10 @@ Public Class OM_LienMarking
 
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strlang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsmain, StrErrMsg)
 
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsmain, StrErrMsg)
                     End If
 

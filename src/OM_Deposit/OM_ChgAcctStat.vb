@@ -517,7 +517,6 @@ Public Class OM_ChgAcctStat
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", _
                                     objTheDll.FNReadResource("P004", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsobj, StrErrMsg)
                         If StrLclRet(0) = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqID)

@@ -154,7 +154,6 @@ Public Class OM_DDCTxtFleGen
                             StrMsg = objTDll.FNReadResource("V136", strLang, "MSG")
                             StrErrmsg = objXMLMsg.FuncAppendMessage(StrErrmsg, "P036", "PROCESS", StrMsg, "")
                             StrLclRet(0) = "0"
-                            StrLclRet(1) = StrErrmsg
                             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrmsg)
                             Return StrLclRet
                         End If

@@ -463,7 +463,6 @@ Public Class OM_DDCUpload
 
                             ' P001 is reported on success, and slot 0 is set to "-1".
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "Process", objTDll.FNReadResource("P001", strlang, "MSG"), "")
-                            strLclRet(1) = StrErrMsg
                             strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, Ds, StrErrMsg)
 
                             StrRet(0) = "-1"

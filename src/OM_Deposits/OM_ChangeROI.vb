@@ -641,12 +641,10 @@ Public Class OM_ChangeROI
 
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS",
                                                                 objTheDll.FNReadResource("P004", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
                     Else
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR",
                                                                 objTheDll.FNReadResource("E001", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
 
                     End If

@@ -299,7 +299,6 @@ Namespace OM_DEPOSITS
                         If strPKID = "-1" Then
                             StrRet(0) = "0"
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "PROCESS", objthedll.FNReadResource("V017", strLang, "MSG"))
-                            StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                             Return StrRet
                         End If
@@ -759,12 +758,10 @@ Namespace OM_DEPOSITS
 
                         If StrRet(0) = "-1" Then
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"))
-                            StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                             StrRet(0) = "-1"
                         Else
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"))
-                            StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         End If
 
@@ -789,12 +786,10 @@ Namespace OM_DEPOSITS
 
                         If StrRet(0) = "-1" Then
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"))
-                            StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsDraftRec, StrErrMsg)
                             StrRet(0) = "-1"
                         Else
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"))
-                            StrRet(1) = StrErrMsg
                             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsDraftRec, StrErrMsg)
                         End If
 
@@ -892,11 +887,9 @@ Namespace OM_DEPOSITS
 
                         If StrLclRet(0) = "-1" Then
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"))
-                            StrLclRet(1) = StrErrMsg
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Else
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"))
-                            StrLclRet(1) = StrErrMsg
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         End If
 

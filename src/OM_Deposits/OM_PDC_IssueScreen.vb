@@ -241,7 +241,6 @@ Public Class OM_PDC_IssueScreen
                     If StrLclRet(0) = "0" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "Process", objthedll.FNReadResource("V017", strLang, "MSG"), "")
                         StrLclRet(0) = "0"
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         objDATxn.FuncCloseConnection(strunqid)
                         Return StrLclRet
@@ -380,7 +379,6 @@ Public Class OM_PDC_IssueScreen
                     If StrLclRet(0) = "0" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "Process", objthedll.FNReadResource("V017", strLang, "MSG"), "")
                         StrLclRet(0) = "0"
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         objDATxn.FuncCloseConnection(strunqid)
                         Return StrLclRet

@@ -190,7 +190,6 @@ Public Class OM_PrdIRDetl
                     If strPKID = "-1" Then
                         StrRet(0) = "0"
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "PROCESS", objthedll.FNReadResource("V017", strLang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrRet
                     End If
@@ -620,12 +619,10 @@ Public Class OM_PrdIRDetl
                     If StrRet(0) = "-1" Then
 
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
 
@@ -649,13 +646,11 @@ Public Class OM_PrdIRDetl
                     StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strLang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, scrdraft, StrErrMsg)
                         StrRet(0) = "-1"
                     Else
 
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strLang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, scrdraft, StrErrMsg)
                     End If
 
@@ -742,11 +737,9 @@ Public Class OM_PrdIRDetl
                     End If
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
 
