@@ -194,9 +194,7 @@ Partial Public Class OM_DepInstLdgr
                                 ' runs.
                                 objTxn.FuncCloseConnection(strUniqueID)
                                 blnConnOpen = False
-                                'CHN20170406 - Start TT#1131 - Credits mis description
                                 strAppPath = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, strParams, Nothing, Nothing)
-                                'CHN20170406 - End TT#1131 - Credits mis description
                                 arrstr(0) = "-1"
                                 ' The report path reaches the caller through the URL column of
                                 ' TBLCONTROLDEF, serialized back by FuncSetXMLString.
@@ -240,9 +238,7 @@ Partial Public Class OM_DepInstLdgr
 
                             objTxn.FuncCloseConnection(strUniqueID)
                             blnConnOpen = False
-                            'CHN20170406 - Start TT#1131 - Credits mis description
                             strAppPath = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, strParams, Nothing, Nothing)
-                            'CHN20170406 - End TT#1131 - Credits mis description
 
                             arrstr(0) = "-1"
                             dsDep.Tables("TBLCONTROLDEF").Rows(0)("URL") = strAppPath

@@ -138,7 +138,6 @@ Partial Public Class OM_DepInstLdgr
                         If dsTemp.Tables(0).Rows(j)("Purpose") = "Auto" Then
                             dsTemp.Tables(0).Rows(j)("AutoCr") = dsTemp.Tables(0).Rows(j + 1)("AutoCr")
                             dsTemp.Tables(0).Rows(j)("GrdRecStatus") = "I"
-                            dsTemp.Tables(0).Rows(j)("GrdRecStatus") = "I"
                         End If
                     Next
 
@@ -209,7 +208,6 @@ Partial Public Class OM_DepInstLdgr
                         If _AcctInfo(0) <> "0" Then
 
                             ' Added condition to insert data from unauth table to DEP_IDH table
-                            ' as per the ticket 6906 This validation is required here
 
                             If strAppTag = "Y" Then
                                 _RetFldLst = objDal.Func_DEP_sINSInstLdgr_H(strOprBrID, intInsGrp, strBusnDt, strUniqueID)

@@ -908,7 +908,6 @@ onlymast:
 
             If dtValNxtNumVal.Tables.Count > 0 AndAlso dtValNxtNumVal.Tables(0).Rows.Count > 0 Then
                 strNxtNumVal = dtValNxtNumVal.Tables(0).Rows(0).Item("Value")
-                strNxtNumVal = dtValNxtNumVal.Tables(0).Rows(0).Item("Value")
                 dssav = objthedll.FnXMLToDS(objSeqGen.SetNextValue(strUnqID, strNxtNumVal, strPurpose, "", strBrID), "")
                 ' If SetNextValue reports Changed as anything other than "0", its Value replaces
                 ' the one read from GetNextValue. The function returns Nothing when GetNextValue

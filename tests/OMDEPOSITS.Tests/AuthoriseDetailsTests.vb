@@ -103,7 +103,7 @@ Public Class AuthoriseDetailsTests
     End Sub
 
     ''' <summary>
-    ''' Issue 21: a pending save of persons the first of whom has no address, the others one each,
+    ''' A pending save of persons the first of whom has no address, the others one each,
     ''' and its approval, which leaves the persons, links and addresses approved.
     ''' </summary>
     <Fact>
