@@ -231,18 +231,12 @@ Public Class OM_DupCertissue
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, _ParentXML)
                             If StrLclRet(0) = "-1" Then
                                 StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
-                                If StrLclRet(0) = "-1" Then
-                                End If
                             End If
                         Else
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
-                            If StrLclRet(0) = "-1" Then
-                            End If
                         End If
                     Else
                         StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
-                        If StrLclRet(0) = "-1" Then
-                        End If
                     End If
                     End If
 
@@ -310,18 +304,12 @@ Public Class OM_DupCertissue
                                 StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, _ParentXML)
                                 If StrLclRet(0) = "-1" Then
                                     StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strscreenxml)
-                                    If StrLclRet(0) = "-1" Then
-                                    End If
                                 End If
                             Else
                                 StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strscreenxml)
-                                If StrLclRet(0) = "-1" Then
-                                End If
                             End If
                         Else
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strscreenxml)
-                            If StrLclRet(0) = "-1" Then
-                            End If
                         End If
                         End If
                     Else

@@ -332,8 +332,6 @@ Public Class OM_JointDetails
                                         StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid, "", strCrtdBy, strDatetime, _ParentXML)
                                         If StrLclRet(0) = "-1" Then
                                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strDatetime, strscreenxml)
-                                            If StrLclRet(0) <> "-1" Then
-                                            End If
                                         End If
                                     Else
                                         StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strDatetime, strscreenxml)

@@ -226,8 +226,6 @@ Public Class OM_DDCPosting
             Throw
         Finally
 
-            If strtxnflag = "Y" Then
-            End If
             objDATxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
