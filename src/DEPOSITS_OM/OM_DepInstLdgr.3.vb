@@ -69,17 +69,17 @@ Partial Public Class OM_DepInstLdgr
                 'UserLocal Validation
                 If arrstr(0) = "-1" Then
 
-                    ' ClosingMotde stays Nothing when the auto-close data has only one row. VB
-                    ' compares Nothing as an empty string, so with OpwnMode "TTFR" and no second
+                    ' ClosingMode stays Nothing when the auto-close data has only one row. VB
+                    ' compares Nothing as an empty string, so with OpenMode "TTFR" and no second
                     ' row the "<> TCSH" branch still picks VCH_Dep.
-                    Dim ClosingMotde, OpwnMode, Status As String
+                    Dim ClosingMode, OpenMode, Status As String
 
                     If dsDepAutoclose.Tables.Count > 0 Then
 
-                        OpwnMode = dsDepAutoclose.Tables(0).Rows(0)("Option")
+                        OpenMode = dsDepAutoclose.Tables(0).Rows(0)("Option")
 
                         If dsDepAutoclose.Tables(0).Rows.Count > 1 Then
-                            ClosingMotde = dsDepAutoclose.Tables(0).Rows(1)("Option")
+                            ClosingMode = dsDepAutoclose.Tables(0).Rows(1)("Option")
                         End If
 
                         'DR Account
@@ -92,18 +92,18 @@ Partial Public Class OM_DepInstLdgr
                         ' is TTFR, TCHK or TDFT and the closing mode is not TCSH, or when the
                         ' opening mode is BTFR, BDFT or BCHK. Every other pair gets the DEPDISP
                         ' display report.
-                        If UCase(OpwnMode) = "TTFR" And UCase(ClosingMotde) = "TTFR" Then   'CHN20170919
+                        If UCase(OpenMode) = "TTFR" And UCase(ClosingMode) = "TTFR" Then   'CHN20170919
                             StrRptCode = "VCH_Dep"
 
-                        ElseIf UCase(OpwnMode) = "TTFR" And UCase(ClosingMotde) = "TCHK" Then
+                        ElseIf UCase(OpenMode) = "TTFR" And UCase(ClosingMode) = "TCHK" Then
                             StrRptCode = "VCH_Dep"
 
-                        ElseIf UCase(OpwnMode) = "TTFR" And UCase(ClosingMotde) = "TDFT" Then
+                        ElseIf UCase(OpenMode) = "TTFR" And UCase(ClosingMode) = "TDFT" Then
                             StrRptCode = "VCH_Dep"
 
-                        ElseIf (UCase(OpwnMode) = "TTFR" And UCase(ClosingMotde) <> "TCSH") Or (UCase(OpwnMode) = "TCHK" And UCase(ClosingMotde) <> "TCSH") Or (UCase(OpwnMode) = "TDFT" And UCase(ClosingMotde) <> "TCSH") Then
+                        ElseIf (UCase(OpenMode) = "TTFR" And UCase(ClosingMode) <> "TCSH") Or (UCase(OpenMode) = "TCHK" And UCase(ClosingMode) <> "TCSH") Or (UCase(OpenMode) = "TDFT" And UCase(ClosingMode) <> "TCSH") Then
                             StrRptCode = "VCH_Dep"
-                        ElseIf UCase(OpwnMode) = "BTFR" Or UCase(OpwnMode) = "BDFT" Or UCase(OpwnMode) = "BCHK" Then
+                        ElseIf UCase(OpenMode) = "BTFR" Or UCase(OpenMode) = "BDFT" Or UCase(OpenMode) = "BCHK" Then
                             StrRptCode = "VCH_Dep"
                         Else
                             StrRptCode = "DEPDISP"

@@ -12,11 +12,11 @@ Partial Public Class OM_DepInstLdgr
             Dim irows As Integer
             Dim irows1 As Integer
             Dim iRow As DataRow
-            Dim intcnt As Double
+            Dim dblPrnODAmt As Double
             Dim strTxnArr(2) As String
             Dim tmpdsSetlmnt As New DataSet
             TotPnlAmt = 0
-            intcnt = 0
+            dblPrnODAmt = 0
             ' The row is added before any lookup, so it stays in DsPenal even when no settlement
             ' is found, holding only zeroed heads and account keys.
             iRow = DsPenal.Tables(0).NewRow
@@ -79,13 +79,13 @@ Partial Public Class OM_DepInstLdgr
                         Else
                             DsApp.Tables(0).Rows(irows1)("PrevPendingAmt") = 0
                         End If
-                        ' intcnt keeps the overdue of the last matched type "2" row. A type "8"
+                        ' dblPrnODAmt keeps the overdue of the last matched type "2" row. A type "8"
                         ' row for the account is capped by it only if that row comes after the
                         ' type "2" row in DsApp; an earlier one sees 0 and gets OverDueAmt 0.
-                        intcnt = DsApp.Tables(0).Rows(irows1)("OverDueAmt")
+                        dblPrnODAmt = DsApp.Tables(0).Rows(irows1)("OverDueAmt")
                     ElseIf DsApp.Tables(0).Rows(irows1)("OptnTypeID") = "8" And DsApp.Tables(0).Rows(irows1)("BrID") = DsOM.Tables("DEP_tInstLdgrHdr").Rows(0)("BrID") And DsApp.Tables(0).Rows(irows1)("PrdID") = DsOM.Tables("DEP_tInstLdgrHdr").Rows(0)("PrdID") And DsApp.Tables(0).Rows(irows1)("AcctID") = DsOM.Tables("DEP_tInstLdgrHdr").Rows(0)("AcctID") Then
-                        If intcnt < CDbl(DsPnlAmt.Tables(0).Rows(0)("OverDueAmt")) Then
-                            DsApp.Tables(0).Rows(irows1)("OverDueAmt") = intcnt
+                        If dblPrnODAmt < CDbl(DsPnlAmt.Tables(0).Rows(0)("OverDueAmt")) Then
+                            DsApp.Tables(0).Rows(irows1)("OverDueAmt") = dblPrnODAmt
                         Else
                             DsApp.Tables(0).Rows(irows1)("OverDueAmt") = CDbl(DsPnlAmt.Tables(0).Rows(0)("OverDueAmt"))
                         End If

@@ -28,7 +28,7 @@ Partial Public Class OM_DepInstLdgr
         Dim _AcctInfo() As String
         Dim j As Integer
 
-        Dim strValuDate As String
+        Dim strPurpose As String
         Dim _InsGlRes() As String
         ' Stays "N" unless specific validation or posting messages were collected. At the end, "Y"
         ' makes a failed save roll back without adding the generic E001 error.
@@ -147,11 +147,10 @@ Partial Public Class OM_DepInstLdgr
 
                     strTxnFlg = "Y"
 
-                    ' Holds the Purpose of the first row, not a date. "Auto" switches to the
-                    ' delete-and-reinsert path.
-                    strValuDate = dsTemp.Tables(0).Rows(0)("Purpose")
+                    ' The Purpose of the first row. "Auto" switches to the delete-and-reinsert path.
+                    strPurpose = dsTemp.Tables(0).Rows(0)("Purpose")
 
-                    If strValuDate = "Auto" Then
+                    If strPurpose = "Auto" Then
 
                         ' "-1" means an IDH account was found for this group. Its product and
                         ' account number replace the first row's transaction account before
@@ -184,7 +183,7 @@ Partial Public Class OM_DepInstLdgr
                     ObjILP.ScrXmlCaption = ScrCaptnSchema
                     ' Insert when the data came from IDH or the entries were just deleted.
                     ' Otherwise update the existing entries.
-                    If (strIDHFetch = "Y") Or (strValuDate = "Auto") Then
+                    If (strIDHFetch = "Y") Or (strPurpose = "Auto") Then
                         _InsGlRes = ObjILP.FnInsertInstLdgrEntry(strUniqueID, strXML, "DEP", "", AllowOverride, 0)
                     Else
                         _InsGlRes = ObjILP.FnUpdateInstLdgrEntry(strUniqueID, strXML, "DEP", "", AllowOverride, 0)
