@@ -494,13 +494,11 @@ Fnend:
                     End If
                     If strmode = "MC" Then
                         If StrLclRet(0) = "-1" Then
-                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objtll.FNReadResource("P001", "en-US", "MSG"), "")
-                            StrLclRet(1) = strerrmsg
+                            strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objtll.FNReadResource("P001", strLang, "MSG"), "")
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                             StrLclRet(0) = "-1"
                         Else
                             strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
-                            StrLclRet(1) = strerrmsg
                             StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
 
                         End If
@@ -544,12 +542,10 @@ Fnend:
                     ' P005 is reported on success and P026 on failure, and the draft transaction
                     ' follows the same status.
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "PROCESS", objtll.FNReadResource("P005", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     StrLclRet(0) = "-1"
                 Else
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P026", "PROCESS", objtll.FNReadResource("P026", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 End If
                 If StrLclRet(0) = "-1" Then
@@ -583,11 +579,9 @@ Fnend:
                 End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "Process", objtll.FNReadResource("P004", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 Else
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "E001", "ERROR", objtll.FNReadResource("E001", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                 End If
                 If StrLclRet(0) = "-1" Then
@@ -701,7 +695,7 @@ Fnend:
                     strMsgID = "P008"
                     StrLclRet(0) = "0"
                 End If
-                strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, "en-US", "MSG"), "")
+                strerrmsg = objxml.FuncAppendMessage(strerrmsg, strMsgID, "Process", objtll.FNReadResource(strMsgID, strLang, "MSG"), "")
 
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)
@@ -866,7 +860,6 @@ Fnend:
                     ElseIf StrLclRet(0) = "6" Then
 
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P009", "Process", objtll.FNReadResource("P009", strLang, "MSG"), "")
-                        StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                         Return StrLclRet
 
@@ -915,7 +908,7 @@ Fnend:
                 ' The draft is read by HDU_PK_ID, and its first cell holds the saved screen XML.
                 ' The key is written back into the loaded copy so that a later NF or GF save
                 ' updates this draft instead of inserting a new one. When no draft row is found,
-                ' the function returns Nothing.
+                ' the request's screen XML is returned.
                 StrLclRet = objdraft.FnGetDraft(struniqueid, strPKID)
                 dsdraft = objtll.FnXMLToDS(StrLclRet(1), "")
                 If dsdraft.Tables(0).Rows.Count > 0 Then
@@ -926,13 +919,15 @@ Fnend:
                     ds.Tables("TBLCONTROL").Rows(0).Item("oprtnbr") = stroprbrid
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
+                Else
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                    Return StrLclRet
                 End If
             ElseIf strmode = "U" Then
                 ' A key of "-1" is rejected with V017 before the queue is read.
                 If strPKID = "-1" Then
                     StrLclRet(0) = "0"
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V017", "PROCESS", objtll.FNReadResource("V017", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
                 End If

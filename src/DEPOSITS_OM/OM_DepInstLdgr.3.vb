@@ -15,6 +15,7 @@ Partial Public Class OM_DepInstLdgr
 #Region "Cash Instr Reversal"
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
+        Dim blnConnOpen As Boolean = False
         Try
             Dim arrstr(2), arrCols(3), CbRTParams(2) As String
             Dim strAppPath As String
@@ -35,6 +36,7 @@ Partial Public Class OM_DepInstLdgr
                 BOXml = objTdll.FnXMLInEltFrmt(dsdepbdy)
                 strConn = objBConfg.GetCnStr
                 objTxn.FuncCreateConnection(strUniqueID, strConn)
+                blnConnOpen = True
 
                 Dim dsDepAutoclose As New DataSet
                 Dim autosb As String
@@ -46,7 +48,7 @@ Partial Public Class OM_DepInstLdgr
                 ' autosb carries the SB amount only for an auto-credit on operation 320 with
                 ' purpose Auto. Otherwise it is "0", and that value is still written into OSAmt
                 ' further down.
-                If dsDepAutoclose.Tables(0).Rows(0)("AutoCr") = "Y" And dsDepAutoclose.Tables(0).Rows(0)("AOprtnID") = "320" And dsDepAutoclose.Tables(0).Rows(0)("Purpose") = "Auto" Then
+                If dsDepAutoclose.Tables.Count > 0 AndAlso (dsDepAutoclose.Tables(0).Rows(0)("AutoCr") = "Y" And dsDepAutoclose.Tables(0).Rows(0)("AOprtnID") = "320" And dsDepAutoclose.Tables(0).Rows(0)("Purpose") = "Auto") Then
                     autosb = dsDepAutoclose.Tables(0).Rows(0)("SB")
                 Else
                     autosb = 0
@@ -67,17 +69,17 @@ Partial Public Class OM_DepInstLdgr
                 'UserLocal Validation
                 If arrstr(0) = "-1" Then
 
-                    ' ClosingMotde stays Nothing when the auto-close data has only one row. VB
-                    ' compares Nothing as an empty string, so with OpwnMode "TTFR" and no second
+                    ' ClosingMode stays Nothing when the auto-close data has only one row. VB
+                    ' compares Nothing as an empty string, so with OpenMode "TTFR" and no second
                     ' row the "<> TCSH" branch still picks VCH_Dep.
-                    Dim ClosingMotde, OpwnMode, Status As String
+                    Dim ClosingMode, OpenMode, Status As String
 
                     If dsDepAutoclose.Tables.Count > 0 Then
 
-                        OpwnMode = dsDepAutoclose.Tables(0).Rows(0)("Option")
+                        OpenMode = dsDepAutoclose.Tables(0).Rows(0)("Option")
 
                         If dsDepAutoclose.Tables(0).Rows.Count > 1 Then
-                            ClosingMotde = dsDepAutoclose.Tables(0).Rows(1)("Option")
+                            ClosingMode = dsDepAutoclose.Tables(0).Rows(1)("Option")
                         End If
 
                         'DR Account
@@ -90,18 +92,18 @@ Partial Public Class OM_DepInstLdgr
                         ' is TTFR, TCHK or TDFT and the closing mode is not TCSH, or when the
                         ' opening mode is BTFR, BDFT or BCHK. Every other pair gets the DEPDISP
                         ' display report.
-                        If UCase(OpwnMode) = "TTFR" And UCase(ClosingMotde) = "TTFR" Then   'CHN20170919
+                        If UCase(OpenMode) = "TTFR" And UCase(ClosingMode) = "TTFR" Then   'CHN20170919
                             StrRptCode = "VCH_Dep"
 
-                        ElseIf UCase(OpwnMode) = "TTFR" And UCase(ClosingMotde) = "TCHK" Then
+                        ElseIf UCase(OpenMode) = "TTFR" And UCase(ClosingMode) = "TCHK" Then
                             StrRptCode = "VCH_Dep"
 
-                        ElseIf UCase(OpwnMode) = "TTFR" And UCase(ClosingMotde) = "TDFT" Then
+                        ElseIf UCase(OpenMode) = "TTFR" And UCase(ClosingMode) = "TDFT" Then
                             StrRptCode = "VCH_Dep"
 
-                        ElseIf (UCase(OpwnMode) = "TTFR" And UCase(ClosingMotde) <> "TCSH") Or (UCase(OpwnMode) = "TCHK" And UCase(ClosingMotde) <> "TCSH") Or (UCase(OpwnMode) = "TDFT" And UCase(ClosingMotde) <> "TCSH") Then
+                        ElseIf (UCase(OpenMode) = "TTFR" And UCase(ClosingMode) <> "TCSH") Or (UCase(OpenMode) = "TCHK" And UCase(ClosingMode) <> "TCSH") Or (UCase(OpenMode) = "TDFT" And UCase(ClosingMode) <> "TCSH") Then
                             StrRptCode = "VCH_Dep"
-                        ElseIf UCase(OpwnMode) = "BTFR" Or UCase(OpwnMode) = "BDFT" Or UCase(OpwnMode) = "BCHK" Then
+                        ElseIf UCase(OpenMode) = "BTFR" Or UCase(OpenMode) = "BDFT" Or UCase(OpenMode) = "BCHK" Then
                             StrRptCode = "VCH_Dep"
                         Else
                             StrRptCode = "DEPDISP"
@@ -191,9 +193,8 @@ Partial Public Class OM_DepInstLdgr
                                 ' The connection opened above is closed before the report viewer
                                 ' runs.
                                 objTxn.FuncCloseConnection(strUniqueID)
-                                'CHN20170406 - Start TT#1131 - Credits mis description
+                                blnConnOpen = False
                                 strAppPath = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, strParams, Nothing, Nothing)
-                                'CHN20170406 - End TT#1131 - Credits mis description
                                 arrstr(0) = "-1"
                                 ' The report path reaches the caller through the URL column of
                                 ' TBLCONTROLDEF, serialized back by FuncSetXMLString.
@@ -236,9 +237,8 @@ Partial Public Class OM_DepInstLdgr
                             Next
 
                             objTxn.FuncCloseConnection(strUniqueID)
-                            'CHN20170406 - Start TT#1131 - Credits mis description
+                            blnConnOpen = False
                             strAppPath = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, strParams, Nothing, Nothing)
-                            'CHN20170406 - End TT#1131 - Credits mis description
 
                             arrstr(0) = "-1"
                             dsDep.Tables("TBLCONTROLDEF").Rows(0)("URL") = strAppPath
@@ -274,6 +274,8 @@ Partial Public Class OM_DepInstLdgr
 
         Catch ex As Exception
             Throw
+        Finally
+            If blnConnOpen Then objTxn.FuncCloseConnection(strUniqueID)
         End Try
     End Function
 

@@ -12,11 +12,11 @@ Partial Public Class OM_DepInstLdgr
             Dim irows As Integer
             Dim irows1 As Integer
             Dim iRow As DataRow
-            Dim intcnt As Double
+            Dim dblPrnODAmt As Double
             Dim strTxnArr(2) As String
             Dim tmpdsSetlmnt As New DataSet
             TotPnlAmt = 0
-            intcnt = 0
+            dblPrnODAmt = 0
             ' The row is added before any lookup, so it stays in DsPenal even when no settlement
             ' is found, holding only zeroed heads and account keys.
             iRow = DsPenal.Tables(0).NewRow
@@ -65,10 +65,10 @@ Partial Public Class OM_DepInstLdgr
                         End If
                         DsApp.Tables(0).Rows(irows1)("OptnAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(irows1)("OptnAmt")) + TotPnlAmt, 2)
                         DsApp.Tables(0).Rows(irows1)("PendAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(irows1)("PendAmt")) - TotPnlAmt, 2)
-                        If CDbl(DsApp.Tables(0).Rows(irows1)("CurrPendingAmt")) > TotPnlAmt Then
+                        If CDbl(DsApp.Tables(0).Rows(irows1)("CurrPendingAmt")) > TotPnlAmt - CDbl(DsApp.Tables(0).Rows(irows1)("PrevPendingAmt")) Then
                             ' Previous pending is treated as covered first. For example, current
                             ' 80, previous 30 and penalty 50 leave current at 80 - (50 - 30) = 60.
-                            DsApp.Tables(0).Rows(irows1)("CurrPendingAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(irows1)("CurrPendingAmt")) - (TotPnlAmt - CDbl(DsApp.Tables(0).Rows(irows1)("PrevPendingAmt"))), 2)
+                            DsApp.Tables(0).Rows(irows1)("CurrPendingAmt") = Math.Round(CDbl(DsApp.Tables(0).Rows(irows1)("CurrPendingAmt")) - Math.Max(0.0, TotPnlAmt - CDbl(DsApp.Tables(0).Rows(irows1)("PrevPendingAmt"))), 2)
                         Else
                             DsApp.Tables(0).Rows(irows1)("CurrPendingAmt") = 0
                         End If
@@ -79,13 +79,13 @@ Partial Public Class OM_DepInstLdgr
                         Else
                             DsApp.Tables(0).Rows(irows1)("PrevPendingAmt") = 0
                         End If
-                        ' intcnt keeps the overdue of the last matched type "2" row. A type "8"
+                        ' dblPrnODAmt keeps the overdue of the last matched type "2" row. A type "8"
                         ' row for the account is capped by it only if that row comes after the
                         ' type "2" row in DsApp; an earlier one sees 0 and gets OverDueAmt 0.
-                        intcnt = DsApp.Tables(0).Rows(irows1)("OverDueAmt")
+                        dblPrnODAmt = DsApp.Tables(0).Rows(irows1)("OverDueAmt")
                     ElseIf DsApp.Tables(0).Rows(irows1)("OptnTypeID") = "8" And DsApp.Tables(0).Rows(irows1)("BrID") = DsOM.Tables("DEP_tInstLdgrHdr").Rows(0)("BrID") And DsApp.Tables(0).Rows(irows1)("PrdID") = DsOM.Tables("DEP_tInstLdgrHdr").Rows(0)("PrdID") And DsApp.Tables(0).Rows(irows1)("AcctID") = DsOM.Tables("DEP_tInstLdgrHdr").Rows(0)("AcctID") Then
-                        If intcnt < CDbl(DsPnlAmt.Tables(0).Rows(0)("OverDueAmt")) Then
-                            DsApp.Tables(0).Rows(irows1)("OverDueAmt") = intcnt
+                        If dblPrnODAmt < CDbl(DsPnlAmt.Tables(0).Rows(0)("OverDueAmt")) Then
+                            DsApp.Tables(0).Rows(irows1)("OverDueAmt") = dblPrnODAmt
                         Else
                             DsApp.Tables(0).Rows(irows1)("OverDueAmt") = CDbl(DsPnlAmt.Tables(0).Rows(0)("OverDueAmt"))
                         End If

@@ -217,6 +217,7 @@ Public Class OM_DupCertissue
 
                     StrLclRet = objdal.FnsDEPInscertStatus(struniqueid, objxml.FuncSetXMLString((colnEntVar), dsom, strerrmsg), allowoverride, "N", "N")
                     strerrmsg = StrLclRet(1)
+                    If StrLclRet(0) = "-1" Then
 
                     'TO Insert record in Un_auth DB
                     strScrChangXML = objtll.FnDSToXML(ds)
@@ -230,18 +231,13 @@ Public Class OM_DupCertissue
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, _ParentXML)
                             If StrLclRet(0) = "-1" Then
                                 StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
-                                If StrLclRet(0) = "-1" Then
-                                End If
                             End If
                         Else
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
-                            If StrLclRet(0) = "-1" Then
-                            End If
                         End If
                     Else
                         StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strScrChangXML)
-                        If StrLclRet(0) = "-1" Then
-                        End If
+                    End If
                     End If
 
                 End If
@@ -301,24 +297,20 @@ Public Class OM_DupCertissue
                     StrRet = objuna.FnFetchFrmUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid)
                     If StrRet(0) = "0" Then
                         StrLclRet = objdal.FnsDEPupdcertStatus(struniqueid, objxml.FuncSetXMLString((colnEntVar), dsom, strerrmsg), allowoverride, "Y", "N")
+                        If StrLclRet(0) = "-1" Then
                         If _ParentMnuId <> "" Then
                             StrLclRet = objuna.FnFetchFrmUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid)
                             If StrLclRet(0) = "0" Then
                                 StrLclRet = objuna.FnInsertUnAuth(struniqueid, _ParentMnuId, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, _ParentXML)
                                 If StrLclRet(0) = "-1" Then
                                     StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strscreenxml)
-                                    If StrLclRet(0) = "-1" Then
-                                    End If
                                 End If
                             Else
                                 StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strscreenxml)
-                                If StrLclRet(0) = "-1" Then
-                                End If
                             End If
                         Else
                             StrLclRet = objuna.FnInsertUnAuth(struniqueid, strMenuID, strScrMnVal, stroprbrid, "", strCrtdBy, strCrtdDt, strscreenxml)
-                            If StrLclRet(0) = "-1" Then
-                            End If
+                        End If
                         End If
                     Else
                         '------------------------------------------------------------------------------
@@ -333,12 +325,10 @@ Public Class OM_DupCertissue
                 If strmode = "MC" Then
                     If StrLclRet(0) = "-1" Then
                         strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P001", "Process", objtll.FNReadResource("P001", strLang, "MSG"), "")
-                        StrLclRet(1) = strerrmsg
                         StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                         StrLclRet(0) = "-1"
                     Else
-                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", "en-US", "MSG"), "")
-                        StrLclRet(1) = strerrmsg
+                        strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
                         StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     End If
 
@@ -346,14 +336,11 @@ Public Class OM_DupCertissue
 
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)
-
+                    StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
+                    StrLclRet(0) = "-1"
                 Else
                     objtxn.FuncRollbackTransaction(struniqueid)
                 End If
-
-
-                StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
-                StrLclRet(0) = "-1"
 
                 FnSetToDB = StrLclRet
                 Exit Function
@@ -382,12 +369,10 @@ Public Class OM_DupCertissue
                 End If
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P005", "Process", objtll.FNReadResource("P005", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     StrLclRet(0) = "-1"
                 Else
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                 End If
 
@@ -422,11 +407,9 @@ Public Class OM_DupCertissue
                 'trcert certificate status update
                 If StrLclRet(0) = "-1" Then
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P004", "Process", objtll.FNReadResource("P004", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                 Else
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "Err001", "ERROR", objtll.FNReadResource("Err001", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                 End If
 
@@ -617,7 +600,6 @@ Public Class OM_DupCertissue
                 ElseIf StrLclRet(0) = "6" Then
                     ' Code "6" returns message P009 with the request data; no record is loaded.
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P009", "Process", objtll.FNReadResource("P009", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     FnFetchFrmDB = StrLclRet
                 ElseIf StrLclRet(0) <> "0" Then
@@ -640,7 +622,7 @@ Fetchdone:
             ElseIf strmode = "G" Then
 
                 ' The draft row holds the saved screen XML in column 0. If no draft row is found,
-                ' the function ends with the FnGetDraft result.
+                ' the request's screen XML is returned.
                 StrLclRet = objdraft.FnGetDraft(struniqueid, strPKID)
                 dsdraft = objtll.FnXMLToDS(StrLclRet(1), "")
 
@@ -653,6 +635,10 @@ Fetchdone:
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     FnFetchFrmDB = StrLclRet
                     Exit Function
+                Else
+                    StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
+                    FnFetchFrmDB = StrLclRet
+                    Exit Function
                 End If
 
             ElseIf strmode = "U" Then
@@ -660,7 +646,6 @@ Fetchdone:
                 If strPKID = "-1" Then
                     StrLclRet(0) = "0"
                     strerrmsg = objxml.FuncAppendMessage(strerrmsg, "V017", "PROCESS", objtll.FNReadResource("V017", strLang, "MSG"), "")
-                    StrLclRet(1) = strerrmsg
                     StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
                     FnFetchFrmDB = StrLclRet
                     Exit Function
@@ -933,8 +918,6 @@ Fetchdone:
                 strerrmsg = strRet(1)
                 strRet(1) = objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg)
             End If
-            strerrmsg = strRet(1)
-            strRet(1) = objxml.FuncSetXMLString(colnEntVar, dsom, strerrmsg)
             ' Returns "-1" when the delete is committed and "0" when it is rolled back.
             If strRet(0) = "-1" Then
                 objtxn.FuncCommitTransaction(struniqueid)

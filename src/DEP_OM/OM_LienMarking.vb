@@ -191,7 +191,6 @@ Public Class OM_LienMarking
                     If strPKID = "-1" Then
                         StrRet(0) = "0"
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "PROCESS", objthedll.FNReadResource("V017", strlang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrRet
                     End If
@@ -680,13 +679,11 @@ Public Class OM_LienMarking
                     StrRet = objdraft.FnInsertDraft(strunqid, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strlang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
 
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strlang, "MSG"), "")
-                        StrRet(1) = StrErrMsg
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
                     If StrRet(0) = "-1" Then
@@ -706,14 +703,12 @@ Public Class OM_LienMarking
 
                     StrRet = objdraft.FnUpdateDraft(strunqid, strPKID, strdispfld, strscreenxml, strUsrID, strDtTime)
                     If StrRet(0) = "-1" Then
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", "en-US", "MSG"), "")
-                        StrRet(1) = StrErrMsg
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P005", "PROCESS", objthedll.FNReadResource("P005", strlang, "MSG"), "")
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         StrRet(0) = "-1"
 
                     Else
-                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", "en-US", "MSG"), "")
-                        StrRet(1) = StrErrMsg
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P026", "validation", objthedll.FNReadResource("P026", strlang, "MSG"), "")
                         StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     End If
                     If StrRet(0) = "-1" Then
@@ -806,12 +801,10 @@ Public Class OM_LienMarking
 
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", strlang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsmain, StrErrMsg)
 
                     Else
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objthedll.FNReadResource("E001", strlang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsmain, StrErrMsg)
                     End If
 
@@ -988,7 +981,7 @@ Public Class OM_LienMarking
                         Dim strres As String
                         Dim strerrres As String
                         strlbl = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tLienRefDet", "AcctID")
-                        strres = objthedll.FNReadResource("V002", "en-US", "MSG")
+                        strres = objthedll.FNReadResource("V002", strlang, "MSG")
                         strerrres = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strlbl, strres)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strerrres, "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -1012,7 +1005,7 @@ Public Class OM_LienMarking
                         Dim strres As String
                         Dim strerrres As String
                         strlbl = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tLienRefDet", "LienAcctID")
-                        strres = objthedll.FNReadResource("V002", "en-US", "MSG")
+                        strres = objthedll.FNReadResource("V002", strlang, "MSG")
                         strerrres = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strlbl, strres)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strerrres, "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -1034,7 +1027,7 @@ Public Class OM_LienMarking
                         Dim strres As String
                         Dim strerrres As String
                         strlbl = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnReadCaption(ScrXmlCaption, "SAM_tLienRefDet", "AcctID")
-                        strres = objthedll.FNReadResource("V002", "en-US", "MSG")
+                        strres = objthedll.FNReadResource("V002", strlang, "MSG")
                         strerrres = THEMEPROCBSFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(strlbl, strres)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strerrres, "")
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
@@ -1051,7 +1044,7 @@ Public Class OM_LienMarking
                         StrRet = objdal.FnFetchLienDepAmt(strunqid, lienbr, lienpr, lienac, strgroupid)
                         If StrRet(0) = "-1" Then
                             Dim strres As String
-                            strres = objthedll.FNReadResource("V002", "en-US", "MSG")
+                            strres = objthedll.FNReadResource("V002", strlang, "MSG")
 
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V002", "VALIDATION", strres, "")
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)

@@ -542,6 +542,7 @@ Public Class OM_ChangeROI
                     Dim strdelete As String
                     objDATxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.xReadCommitted)
                     txnScope = True
+                    StrLclRet = New String() {"0", "", ""}
 
                     ' FnApprove returns a code. Only "1" carries the pending entry; the other
                     ' codes pick a message key and leave the account unchanged.
@@ -640,12 +641,10 @@ Public Class OM_ChangeROI
 
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS",
                                                                 objTheDll.FNReadResource("P004", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
                     Else
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR",
                                                                 objTheDll.FNReadResource("E001", strLang, "MSG"), "")
-                        StrLclRet(1) = StrErrMsg
                         StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
 
                     End If
