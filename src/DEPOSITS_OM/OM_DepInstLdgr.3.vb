@@ -15,7 +15,6 @@ Partial Public Class OM_DepInstLdgr
 #Region "Cash Instr Reversal"
 
     Private Function Fnprint(ByVal strXML As String, ByVal AllowOverride As Boolean)
-        Dim blnConnOpen As Boolean = False
         Try
             Dim arrstr(2), arrCols(3), CbRTParams(2) As String
             Dim strAppPath As String
@@ -36,7 +35,6 @@ Partial Public Class OM_DepInstLdgr
                 BOXml = objTdll.FnXMLInEltFrmt(dsdepbdy)
                 strConn = objBConfg.GetCnStr
                 objTxn.FuncCreateConnection(strUniqueID, strConn)
-                blnConnOpen = True
 
                 Dim dsDepAutoclose As New DataSet
                 Dim autosb As String
@@ -193,7 +191,6 @@ Partial Public Class OM_DepInstLdgr
                                 ' The connection opened above is closed before the report viewer
                                 ' runs.
                                 objTxn.FuncCloseConnection(strUniqueID)
-                                blnConnOpen = False
                                 strAppPath = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, strParams, Nothing, Nothing)
                                 arrstr(0) = "-1"
                                 ' The report path reaches the caller through the URL column of
@@ -237,7 +234,6 @@ Partial Public Class OM_DepInstLdgr
                             Next
 
                             objTxn.FuncCloseConnection(strUniqueID)
-                            blnConnOpen = False
                             strAppPath = objViewReport.ViewReport(strUniqueID, StrRptCode, strUserID, strParams, Nothing, Nothing)
 
                             arrstr(0) = "-1"
@@ -275,7 +271,7 @@ Partial Public Class OM_DepInstLdgr
         Catch ex As Exception
             Throw
         Finally
-            If blnConnOpen Then objTxn.FuncCloseConnection(strUniqueID)
+            objTxn.FuncCloseConnection(strUniqueID)
         End Try
     End Function
 

@@ -336,8 +336,6 @@ Public Class OM_DupCertissue
 
                 If StrLclRet(0) = "-1" Then
                     objtxn.FuncCommitTransaction(struniqueid)
-                    StrLclRet(1) = objxml.FuncSetXMLString((colnEntVar), ds, strerrmsg)
-                    StrLclRet(0) = "-1"
                 Else
                     objtxn.FuncRollbackTransaction(struniqueid)
                 End If
