@@ -300,6 +300,7 @@ Public Class OM_IntRoutine
         Catch
             objTxn.FuncRollbackTransaction(strUnqID)
             objTxn.FuncCloseConnection(strUnqID)
+            Throw
         End Try
     End Function
     Function FnRtnListItem(ByVal purpose As String, ByVal XMLStr As String) As String

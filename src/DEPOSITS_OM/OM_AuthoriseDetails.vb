@@ -1331,6 +1331,7 @@ A1:
             stroprbrid = objTHEMEPROCBSGEN.FnRtnEntColValue(colnEntVar, "evBrId")
             struniqueid = strCrtdBy & strMenuID & strDatetime
             strmode = objTHEMEPROCBSGEN.FnRtnEntColValue(colnEntVar, "evOprtnTag")
+            strconn = objconfig.GetCnStr
             objtxn.FuncCreateConnection(struniqueid, strconn)
             objtxn.FuncBeginTransaction(struniqueid, DAComCon.UdtTransactionLevel.ReadCommitted)
             ' strtxnflag holds "True" while the transaction is open and "False" once it has been

@@ -43,7 +43,7 @@ Partial Public Class OM_DepAcctCreation
         Dim strPrdSplRateID As String
         Dim strAcctID As String
         Dim strCus As String
-        Dim arrTemp As String()
+        Dim arrTemp, arrAdd As String()
         Dim strMatAmt As String
         Dim strAcctCy As String
         Dim strMatDt As String
@@ -905,8 +905,9 @@ Partial Public Class OM_DepAcctCreation
                         FnAssignAddsToDS(dsAdd, "DepCus", strScrMVal, 1, dsAuth.Tables("TBLCONTROL").Rows(0)("ApplnAddr"), strDatetime, strUsrID, strOPRTN, "N")
 
                         ''Adding Account address 
-                        arrTemp = objAdds.FuncSetToDB(strUnqID, objTTDepr.FnXMLInAttrFrmt(dsAdd), strAcctIDAddrParam, "")
-                        If arrTemp(0) = "0" Then
+                        arrAdd = objAdds.FuncSetToDB(strUnqID, objTTDepr.FnXMLInAttrFrmt(dsAdd), strAcctIDAddrParam, "")
+                        If arrAdd(0) = "0" Then
+                            arrTemp(0) = "0"
                             strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "Err008", "Error", objTTDepr.FNReadResource("Err008", strLang, "MSG"), "")
                         End If
                     End If
@@ -924,8 +925,9 @@ Partial Public Class OM_DepAcctCreation
                                     If Not dsGrInstal.Tables(0).Rows(intloop1)("NomAddr") = "" Then
                                         dsAdd = New DataSet
                                         FnAssignAddsToDS(dsAdd, "NOM", dsGrdAdd.Tables(0).Rows(intloop1)("NominID"), 1, dsGrInstal.Tables(0).Rows(intloop1)("NomAddr"), strDatetime, strUsrID, strOPRTN, dsGrdAdd.Tables(0).Rows(intloop1)("IfExists"))
-                                        arrTemp = objAdds.FuncSetToDB(strUnqID, objTTDepr.FnXMLInAttrFrmt(dsAdd), strAcctIDAddrParam, "")
-                                        If arrTemp(0) = "0" Then
+                                        arrAdd = objAdds.FuncSetToDB(strUnqID, objTTDepr.FnXMLInAttrFrmt(dsAdd), strAcctIDAddrParam, "")
+                                        If arrAdd(0) = "0" Then
+                                            arrTemp(0) = "0"
                                             strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "Err008", "Error", objTTDepr.FNReadResource("Err008", strLang, "MSG"), "")
                                             ' The first failed nominee address stops the loop. The
                                             ' resulting "0" rolls back the transaction.

@@ -414,8 +414,7 @@ Partial Public Class OM_DepAcctCreation
                 ' Modify mode reads the base table only when no unauthorised copy was found. View
                 ' mode always reads it.
                 If (strOPRTN = "M" And strReadEntity(0) = "0") Or (strOPRTN <> "M") Then
-                    ' This mirrors the new-mode block, but keeps the loaded AcctID and does not
-                    ' add the NomAddr column.
+                    ' This mirrors the new-mode block, but keeps the loaded AcctID.
                     strReadEntity = objDAL.FnsDEPSelAcctMst(strUnqID, strOPRTN, strMnuID, strBrID, strProdID, strAcctID, "")
                     If strReadEntity(0) = "-1" Then
                         dsAcct = objTTDepr.FnXMLToDS(strReadEntity(1), "")

@@ -1213,7 +1213,7 @@ Public Class OM_JointDetails
             stroprbrid = objTHEMEPROCBSGEN.FnRtnEntColValue(colnEntVar, "evBrId")
             struniqueid = strCrtdBy & strMenuID & strDatetime
             strmode = objTHEMEPROCBSGEN.FnRtnEntColValue(colnEntVar, "evOprtnTag")
-
+            strconn = objconfig.GetCnStr()
             objtxn.FuncCreateConnection(struniqueid, strconn)
             objtxn.FuncBeginTransaction(struniqueid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.UtlTxnRepeatableRead)
             ' strtxnflag is a String. Here it holds "True" or "False", and the Finally block

@@ -818,6 +818,7 @@ Public Class OM_LienMarking
                     Return StrLclRet
             End Select
         Catch
+            Throw
         Finally
             If TxnFlag Then
                 objDATxn.FuncRollbackTransaction(strunqid)

@@ -781,6 +781,7 @@ Public Class OM_ChangeDDCID
         Try
             RecApprStat = "N"
             strSendR = "R"
+            strError = "-1"
             strConn = objBConfg.GetCnStr
             objTxn.FuncBeginTransaction(StrUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
             strTxnFlg = True

@@ -622,6 +622,7 @@ Public Class OM_ChgAcctStat
                         TxnFlag = False
                     Else
                         objDATxn.FuncRollbackTransaction(strUnqID)
+                        StrRet(0) = "0"
                         TxnFlag = False
                     End If
             End Select

@@ -273,6 +273,8 @@ Public Class OM_DDCUpload
                                     lclRetVal = "0"
                                 End If
                             End If
+                        Else
+                            lclRetVal = "0"
                         End If
                         ' For GC the saved draft under HDU_PK_ID is removed as part of the save. A
                         ' result other than "-1" there fails the whole save.
@@ -439,6 +441,8 @@ Public Class OM_DDCUpload
                                     End If
                                 End If
                             End If
+                        Else
+                            lclRetVal = "0"
                         End If
 
                         If lclRetVal = "-1" Then

@@ -743,6 +743,7 @@ Namespace OM_DEPOSITS
                             StrRet(0) = 0
                             TxnFlag = False
                         End If
+                        StrLclRet(0) = StrRet(0)
                         StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrLclRet
 

@@ -774,7 +774,7 @@ Public Class OM_PDC_IssueScreen
             Return StrDelRet
         Catch ex As Exception
         Finally
-            If TxnFlag = False Then
+            If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)

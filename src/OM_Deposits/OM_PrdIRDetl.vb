@@ -606,7 +606,7 @@ Public Class OM_PrdIRDetl
                         StrRet(0) = "0"
                         TxnFlag = False
                     End If
-
+                    StrLclRet(0) = StrRet(0)
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
 

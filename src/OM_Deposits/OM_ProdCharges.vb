@@ -591,6 +591,7 @@ Public Class OM_ProdCharges
                         StrRet(0) = "0"
                         TxnFlag = False
                     End If
+                    StrLclRet(0) = StrRet(0)
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
                 Case "NF"

@@ -747,7 +747,11 @@ Public Class OM_StopPaymentChqDetls
                             dsool.Tables(0).Rows(0)("Approve") = "Y"
                             dsool.Tables(0).Rows(0)("SendToEdit") = "N"
                         End If
-                        FnAssignToDS(dsool, "Reject", "N")
+                        If Not dsool.Tables(0).Columns.Contains("Reject") Then
+                            FnAssignToDS(dsool, "Reject", "N")
+                        Else
+                            dsool.Tables(0).Rows(0)("Reject") = "N"
+                        End If
 
 
                         StrPrcsStatus = objDAL.FnStopPaymentChq_UPD(strUnqID, objXMLMsg.FuncSetXMLString(ColnEntVar, dsool, StrErrMsg), AllowOverride)

@@ -86,10 +86,12 @@ Public Class ChgAcctStatTests
 
     <Theory>
     <InlineData("M", "X0", "", "V017")>
+    <InlineData("D", "X0", "", "V017")>
     <InlineData("MC", "", "16-12-2026", "V820")>
     Public Sub Refused_UnknownAccountOrFreezeDateAfterBusinessDate(ByVal Tag As String, ByVal ID As String, ByVal FreezedDt As String, ByVal Msg As String)
         If ID = "" Then ID = NewAccts()(0)
-        Dim Reply() As String = If(Tag = "M", New OM_ChgAcctStat().FnFetchFrmDB(SXml(Tag, "AST01", ID)), New OM_ChgAcctStat().FnSetToDB(SXml(Tag, "AST01", ID, "Y", FreezedDt), "False"))
+        Dim Reply() As String = If(Tag = "M", New OM_ChgAcctStat().FnFetchFrmDB(SXml(Tag, "AST01", ID)),
+            If(Tag = "D", New OM_ChgAcctStat().FnDeleteFrmDB(SXml(Tag, "AST01", ID)), New OM_ChgAcctStat().FnSetToDB(SXml(Tag, "AST01", ID, "Y", FreezedDt), "False")))
         Assert.Equal({"0", Msg}, {Reply(0), Msgs(Reply(1))})
     End Sub
 

@@ -264,7 +264,7 @@ Public Class DDCTests
 
     <Theory>
     <InlineData("coll-bad.xml", "V227")>
-    <InlineData("nofile.xml", "V209 V990")>
+    <InlineData("nofile.xml", "V990")>
     Public Sub Upload_Refused(ByVal FileName As String, ByVal MsgIDs As String)
         Dim Reply() As String = NewUp("DDU01", FileName)
         Assert.Equal({"0", MsgIDs, "0|"}, {Reply(0), Msgs(Reply(1)), Loaded(Val(Reply(1), "SLNo"))})
