@@ -137,6 +137,7 @@ Public Class OM_IntRoutine
                 arrTemp(0) = "0"
             End If
             arrTemp(1) = arrMsg(1)
+            objTxn.FuncCloseConnection(strUnqID)
             Return arrTemp
         Catch
             objTxn.FuncRollbackTransaction(strUnqID)
@@ -296,6 +297,7 @@ Public Class OM_IntRoutine
             ' Element 1 is replaced by the reply XML, built from dsTemp and the appended messages,
             ' while element 0 keeps the status.
             arrTemp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsTemp, StrErrMsg)
+            objTxn.FuncCloseConnection(strUnqID)
             Return arrTemp
         Catch
             objTxn.FuncRollbackTransaction(strUnqID)

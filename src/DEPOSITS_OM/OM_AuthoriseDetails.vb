@@ -1081,6 +1081,11 @@ Fnend:
                     End If
                     StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
                     Return StrLclRet
+                Else
+                    ' Reached when the history links could not be selected.
+                    strerrmsg = objxml.FuncAppendMessage(strerrmsg, "P019", "Process", objtll.FNReadResource("P019", strLang, "MSG"), "")
+                    StrLclRet(1) = objxml.FuncSetXMLString(colnEntVar, ds, strerrmsg)
+                    Return StrLclRet
                 End If
             End If
 
@@ -1499,12 +1504,13 @@ A1:
                 FnAssignToDS(dsAddsTemp, "CRTDBY", AccessdBy)
                 FnAssignToDS(dsAddsTemp, "CRTDDT", AccessdDt)
                 ' As soon as any row has STATUS "I", PURPOSE, ID and SUBID are added and filled on
-                ' every row, not only on the inserted one.
+                ' every row, not only on the inserted one. FnAssignToDSApp reuses the columns, so
+                ' a second inserted row does not add them again.
                 For intRw = 0 To dsAddsTemp.Tables(0).Rows.Count - 1
                     If dsAddsTemp.Tables(0).Rows(intRw).Item("STATUS") = "I" Then
-                        FnAssignToDS(dsAddsTemp, "PURPOSE", Purp)
-                        FnAssignToDS(dsAddsTemp, "ID", KeyFldID)
-                        FnAssignToDS(dsAddsTemp, "SUBID", SubID)
+                        FnAssignToDSApp(dsAddsTemp, "PURPOSE", Purp)
+                        FnAssignToDSApp(dsAddsTemp, "ID", KeyFldID)
+                        FnAssignToDSApp(dsAddsTemp, "SUBID", SubID)
                     End If
                 Next
                 objDT = dsAddsTemp.Tables(0).Copy()

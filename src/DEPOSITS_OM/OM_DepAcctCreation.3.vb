@@ -87,13 +87,6 @@ Namespace DEPOSITS_OM
                 dsFnDt = objTTDepr.FnXMLToDS(strTaskArgs(1), "")
                 dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("PrdID") = dsFnDt.Tables(0).Rows(0).Item("PrdID")
                 strprid = dsOM.Tables("DEP_tDepAcctMst").Rows(0).Item("PrdID")
-                ' strgroupID is read here before the lookup below refreshes it. It holds whatever
-                ' an earlier call on this instance left there. On a fresh instance it is Nothing,
-                ' which VB compares as an empty string, so the branch is skipped.
-                If strgroupID = "SB" Or strgroupID = "FD" Or strgroupID = "NOSB" Then
-                    FnTaskGroup(dsOM, "CBOSplAcctType", "n"c, "y"c, "n"c, "y"c, "y"c, Nothing, True)
-
-                End If
                 dsgroup = New DataSet
 
                 strgroup = objDAL.FnGetGroupID(strUnqID, strScreenID)
@@ -102,6 +95,11 @@ Namespace DEPOSITS_OM
                 If strgroup(0) = "-1" Then
                     dsgroup = objTTDepr.FnXMLToDS(strgroup(1), "")
                     strgroupID = dsgroup.Tables(0).Rows(0).Item("GroupID")
+                End If
+                ' The special account type task follows the group just looked up.
+                If strgroupID = "SB" Or strgroupID = "FD" Or strgroupID = "NOSB" Then
+                    FnTaskGroup(dsOM, "CBOSplAcctType", "n"c, "y"c, "n"c, "y"c, "y"c, Nothing, True)
+
                 End If
 
                 If strOPRTN <> "M" And strOPRTN <> "U" Then

@@ -567,8 +567,7 @@ Partial Public Class OM_DepAcctCreation
                     End If
                 End If   'If arrTemp(0) = "-1" Then
                 ' A GC save also deletes its draft, keyed by HDU_PK_ID, inside the same
-                ' transaction. P027 is added on a "0" result, and arrTemp(0) is reassigned just
-                ' below either way.
+                ' transaction. P027 is added on a "0" result, which rolls the save back.
                 If strOPRTN = "GC" And arrTemp(0) = "-1" Then
                     arrTemp = objDrafts.FnDeleteDraft(strUnqID, strKeyID)
                     If arrTemp(0) = "0" Then
@@ -578,7 +577,8 @@ Partial Public Class OM_DepAcctCreation
                     End If
                 End If
                 arrTBA = objUnAuth.FnChkApprv(strUnqID, strMnuID)
-                If arrTBA(0) = "0" Then ' Insert record into the table UnAuth
+                ' A failed step above (account, interest parameters or draft) keeps its "0".
+                If arrTBA(0) = "0" And arrTemp(0) = "-1" Then ' Insert record into the table UnAuth
                     strScrAct = objTTDepr.FnDSToXML(dsOM)
                     arrFRW = New String(2) {}
                     ' The screen snapshot and the key are recorded with the branch, customer name
@@ -610,7 +610,7 @@ Partial Public Class OM_DepAcctCreation
                             arrTemp(0) = "-1"
                         End If
                     End If
-                Else
+                ElseIf arrTemp(0) <> "0" Then
                     arrTemp(0) = "-1"
                 End If 'If arrTBA(0) = "0" Then
             ElseIf strOPRTN = "MC" Then
@@ -810,8 +810,8 @@ Partial Public Class OM_DepAcctCreation
                             Next intloop1
                             dsOM.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml") = objTTDepr.FnDSToXML(dsGrInstal)
                             dsGrdInstal3 = dsGrdAdd.Copy()
-                            If dsGrInstal.Tables(0).Columns.Contains("NomAddr") Then
-                                dsGrInstal.Tables(0).Columns.Remove("NomAddr")
+                            If dsGrdInstal3.Tables(0).Columns.Contains("NomAddr") Then
+                                dsGrdInstal3.Tables(0).Columns.Remove("NomAddr")
                             End If
                             dsAuth.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml") = objTTDepr.FnXMLInAttrFrmt(dsGrdInstal3)
                         End If
@@ -853,10 +853,10 @@ Partial Public Class OM_DepAcctCreation
                 dsOM.Tables("TBLCONTROL").Rows(0)("ApplnAddr") = strGoodsAdd
                 objDAL.ScrXmlCaption = _XMLSchema
 
-                ' Its status is replaced by the approval handling below before it is checked.
+                ' A "0" here is kept: the approval handling below is skipped and the save rolls back.
                 arrTemp = objDAL.FuncSetToDBDEP(strUnqID, objTTDepr.FnXMLInAttrFrmt(dsAppAdds), "N", strScrMVal, "A")
 
-                If arrTBA(0) = "0" Then
+                If arrTBA(0) = "0" And arrTemp(0) = "-1" Then
                     strTBAXml = objTTDepr.FnDSToXML(dsOM)
                     arrFRW = New String(2) {}
                     ' Update of the existing unauthorized entry for this key.
@@ -882,7 +882,7 @@ Partial Public Class OM_DepAcctCreation
                     Else
                         arrTemp(0) = "-1"
                     End If
-                Else
+                ElseIf arrTemp(0) <> "0" Then
                     arrTemp(0) = "-1"
                 End If
             End If

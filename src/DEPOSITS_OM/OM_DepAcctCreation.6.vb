@@ -409,20 +409,20 @@ Partial Public Class OM_DepAcctCreation
                                                     For Cntr = 1 To dsOAM.Tables(0).Columns.Count - 1
                                                         FnAssignToDS(dsAdds, dsOAM.Tables(0).Columns(Cntr).ToString, dsOAM.Tables(0).Rows(0).Item(Cntr))
                                                     Next
-                                                    ' Each nominee address write replaces StrLclRet, so
-                                                    ' only the latest result reaches the status checks
-                                                    ' below.
+                                                    ' The first failed nominee address write stops the
+                                                    ' loop, and its "0" reaches the status checks below.
                                                     StrLclRet = objAdds.FuncSetToDB(strUnqID, objTTDepr.FnXMLInAttrFrmt(dsAdds), "Y", "A")
+                                                    If StrLclRet(0) <> "-1" Then Exit For
                                                 End If
                                             End If
                                         Next
 
                                     End If
                                 End If
-                                ' The account-level address is written only when AcctLvlAddr is
-                                ' "Y" and ApplnAddr is non-empty. It is keyed by the screen key
-                                ' with type "DepCus".
-                                If dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("AcctLvlAddr") = "Y" Then
+                                ' The account-level address is written only when the nominee
+                                ' addresses were, AcctLvlAddr is "Y" and ApplnAddr is non-empty. It
+                                ' is keyed by the screen key with type "DepCus".
+                                If StrLclRet(0) = "-1" AndAlso dsOM.Tables("Dep_tDepAcctMst").Rows(0).Item("AcctLvlAddr") = "Y" Then
                                     If dsOM.Tables("TBLCONTROL").Rows(0).Item("ApplnAddr") <> "" Then
                                         dsCusAdds = objTTDepr.FnXMLToDS(dsOM.Tables("TBLCONTROL").Rows(0).Item("ApplnAddr"), "")
                                         dsAdds = New DataSet

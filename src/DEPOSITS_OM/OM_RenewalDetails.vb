@@ -1247,6 +1247,13 @@ Public Class OM_RenewalDetails
                         StrApp(0) = "-1"
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P020", "PROCESS", objTTDepr.FNReadResource("P020", strLang, "MSG"))
                     End If
+                Else
+                    ' A failed renewal save rolls back and returns "0", as a failed validation does.
+                    StrErrMsg = StrApp(1)
+                    StrApp(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsOM, StrErrMsg)
+                    objTxn.FuncRollbackTransaction(strUnqID)
+                    objTxn.FuncCloseConnection(strUnqID)
+                    Return StrApp
                 End If
                 ' The same approval stamps are applied to the account's interest parameters. They
                 ' are saved under the final account ID together with the renewal product's

@@ -1081,6 +1081,8 @@ Public Class OM_LienMarking
             Return StrRet
         Catch
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
 
 

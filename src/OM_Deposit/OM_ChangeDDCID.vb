@@ -116,6 +116,8 @@ Public Class OM_ChangeDDCID
             Return StrErr
         Catch
             Throw
+        Finally
+            objTxn.FuncCloseConnection(strUnqID)
         End Try
     End Function
 

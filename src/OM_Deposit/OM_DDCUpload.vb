@@ -276,9 +276,9 @@ Public Class OM_DDCUpload
                         Else
                             lclRetVal = "0"
                         End If
-                        ' For GC the saved draft under HDU_PK_ID is removed as part of the save. A
-                        ' result other than "-1" there fails the whole save.
-                        If strOPRTN = "GC" Then
+                        ' For GC the saved draft under HDU_PK_ID is removed as part of a save that has
+                        ' succeeded so far. A result other than "-1" there fails the whole save.
+                        If strOPRTN = "GC" And lclRetVal = "-1" Then
                             StrRet = objdraft.FnDeleteDraft(strUnqID, strPKID)
                             If StrRet(0) <> "-1" Then
                                 lclRetVal = "0"

@@ -489,6 +489,7 @@ Public Class OM_PDC_IssueScreen
                     ds.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID") = strPKID
                     StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, ds, StrErrMsg)
                     StrRet(0) = -1
+                    Return StrRet
             End Select
             StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             objTHEMEPROCBSGEN.FnChngEntColValues(colnEntVar, "evTaskName", "ChkLstBoxLoad")
@@ -773,6 +774,7 @@ Public Class OM_PDC_IssueScreen
             StrDelRet(0) = StrLclRet(0)
             Return StrDelRet
         Catch ex As Exception
+            Throw
         Finally
             If TxnFlag = True Then
                 objDATxn.FuncRollbackTransaction(strunqid)

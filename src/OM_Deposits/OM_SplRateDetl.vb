@@ -735,6 +735,7 @@ onlymast:
             StrRet(1) = StrLclRet(1)
             Return StrRet
         Catch ex As Exception
+            Throw
         Finally
             ' TxnFlag is still True only when an exception left a transaction open, so the
             ' rollback here covers that case. The connection is closed on every path.

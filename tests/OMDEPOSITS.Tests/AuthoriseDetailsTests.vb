@@ -8,6 +8,7 @@ Public Class AuthoriseDetailsTests
     Inherits AcctPartyTests
 
     Private Const Addr As String = "<NewDataSet><ITEMDET AddType=""PER"" Address1=""7 Park Street"" City=""Pune"" STATUS=""I"" /></NewDataSet>"
+    Private Const TwoAddr As String = "<NewDataSet><ITEMDET AddType=""PER"" Address1=""9 Mall Road"" STATUS=""I"" /><ITEMDET AddType=""OFF"" Address1=""1 Fort"" STATUS=""I"" /></NewDataSet>"
 
     Private Function AXml(ByVal Tag As String, ByVal Mnu As String, Optional ByVal Rows() As String = Nothing, Optional ByVal Usr As String = "MAKER",
                           Optional ByVal Hdu As String = "", Optional ByVal AuthID As String = "", Optional ByVal IfExists As String = "N") As String
@@ -73,17 +74,20 @@ Public Class AuthoriseDetailsTests
     End Sub
 
     <Fact>
-    Public Sub Modify_ShowsAddress_SaveAddsPersonKeepsHistory_View()
+    Public Sub Modify_ShowsAddress_SaveAddsPersonWithTwoAddressesKeepsHistory_View_UnknownHistoryP019()
         Save("NC", "AUT01", Person())
         Dim First As String = LastID()
         Assert.Contains("7 Park Street", Val(New OM_AuthoriseDetails().FnFetchFrmDB(AXml("M", "AUT01"))(1), "GrdAuthDet_GrdXml"))
-        Dim Reply() As String = Save("MC", "AUT01", Person(First, St:="U", Address:=""), Person(Name:="Leela Iyer"))
+        Dim Reply() As String = Save("MC", "AUT01", Person(First, St:="U", Address:=""), Person(Name:="Leela Iyer", Address:=TwoAddr))
         Assert.Equal({"-1", " P001"}, {Reply(0), Msgs(Reply(1))})
         Assert.Equal(First & ":Y|" & LastID() & ":Y", Persons())
+        Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM SAM_tAddDetl WHERE PURPOSE = 'AUTH' AND ID = @p0", LastID())))
         Assert.Contains("Leela Iyer", Val(New OM_AuthoriseDetails().FnFetchFrmDB(AXml("V", "AUT01"))(1), "GrdAuthDet_GrdXml"))
         Dim Hist As String = CStr(Scalar("SELECT MAX(HistID) FROM DEP_tAcctAuthLnk_H WHERE AcctID = @p0", Acct))
         Dim strGrid As String = Val(New OM_AuthoriseDetails().FnFetchFrmDB(AXml("H", "AUT01", Hdu:=Hist))(1), "GrdAuthDet_GrdXml")
         Assert.True(strGrid.Contains("Kiran Shah") AndAlso Not strGrid.Contains("Leela Iyer"))
+        Reply = New OM_AuthoriseDetails().FnFetchFrmDB(AXml("H", "AUT01", Hdu:="99999"))
+        Assert.Equal({"0", "P019"}, {Reply(0), Msgs(Reply(1))})
     End Sub
 
     <Fact>

@@ -95,9 +95,11 @@ Public Class DepAcctCreationTests
     End Function
 
     <Fact>
-    Public Sub InitPage_TakesProductOfMenuAndBusinessDate()
+    Public Sub InitPage_TakesProductOfMenuAndBusinessDate_FDTaskOfSpecialAccountType()
         Dim Reply As String = New OM_DepAcctCreation().FnInitPage(AXml("N", "RDA01", "PrdID=;DepEffDt="))(1)
         Assert.Equal({"RD01", "15-12-2026"}, {Val(Reply, "PrdID"), Val(Reply, "DepEffDt")})
+        Reply = New OM_DepAcctCreation().FnInitPage(AXml("N", "FDA01", "PrdID=;DepEffDt="))(1)
+        Assert.Contains("CBOSplAcctType", XElement.Parse(Reply).Descendants("CTLID").Select(Function(e) e.Value))
     End Sub
 
     <Fact>

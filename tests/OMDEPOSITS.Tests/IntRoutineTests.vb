@@ -53,6 +53,7 @@ Public Class IntRoutineTests
     <Fact>
     Public Sub Interest_Account_CalculatesThatAccountOnly()
         Assert.Equal("P020", Msgs(Run("Interest", Acct:="1")(1)))
+        Assert.False(New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKERDIR0115-12-2026"), "the run's connection is closed")
         Assert.Equal("C|2026-06-15|2026-12-15|183|3509.59", Calc("1", "Status, FromDt, ToDt, Days, Amt"))
         Assert.Null(Calc("2", "Amt"))
     End Sub

@@ -71,8 +71,10 @@ Public Class JointDetailsTests
     End Sub
 
     <Fact>
-    Public Sub View_NoHoldersP019()
+    Public Sub View_NoHoldersP019_UnknownHistoryRefusedP019()
         Assert.Equal("P019", Msgs(New OM_JointDetails().FnFetchFrmDB(JXml("V", "JNT01"))(1)))
+        Dim Reply() As String = New OM_JointDetails().FnFetchFrmDB(JXml("H", "JNT01", Hdu:="99999"))
+        Assert.Equal({"0", "P019"}, {Reply(0), Msgs(Reply(1))})
     End Sub
 
     <Fact>

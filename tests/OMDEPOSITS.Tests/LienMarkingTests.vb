@@ -37,6 +37,7 @@ Public Class LienMarkingTests
         Assert.Equal("Asha Rao", Val(New OM_LienMarking().FnFetchFrmDB(LXml("N", "LIN01", ID))(1), "DAcctID"))
         Dim Reply As String = New OM_LienMarking().FnCallFrmUIEvent(LXml("N", "LIN01", ID, Lien:="LienPrdID=735;LienAcctID=L0001"), "TXTLienAcctID", "TextChanged")(1)
         Assert.Equal({"100000.00", "80000.00", "Asha Rao"}, {Val(Reply, "DepAmt"), Val(Reply, "LnAmt"), Val(Reply, "DLienAcctID")})
+        Assert.False(New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKERLIN01" & Val(Reply, "evDateTime")), "the event's connection is closed")
         Reply = New OM_LienMarking().FnCallFrmUIEvent(LXml("N", "LIN01", "L0001", Lien:="LienPrdID=FD01;LienAcctID=" & ID, Scr:="LONLIEN", Prd:="735"), "TXTLienAcctID", "TextChanged")(1)
         Assert.Equal("100000.00", Val(Reply, "DepAmt"))
         Assert.Equal("-1", New OM_LienMarking().FnCallFrmUIEvent(LXml("N", "LIN01", ID), "btnHidden", "ServerClick")(0))
