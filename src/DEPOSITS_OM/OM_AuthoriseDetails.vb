@@ -658,11 +658,10 @@ Fnend:
                                 For intj = 1 To ds1.Tables(0).Columns.Count - 1
                                     FnAssignToDS(dsAddrs, ds1.Tables(0).Columns(intj).ToString, ds1.Tables(0).Rows(0).Item(intj))
                                 Next
-                                ' StrLclRet now holds the status of the last address written. That
-                                ' status decides whether the queue entry is deleted and whether
-                                ' the transaction commits.
+                                ' The first failed address write ends the loop. Its status decides
+                                ' whether the queue entry is deleted and whether the transaction commits.
                                 StrLclRet = objadd.FuncSetToDB(struniqueid, objtll.FnXMLInAttrFrmt(dsAddrs), "Y", "A")
-
+                                If StrLclRet(0) <> "-1" Then Exit For
 
                             End If
                         Next

@@ -804,8 +804,8 @@ Partial Public Class OM_DepAcctCreation
                                             End If
                                         Next i
                                         strXmladd = objTTDepr.FnXMLInAttrFrmt(dsAdd)
+                                        dsGrInstal.Tables(0).Rows(intloop1)("NomAddr") = strXmladd
                                     End If
-                                    dsGrInstal.Tables(0).Rows(intloop1)("NomAddr") = strXmladd
                                 End If
                             Next intloop1
                             dsOM.Tables("TBLCONTROL").Rows(0)("NominDtls_GrdXml") = objTTDepr.FnDSToXML(dsGrInstal)

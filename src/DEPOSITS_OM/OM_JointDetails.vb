@@ -954,7 +954,7 @@ Public Class OM_JointDetails
                     StrLclRet(0) = "-1"
 
 
-                    objsys.FnReturnRecStatusEnt(struniqueid, strLang, strMenuID, strScrMnVal, colnEntVar, strmode, "Y", "N", "N")
+                    objsys.FnReturnRecStatusEnt(struniqueid, strLang, strMenuID, strScrMnVal, colnEntVar, strmode, stroprbrid, "Y", "N")
 
 
                     Dim dsrecstatus As New DataSet
@@ -1089,7 +1089,7 @@ Public Class OM_JointDetails
                     Return StrRet
                 End If
 
-                StrRet = objdal.FuncSelCusID(struniqueid, brid, strprid, straccid) ' Passes brid instead of the physical branch ID
+                StrRet = objdal.FuncSelCusID(struniqueid, strbrid, strprid, straccid)
                 If StrRet(0) = "-1" Then
                     dsShow = objtll.FnXMLToDS(StrRet(1), "")
                     Str_cusid = dsShow.Tables(0).Rows(0).Item("CusID")

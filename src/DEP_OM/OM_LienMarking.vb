@@ -92,8 +92,8 @@ Public Class OM_LienMarking
                     '''''Checking whether Screen record is Locked (Being Modified)
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", strlang, "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsLoc, StrErrMsg)
-                        Exit Select
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                        Return StrRet
                         ''''Checking for the presence of record in Unauth based on the key fields 
                     ElseIf StrRet(0) <> "0" Then
                         dsend = objthedll.FnXMLToDS(StrRet(1), "")
@@ -257,8 +257,8 @@ Public Class OM_LienMarking
                             dtOthInstr = dsDep.Tables(2).Copy()
                             dsLon.Tables.Add(dtOthInstr)
                         Else
-                            FnAssignToDS(dsInt, "LnAmt", "")
-                            FnAssignToDS(dsInt, "ExpiryDt", "")
+                            FnAssignToDS(dsLon, "LnAmt", "")
+                            FnAssignToDS(dsLon, "ExpiryDt", "")
                         End If
 
                         For intCtr = 0 To dsLoc.Tables(0).Rows.Count - 1

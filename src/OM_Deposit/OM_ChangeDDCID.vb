@@ -724,7 +724,7 @@ Public Class OM_ChangeDDCID
             strTxnFlg = True
 
             Dim StrLcUnathtr(), StrHis() As String
-            StrLcUnathtr = objuna.FnApprove(StrUnqID, strMnuID, strScrMVal, strpk, strUsrID, strLogDt)
+            StrLcUnathtr = objuna.FnApprove(StrUnqID, strMnuID, strScrMVal, stroprbrid, strUsrID, strLogDt)
             If StrLcUnathtr(0) = "1" Then
                 dsobj = objTTDepr.FnXMLToDS(StrLcUnathtr(1), "")
                 ds = objTTDepr.FnXMLToDS(dsobj.Tables(0).Rows(0).Item(0), "")
@@ -756,16 +756,18 @@ Public Class OM_ChangeDDCID
             ElseIf StrLcUnathtr(0) = "5" Then
                 StrError = "P008"
             End If
+            If StrError <> "P003" Then StrLclRet(0) = "0"
 
             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, StrError, "PROCESS", objTTDepr.FNReadResource(StrError, strLang, "MSG"), "")
             StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
-
+            Return StrLclRet
 
         Catch ex As Exception
             If strTxnFlg = True Then
                 objTxn.FuncRollbackTransaction(StrUnqID)
                 strTxnFlg = False
             End If
+            Throw
         Finally
             If strTxnFlg = True Then
                 objTxn.FuncRollbackTransaction(StrUnqID)

@@ -133,10 +133,11 @@ Public Class OM_ChgAcctStat
                     ' pending change is shown instead of the live record so that a maker edits the
                     ' queued version.
                     StrRet = objuna.FnFetchFrmUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid)
-                    ' "6" from the queue lookup adds message P009 to the reply.
+                    ' "6" from the queue lookup answers the screen with message P009.
                     If StrRet(0) = "6" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P009", "PROCESS", objTheDll.FNReadResource("P009", strLang, "MSG"), "")
                         StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsScreen, StrErrMsg)
+                        Return StrRet
                     ElseIf StrRet(0) <> "0" Then
                         UnAuthDs = objTheDll.FnXMLToDS(StrRet(1), "")
                         dsScreen = objTheDll.FnXMLToDS(UnAuthDs.Tables(0).Rows(0)(0), "")
@@ -397,6 +398,9 @@ Public Class OM_ChgAcctStat
                                 If StrLclRet(0) = -1 Then
                                     'Function call
                                     StrLclRet = objuna.FnUpdateUnAuth(strUnqID, strMnuID, strScrMVal, stropbrid, strdispfld, strscreenxml, strUsrID, strDtTime)
+                                    If StrLclRet(0) <> "-1" Then
+                                        sturesult = "0"
+                                    End If
                                 Else
                                     If StrLclRet(0) <> "-1" Then
                                         sturesult = "0"

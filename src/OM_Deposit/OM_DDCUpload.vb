@@ -556,7 +556,7 @@ Public Class OM_DDCUpload
                         If lclRetVal = "0" Then
 
                             StrErrMsg = StrDALRet(1)
-                            strLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg)
+                            StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, DsRtn, StrErrMsg)
                             objTxn.FuncRollbackTransaction(strUnqID)
                             strtxnflag = "N"
                             StrRet(0) = "0"
@@ -938,6 +938,7 @@ Public Class OM_DDCUpload
                             strBusnsDt = objTHEMEPROCBSGEN.FnRtnEntColValue(ColnEntVar, "evBusnsDt")
                             ObjTHEMEPROCBS.FnReturnRecStatusEnt(strUnqID, strlang, StrMnuId, strScrMnVal, ColnEntVar, strOPRTN, StrOprBrId, "Y", "N")
                             dsStatus = New DataSet
+                            StrDALRet = objDAL.FnFetchRecStatus(strUnqID, StrBrID, StrDDCID, StrSLNo, strBusnsDt)
                             If StrDALRet(0) = "-1" Then
                                 dsStatus = objTDll.FnXMLToDS(StrDALRet(1), "")
                                 objTHEMEPROCBSGEN.FnChngEntColValues(ColnEntVar, "evRecModifiedStatus", dsStatus.Tables(0).Rows(0)("SendToEdit"))

@@ -956,7 +956,7 @@ Public Class OM_PDC_IssueScreen
             If grdXML <> "" Then
                 dshold = objtheysdll.FnXMLToDS(grdXML, "")
             End If
-            If micr = "" Then
+            If micr = "" AndAlso dshold.Tables.Count > 0 Then
                 micr = dshold.Tables(0).Rows(0).Item("MICRNO")
                 strres = objPDC.FnGetMICRDetails(strunqid, micr, strBrID)
             End If

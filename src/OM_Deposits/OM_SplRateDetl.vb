@@ -317,7 +317,7 @@ Public Class OM_SplRateDetl
                         dtC = dsobj.Tables("TBLCONTROL").Copy
                         dssel.Tables.Add(dtHis)
                         dssel.Tables.Add(dtC)
-                        objsys.FnReturnRecStatusEnt(strunqid, strlang, strMnuID, strScrMVal, colnEntVar, strmode, "Y", "N", "N")
+                        objsys.FnReturnRecStatusEnt(strunqid, strlang, strMnuID, strScrMVal, colnEntVar, strmode, stropbrid, "Y", "N")
                         dssel.DataSetName = "DETAIL"
 
                         Dim dsret9 As DataSet

@@ -64,6 +64,8 @@ Public Class ChgAcctStatTests
         Call New OM_ChgAcctStat().FnSetToDB(SXml("MC", "AST02", ID, "Y", "15-12-2026"), "False")
         Assert.Equal("N|Y", Acct(ID, "Freezed, SendToEdit"))
         Dim Queue As String = AcctQueue("AST02", "001|FD01|" & ID)
+        Dim Locked() As String = WhileLocked("AST02", "001|FD01|" & ID, Function() New OM_ChgAcctStat().FnFetchFrmDB(SXml("M", "AST02", ID)))
+        Assert.Equal({"6", "P009"}, {Locked(0), Msgs(Locked(1))})
         Assert.Equal("Y", Val(New OM_ChgAcctStat().FnFetchFrmDB(SXml("U", "AST02", ID, Hdu:=Queue, Usr:="CHECKER"))(1), "Freezed"))
         Assert.Equal("P003", Msgs(New OM_ChgAcctStat().FnSetToDB(SXml("A", "AST02", ID, Usr:="CHECKER"), "False")(1)))
         Assert.Equal("Y|N|CHECKER", Acct(ID, "Freezed, SendToEdit, LstApprvdBy"))

@@ -256,6 +256,7 @@ Public Class DDCTests
         Dim SLNo As String = Val(NewUp("DDU02", "coll1.xml")(1), "SLNo")
         Dim Key As String = "001|DDC901|" & SLNo & "|15-12-2026"
         Assert.Equal("Y", Val(New OM_DDCUpload().FnFetchFrmDB(UXml("M", "DDU02", SLNo))(1), "SendToEdit"))
+        Assert.Equal("Y", Val(New OM_DDCUpload().FnFetchFrmDB(UXml("V", "DDU02", SLNo))(1), "evRecModifiedStatus"))
         Assert.Equal(SLNo, Val(New OM_DDCUpload().FnFetchFrmDB(UXml("U", "DDU02", SLNo, Usr:="CHECKER", Hdu:=QueueID("DDU02", Key)))(1), "SLNo"))
         Assert.Equal("P003", Msgs(New OM_DDCUpload().FnSetToDB(UXml("A", "DDU02", SLNo, "coll1.xml", "CHECKER"), False)(1)))
         Assert.Equal("Y", CStr(Scalar("SELECT Approve FROM Dep_tDDCUpLoad WHERE DDCID = 'DDC901' AND BusnsDt = '2026-12-15' AND SLNo = @p0", SLNo)))

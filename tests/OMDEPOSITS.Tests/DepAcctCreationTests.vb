@@ -173,12 +173,14 @@ Public Class DepAcctCreationTests
     <Fact>
     Public Sub Checker_ChangeWaitsForApproval_ApprovalAppliesIt_RejectLeavesAccountApproved()
         Dim ID As String = NewAcct("FDA01", Nominee:=True)
-        Dim Grid As String = Noms(Nom("Ravi Rao", NomID(ID, "Ravi Rao"), "D"))
+        Dim NoAddr As XElement = Nom("Arjun")
+        NoAddr.SetAttributeValue("NomAddr", "")
+        Dim Grid As String = Noms(Nom("Ravi Rao", NomID(ID, "Ravi Rao"), "D"), Nom("Kavya"), NoAddr)
         Dim Fields As String = "AcctID=" & ID & ";DepAmt=150000;AcctLvlAddr=Y"
-        Assert.Equal("P001", Msgs(New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA02", Fields, Grid:=Grid, Address:="5 FC Road"), False)(1)))
+        Assert.Equal("P001", Msgs(New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA02", Fields, Grid:=Grid, Address:="5 FC Road"), False)(1)).Trim())
         Assert.Equal("100000.00|107000.00|N|Y|Y|MAKER|Ravi Rao:Ravi Rao Road|", Acct("FD01", ID, "DepAmt, MatAmt, AcctLvlAddr, Approve, SendToEdit, LstModBy") & "|" & Nominees(ID) & "|" & AcctAddr(ID))
         Assert.Equal("P003", Msgs(New OM_DepAcctCreation().FnSetToDB(AXml("A", "FDA02", "AcctID=" & ID, Usr:="CHECKER"), False)(1)))
-        Assert.Equal("150000.00|160500.00|Y|N||5 FC Road", Acct("FD01", ID, "DepAmt, MatAmt, Approve, SendToEdit") & "|" & Nominees(ID) & "|" & AcctAddr(ID))
+        Assert.Equal("150000.00|160500.00|Y|N|Arjun:,Kavya:Kavya Road|5 FC Road", Acct("FD01", ID, "DepAmt, MatAmt, Approve, SendToEdit") & "|" & Nominees(ID) & "|" & AcctAddr(ID))
         Call New OM_DepAcctCreation().FnSetToDB(AXml("MC", "FDA02", "AcctID=" & ID & ";DepAmt=200000"), False)
         Assert.Equal("P004", Msgs(New OM_DepAcctCreation().FnSetToDB(AXml("R", "FDA02", "AcctID=" & ID, Usr:="CHECKER"), False)(1)))
         Assert.Equal("150000.00|160500.00|Y|N|Y", Acct("FD01", ID, "DepAmt, MatAmt, Approve, SendToEdit, Reject"))

@@ -66,8 +66,9 @@ Public Class JointDetailsTests
         Assert.Equal({"-1", "P001", "C012:Y"}, {Reply(0), Msgs(Reply(1)), Holders()})
         Assert.Contains("Vikram Rao", Val(New OM_JointDetails().FnFetchFrmDB(JXml("V", "JNT01"))(1), "GrdJointDet_GrdXml"))
         Dim Hist As String = CStr(Scalar("SELECT MAX(HistID) FROM DEP_tAcctJntHldrLnk_H WHERE AcctID = @p0", Acct))
-        Dim strGrid As String = Val(New OM_JointDetails().FnFetchFrmDB(JXml("H", "JNT01", Hdu:=Hist))(1), "GrdJointDet_GrdXml")
-        Assert.True(strGrid.Contains("C011") AndAlso Not strGrid.Contains("C012"))
+        Reply = New OM_JointDetails().FnFetchFrmDB(JXml("H", "JNT01", Hdu:=Hist))
+        Dim strGrid As String = Val(Reply(1), "GrdJointDet_GrdXml")
+        Assert.True(strGrid.Contains("C011") AndAlso Not strGrid.Contains("C012") AndAlso Val(Reply(1), "EVRECSTATUS") = "Authorised")
     End Sub
 
     <Fact>
@@ -138,6 +139,10 @@ Public Class JointDetailsTests
             Reply = New OM_JointDetails().FnCallFrmUIEvent(JXml("N", "JNT01", HldrID:=Pair(0)), "TXTJntHldrID", "TextChanged")
             Assert.Equal({"0", Pair(1)}, {Reply(0), Msgs(Reply(1))})
         Next
+        ' The account's own customer is refused also when the holder's branch is not the account's.
+        Scalar("INSERT INTO DEP_tDepAcctMst (BrID, PrdID, AcctID, CusID, Approve) VALUES ('002', 'FD01', @p0, 'C001', 'Y')", Acct & "B")
+        Reply = New OM_JointDetails().FnCallFrmUIEvent(JXml("N", "JNT01", HldrID:="C001").Replace("<BrID>001</BrID>", "<BrID>002</BrID>").Replace(Acct, Acct & "B"), "TXTJntHldrID", "TextChanged")
+        Assert.Equal({"0", "V002"}, {Reply(0), Msgs(Reply(1))})
     End Sub
 
     <Fact>

@@ -70,6 +70,8 @@ Public Class LienMarkingTests
         Dim LienID As String = Lien(ID, "LienID")
         Assert.Equal("N|Y", Lien(ID, "Approve, SendToEdit"))
         Dim Queue As String = AcctQueue("LIN02", "001|FD01|" & ID)
+        Dim Locked() As String = WhileLocked("LIN02", "001|FD01|" & ID, Function() New OM_LienMarking().FnFetchFrmDB(LXml("M", "LIN02", ID)))
+        Assert.Equal({"6", "P010", ID}, {Locked(0), Msgs(Locked(1)), Val(Locked(1), "AcctID")})
         Assert.Contains("LienAmt=""40000""", Val(New OM_LienMarking().FnFetchFrmDB(LXml("U", "LIN02", ID, Hdu:=Queue, Usr:="CHECKER"))(1), "GrdLienDetails_GrdXml"))
         Assert.Equal("P003", Msgs(New OM_LienMarking().FnSetToDB(LXml("A", "LIN02", ID, Usr:="CHECKER"), False)(1)))
         Assert.Equal("Y|N|CHECKER", Lien(ID, "Approve, SendToEdit, LstApprvdBy"))

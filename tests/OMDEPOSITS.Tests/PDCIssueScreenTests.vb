@@ -183,13 +183,16 @@ Public Class PDCIssueScreenTests
     End Sub
 
     ''' <summary>
-    ''' An unknown MICR code leaves bank and branch empty; a save under a number taken since the
-    ''' preview stores the next one.
+    ''' An unknown MICR code, or none with no bank grid, leaves bank and branch empty; a save under a
+    ''' number taken since the preview stores the next one.
     ''' </summary>
     <Fact>
     Public Sub UnknownMICRAndTakenNumber_AnswerWithoutCrash()
-        Dim Reply() As String = New OM_PDC_IssueScreen().FnCallFrmUIEvent(PXml("N", "PDC01").Replace("400002001", "999999999"), "TXTMICRNO", "TextChanged")
-        Assert.Equal({"-1", "", ""}, {Reply(0), Val(Reply(1), "BankName"), Val(Reply(1), "DraweeBranch")})
+        Dim Reply() As String
+        For Each Micr As String In {"999999999", ""}
+            Reply = New OM_PDC_IssueScreen().FnCallFrmUIEvent(PXml("N", "PDC01").Replace("400002001", Micr), "TXTMICRNO", "TextChanged")
+            Assert.Equal({"-1", "", ""}, {Reply(0), Val(Reply(1), "BankName"), Val(Reply(1), "DraweeBranch")})
+        Next
         Dim Ref As String = NewRcpt("PDC01")
         Reply = New OM_PDC_IssueScreen().FnSetToDB(PXml("NC", "PDC01", Ref), False)
         Assert.Equal({"-1", CStr(CLng(Ref) + 1), "Y"}, {Reply(0), Val(Reply(1), "PDCReceiptRefNo"), Rcpt(CStr(CLng(Ref) + 1), "Approve")})

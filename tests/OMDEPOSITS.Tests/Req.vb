@@ -67,6 +67,22 @@ Public Module Req
         Return File.ReadAllText(Path.Combine(ExamplesDir(), RelPath))
     End Function
 
+    ''' <summary>
+    ''' Runs Job while another connection holds the queue entry of menu Mnu and key Key locked, as a
+    ''' checker's approval does.
+    ''' </summary>
+    Public Function WhileLocked(ByVal Mnu As String, ByVal Key As String, ByVal Job As Func(Of String())) As String()
+        Using Con As New MySqlConnection(ConfigurationManager.ConnectionStrings("THEMEPROCBS").ConnectionString)
+            Con.Open()
+            Using Txn As MySqlTransaction = Con.BeginTransaction(), Cmd As New MySqlCommand("SELECT UnAuthID FROM FRW_tUnAuth WHERE MnuID = @p0 AND ScrMVal = @p1 FOR UPDATE", Con, Txn)
+                Cmd.Parameters.AddWithValue("@p0", Mnu)
+                Cmd.Parameters.AddWithValue("@p1", Key)
+                Assert.NotNull(Cmd.ExecuteScalar())
+                Return Job()
+            End Using
+        End Using
+    End Function
+
     Public Function Scalar(ByVal Sql As String, ByVal ParamArray Prms() As Object) As Object
         Using Con As New MySqlConnection(ConfigurationManager.ConnectionStrings("THEMEPROCBS").ConnectionString)
             Con.Open()

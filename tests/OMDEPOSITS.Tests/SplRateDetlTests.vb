@@ -119,7 +119,7 @@ Public Class SplRateDetlTests
         Save(Req("MC", Rate:="0.75"))
         Dim HistID As String = CStr(Scalar("SELECT MAX(HistID) FROM SAM_tPrdSPLRates_H WHERE PrdID = @p0", ID))
         Dim Reply() As String = Fetch(Req("H", Hdu:=HistID))
-        Assert.Equal({"-1", "0.50"}, {Reply(0), Val(Reply(1), "SplRate")})
+        Assert.Equal({"-1", "0.50", "Authorised"}, {Reply(0), Val(Reply(1), "SplRate"), Val(Reply(1), "EVRECSTATUS")})
     End Sub
 
     <Fact>
