@@ -714,7 +714,6 @@ Public Class OM_ChangeDDCID
         Dim dsYrA, ds As DataSet
 
         Dim StrError As String
-        Dim strpk As String
         Try
             strSendA = "N"
             RecApprStat = "Y"
