@@ -515,7 +515,7 @@ Public Class OM_ChangeDDCID
             strKeyID = dsobj.Tables("TBLCONTROLDEF").Rows(0).Item("HDU_PK_ID")
 
 
-            If strOPRTN = "MC" Then
+            If strOPRTN = "MC" Or strOPRTN = "GC" Then
                 sedit = "Y"
 
                 DTT = objuna.FnChkApprv(strunqid, strMnuID)
@@ -594,6 +594,9 @@ Public Class OM_ChangeDDCID
 
                     End If
                 End If
+                    If strOPRTN = "GC" And StrLcRet(0) = "-1" Then
+                        StrLcRet = objDrafts.FnDeleteDraft(strunqid, strKeyID)
+                    End If
                     If StrLcRet(0) = "-1" Then
                         StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTTDepr.FNReadResource("P001", strLang, "MSG"), "")
                         StrLcRet(1) = StrErrMsg
@@ -780,7 +783,6 @@ Public Class OM_ChangeDDCID
         Dim StrErr() As String
         Dim strError As String
         Dim strRe, strSendA, strSendR, RecApprStat As String
-        Dim strpkid As String
         Try
             RecApprStat = "N"
             strSendR = "R"
@@ -789,7 +791,7 @@ Public Class OM_ChangeDDCID
             objTxn.FuncBeginTransaction(StrUnqID, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
             strTxnFlg = True
 
-            StrLclRet = objuna.FnReject(StrUnqID, strMnuID, strScrMVal, strpkid)
+            StrLclRet = objuna.FnReject(StrUnqID, strMnuID, strScrMVal, stroprbrid)
             If StrLclRet(0) <> "-1" Then
                 strError = "0"
             Else
@@ -822,6 +824,7 @@ Public Class OM_ChangeDDCID
                 objTxn.FuncRollbackTransaction(StrUnqID)
                 strTxnFlg = False
             End If
+            Throw
         End Try
 
     End Function

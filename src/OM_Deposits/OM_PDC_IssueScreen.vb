@@ -616,8 +616,8 @@ Public Class OM_PDC_IssueScreen
                     strxml = Replace(strxml, "&lt;", "<")
                     strBrID = ds.Tables("SAM_tPDC").Rows(0).Item("BrID")
                     StrLclRet = objdal.FnupdatePDC(strunqid, strBrID, strxml, strmode)
+                    If StrLclRet(0) = "-1" Then StrLclRet = objuna.FnUpdateUnAuth(strunqid, strScreen, strScrMnVal, StrOprBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
                     If StrLclRet(0) = "-1" Then
-                        StrLclRet = objuna.FnUpdateUnAuth(strunqid, strScreen, strScrMnVal, StrOprBrID, "", strscreenxml, strCrtdBy, strCrtdDt)
                         objDATxn.FuncCommitTransaction(strunqid)
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", strLang, "MSG"), "")
                         StrRet(0) = "-1"

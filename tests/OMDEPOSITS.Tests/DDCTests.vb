@@ -183,11 +183,13 @@ Public Class DDCTests
     End Sub
 
     <Fact>
-    Public Sub ChangeDDC_DraftSavedAndLoaded_DeleteRefused()
+    Public Sub ChangeDDC_DraftSavedLoadedAndConfirmed_DeleteRefused()
         Assert.Equal("P005", Msgs(New OM_ChangeDDCID().FnSetToDB(HXml("NF", "CDD01", "DDC902"), False)(1)))
         Dim DraftID As String = CStr(Scalar("SELECT MAX(DraftID) FROM FRW_tDraft WHERE MnuID = 'CDD01'"))
         Assert.Equal("DDC902", Val(New OM_ChangeDDCID().FnFetchFrmDB(HXml("G", "CDD01", "", Hdu:=DraftID))(1), "DDCID"))
         Assert.Equal("P005", Msgs(New OM_ChangeDDCID().FnSetToDB(HXml("GF", "CDD01", "DDC901", Hdu:=DraftID), False)(1)))
+        Assert.Equal("P001", Msgs(New OM_ChangeDDCID().FnSetToDB(HXml("GC", "CDD01", "DDC902", Hdu:=DraftID), False)(1)))
+        Assert.Equal({"DDC902|N|N", "0"}, {HdrDDC(), CStr(Scalar("SELECT COUNT(*) FROM FRW_tDraft WHERE DraftID = @p0", DraftID))})
         Dim Reply() As String = New OM_ChangeDDCID().FnDeleteFrmDB(HXml("D", "CDD01", ""))
         Assert.Equal({"0", "E014"}, {Reply(0), Msgs(Reply(1))})
     End Sub
